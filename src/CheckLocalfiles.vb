@@ -1,0 +1,1 @@
+Imports DevExpress.XtraEditors

@@ -1,0 +1,11 @@
+Public Interface IClientReports
+    Inherits vellaLix.IReport
+
+    ''' <summary>
+    ''' Report data is a write-only DataSet; filtervalue is read from the view.
+    ''' </summary>
+    WriteOnly Property reportdata() As DataSet
+
+    ReadOnly Property filtervalue() As Integer
+
+End Interface

@@ -1,0 +1,6 @@
+''' <summary>
+''' Declares no members; it only reserves this type name.
+''' </summary>
+Public Class IOptions_ClientDetails
+
+End Class

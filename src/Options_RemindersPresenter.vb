@@ -1,0 +1,3 @@
+Public Class Options_RemindersPresenter
+
+End Class

@@ -1,0 +1,28 @@
+Imports System.IO
+Imports System.Runtime.Serialization.Formatters.Binary
+Imports DevExpress.XtraGrid.Views.Base
+Imports DevExpress.XtraEditors
+Imports System.Security.Permissions
+Imports DevExpress.XtraEditors.Filtering
+
+Public Class Serialiser
+
+
+	Public Sub New()
+	End Sub
+
+	Public Sub SerializeObject(filename As String, objectToSerialize As MPSettings)
+		Dim stream As Stream = File.Open(filename, FileMode.Create)
+		Dim bFormatter As New BinaryFormatter()
+		bFormatter.Serialize(stream, objectToSerialize)
+		stream.Close()
+	End Sub
+
+	Public Function DeSerializeObject(filename As String) As MPSettings
+		Dim stream As Stream = File.Open(filename, FileMode.Open)
+		Dim bFormatter As New BinaryFormatter()
+		Dim objectToSerialize As MPSettings = CType(bFormatter.Deserialize(stream), MPSettings)
+		stream.Close()
+		Return objectToSerialize
+	End Function
+End Class
