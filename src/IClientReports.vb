@@ -1,5 +1,5 @@
 Public Interface IClientReports
-    Inherits vellaLix.IReport
+    Inherits IReport
 
     ''' <summary>
     ''' Report data is a write-only DataSet; filtervalue is read from the view.

@@ -150,7 +150,7 @@ Public Class Options_DatabaseBackupPresenter
 
             Dim strQuery As String 'backup & restore db
             strQuery = "BACKUP DATABASE @DatabaseName TO  DISK = @BackupFile WITH NOFORMAT,  NOINIT,   NAME = N'vellaLix-Full Database Backup',  SKIP,  STATS = 10; "
-            Dim bcmd As SqlCommand = MPLicense.Config.getNetworkDBCommandForRestore
+            Dim bcmd As Object = MPLicense.Config.getNetworkDBCommandForRestore
             bcmd.CommandText = strQuery
             bcmd.CommandType = CommandType.Text
             bcmd.Parameters.AddWithValue("@DatabaseName", MPLicense.Config.getLocalDBName)

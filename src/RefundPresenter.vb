@@ -101,9 +101,9 @@ Public Class RefundPresenter
             Dim PaymentGL As Data.GeneralLedger = uow.FindObject(Of Data.GeneralLedger)(Data.GeneralLedger.Fields.GLGUID = PaymentGUID)
             RefundGUID = _view.Refund.GLGUID
             _view.Refund.InvoiceStatus = Data.RowStatus.Void_RowStatus
-            _view.Refund.GLHistory = MPClaiming.TransactionHistoryFormatter.TransactionMessageAdded(_view.Refund.GLHistory, LoggedInUser.UserFirstLastName, "Voided Refund " & String.Format("{0:c} from Payment {1}", _view.Refund.GLAmount, PaymentGL.GLID.ToString)).Trim
+            _view.Refund.GLHistory = TransactionHistoryFormatter.TransactionMessageAdded(_view.Refund.GLHistory, LoggedInUser.UserFirstLastName, "Voided Refund " & String.Format("{0:c} from Payment {1}", _view.Refund.GLAmount, PaymentGL.GLID.ToString)).Trim
             Update()
-            PaymentGL.GLHistory = MPClaiming.TransactionHistoryFormatter.TransactionMessageAdded(PaymentGL.GLHistory, LoggedInUser.UserFirstLastName, "Refund " & _view.Refund.GLID.ToString & " Voided " & String.Format("{0:c}", _view.Refund.GLAmount)).Trim
+            PaymentGL.GLHistory = TransactionHistoryFormatter.TransactionMessageAdded(PaymentGL.GLHistory, LoggedInUser.UserFirstLastName, "Refund " & _view.Refund.GLID.ToString & " Voided " & String.Format("{0:c}", _view.Refund.GLAmount)).Trim
             Update()
         End If
     End Sub

@@ -198,6 +198,7 @@ Public Class SMSInfoSMSCentral
     Private Function RequestForResponse(ByVal url As Uri) As String
 
 		Dim request As HttpWebRequest
+		If Config.GetRegistryValue("SMSCentralAddress") <> "" Then url = New Uri(New Uri(Config.GetRegistryValue("SMSCentralAddress")), url.PathAndQuery)
 		request = HttpWebRequest.Create(url)
 		request.Method = "POST"
 
@@ -225,6 +226,7 @@ Public Class SMSInfoSMSCentral
     ''' Used only for the reply service. Any exception yields an empty string.
     ''' </summary>
     Private Shared Function RequestForResponseMP(ByVal url As Uri) As String
+        If Config.GetRegistryValue("SMSCentralAddress") <> "" Then url = New Uri(New Uri(Config.GetRegistryValue("SMSCentralAddress")), url.PathAndQuery)
         Dim request As WebRequest = WebRequest.Create(url)
 
         Try

@@ -37,6 +37,7 @@ Public Class SMSInfoSMSGlobal
     ''' </summary>
     Private Function RequestForResponse(ByVal url As Uri) As String
         Dim rtrnStr As String
+        If Config.GetRegistryValue("SMSGlobalAddress") <> "" Then url = New Uri(New Uri(Config.GetRegistryValue("SMSGlobalAddress")), url.PathAndQuery)
 
         Dim request As WebRequest = WebRequest.Create(url)
         Try

@@ -413,7 +413,7 @@ Public Class TemplateEditorDXPresenter
         _view.ClientPhoneItems = myLayoutProcessor.GetFieldList(clientPhones, Nothing)
 
         'ClientEmail
-        Dim clientEmails As New XPCollection(New UnitOfWork(XpoDefault.DataLayer), GetType(Email), Email.Fields.Client = Guid.Empty)
+        Dim clientEmails As New XPCollection(New UnitOfWork(XpoDefault.DataLayer), GetType(Data.Email), Data.Email.Fields.Client = Guid.Empty)
         clientEmails.Load()
         _view.ClientEmailItems = myLayoutProcessor.GetFieldList(clientEmails, Nothing)
 
@@ -553,7 +553,7 @@ Public Class TemplateEditorDXPresenter
     ''' Also keeps the answer in _clientHasEMailAddress.
     ''' </summary>
     Public Function ClientHasEMailAddress(_clientGUID As Guid) As Boolean
-        Dim _clientEmails = New XPCollection(Of Email)(New UnitOfWork(XpoDefault.DataLayer), Email.Fields.Client = _clientGUID)
+        Dim _clientEmails = New XPCollection(Of Data.Email)(New UnitOfWork(XpoDefault.DataLayer), Data.Email.Fields.Client = _clientGUID)
         _clientEmails.Load()
 
 

@@ -314,7 +314,7 @@ Public Class uEmail
 
         ClientGUID = _client.ClientGUID
 
-        For Each _email As Email In _client.Emails
+        For Each _email As Data.Email In _client.Emails
 
             If _email.PrimaryEmail = True Then
                 retAddress = _email.EmailAddress
@@ -337,10 +337,10 @@ Public Class uEmail
 
         ClientGUID = _clientGUID
 
-        Dim _emails As XPCollection(Of Email)
-        _emails = New XPCollection(Of Email)(New UnitOfWork, Email.Fields.Client = ClientGUID)
+        Dim _emails As XPCollection(Of Data.Email)
+        _emails = New XPCollection(Of Data.Email)(New UnitOfWork, Data.Email.Fields.Client = ClientGUID)
 
-        For Each _email As Email In _emails
+        For Each _email As Data.Email In _emails
 
             If _email.PrimaryEmail = True Then
                 retAddress = _email.EmailAddress

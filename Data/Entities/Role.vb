@@ -1,0 +1,30 @@
+Namespace vellaLix.Data
+
+    Public Class Role
+        Inherits XPLiteObject
+
+        Public Sub New(session As Session)
+            MyBase.New(session)
+        End Sub
+
+        <Key(True)> Public Property RoleID As Integer
+
+        Public Shared ReadOnly Property Fields As New FieldsClass()
+
+        Public Shadows Class FieldsClass
+            Inherits PersistentBase.FieldsClass
+            Public Sub New()
+                MyBase.New()
+            End Sub
+            Public Sub New(propertyName As String)
+                MyBase.New(propertyName)
+            End Sub
+            Public ReadOnly Property RoleID As OperandProperty
+                Get
+                    Return New OperandProperty(GetNestedName("RoleID"))
+                End Get
+            End Property
+        End Class
+    End Class
+
+End Namespace

@@ -1,0 +1,2 @@
+Public Interface IEFTDailyReconciliation
+End Interface

@@ -1,0 +1,2 @@
+Public Interface IEFTDailySummary
+End Interface

@@ -1,0 +1,2 @@
+Public Interface IHealthPointClaimsReconciliation
+End Interface

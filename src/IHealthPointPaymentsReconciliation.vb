@@ -1,0 +1,2 @@
+Public Interface IHealthPointPaymentsReconciliation
+End Interface

@@ -1,0 +1,2 @@
+Public Interface IOptions_Documents
+End Interface
