@@ -2,7 +2,7 @@ Imports System.Windows.Forms
 
 ''' <summary>
 ''' Answers the message boxes a presenter shows while it is in use, as a person would: a WinForms timer,
-''' which ticks inside the box's modal loop, closes each open dialog with the given result and keeps its text.
+''' which ticks inside the box's modal loop, closes each open dialog with the given result and keeps its caption and message.
 ''' </summary>
 Public NotInheritable Class MessageBoxes
     Implements IDisposable
@@ -15,7 +15,8 @@ Public NotInheritable Class MessageBoxes
             Sub()
                 For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
                     If f.Modal Then
-                        Texts.Add(String.Join(" ", f.Controls.Cast(Of Control)().Select(Function(c) c.Text)))
+                        Dim message = f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+                        Texts.Add(f.Text & ": " & If(message Is Nothing, "", CStr(message.GetValue(f))))
                         f.DialogResult = answer
                     End If
                 Next

@@ -8,8 +8,8 @@ Imports Npgsql
 ''' </summary>
 Public MustInherit Class DatabaseTest
 
-    Private Const TemplateName As String = "vellalix_test_template"
-    Private Const DatabaseName As String = "vellalix_test"
+    Private Shared ReadOnly DatabaseName As String = If(Environment.GetEnvironmentVariable("VELLALIX_TEST_DB"), "vellalix_test")
+    Private Shared ReadOnly TemplateName As String = DatabaseName & "_template"
     Private Shared _templateReady As Boolean
 
     Protected Sub New()

@@ -563,6 +563,7 @@ Namespace DevExpress.Xpo
                 cmd.Parameters.AddWithValue("p" & i, If(v, DBNull.Value))
                 i += 1
             Next
+            SqlServerStandIn.TSql.PrepareParameters(cmd.Parameters)
             Return cmd
         End Function
 
