@@ -14,9 +14,9 @@ Public Class SchedulerAppointmentBookTests
     ''' <summary>Users 5 (logged in) and 7 (practitioner shown to 5), disabled user 8, two statuses, three appointments.</summary>
     Private Function Arrange() As Appointments()
         Dim uow = NewUow()
-        Dim u5 As New Users(uow) With {.UserID = 5, .UserFirstLastName = "Zoe Front", .UserEnabled = True}
-        Dim u7 As New Users(uow) With {.UserID = 7, .UserFirstLastName = "Ann Lee", .UserEnabled = True}
-        Dim u8 As New Users(uow) With {.UserID = 8, .UserFirstLastName = "Old Hand", .UserEnabled = False}
+        Dim u5 As New Users(uow) With {.UserID = 5, .UserFirstName = "Zoe", .UserLastName = "Front", .UserEnabled = True}
+        Dim u7 As New Users(uow) With {.UserID = 7, .UserFirstName = "Ann", .UserLastName = "Lee", .UserEnabled = True}
+        Dim u8 As New Users(uow) With {.UserID = 8, .UserFirstName = "Old", .UserEnabled = False}
         Dim cv7 As New CalendarVisibility(uow) With {.User = u5, .Practitioner = u7, .ShowCalendar = True}
         Dim cv8 As New CalendarVisibility(uow) With {.User = u5, .Practitioner = u8, .ShowCalendar = True}
         Dim booked As New AppointmentStatus(uow) With {.DisplayName = "Booked"}
