@@ -293,70 +293,49 @@ Public Class Config
     End Sub
 
     Public Shared Function GetNextInvoiceID() As Integer
-        Return TakeNextNumber(InvoiceType, AllLocations)
+        Return NextNumber(InvoiceType, AllLocations)
     End Function
 
     Public Shared Function GetNextInvoiceIDByLocationID(locationID As Integer) As Integer
-        Return TakeNextNumber(InvoiceType, locationID)
+        Return NextNumber(InvoiceType, locationID)
     End Function
 
     Public Shared Function GetNextPaymentID() As Integer
-        Return TakeNextNumber(PaymentType, AllLocations)
+        Return NextNumber(PaymentType, AllLocations)
     End Function
 
     Public Shared Function GetNextPaymentIDByLocationID(locationID As Integer) As Integer
-        Return TakeNextNumber(PaymentType, locationID)
+        Return NextNumber(PaymentType, locationID)
     End Function
 
     Public Shared Function GetNextRefundID() As Integer
-        Return TakeNextNumber(RefundType, AllLocations)
+        Return NextNumber(RefundType, AllLocations)
     End Function
 
     Public Shared Function GetNextRefundIDByLocationID(locationID As Integer) As Integer
-        Return TakeNextNumber(RefundType, locationID)
+        Return NextNumber(RefundType, locationID)
     End Function
 
     ''' <summary>
-    ''' Takes the number stored in GeneralLedgerNextID for the type and location (-1: all locations) and
-    ''' stores the one after it, under a table lock, so two calls never give the same number. With no row
-    ''' yet, numbering starts after the highest GLID of that type (and location) in GeneralLedger.
+    ''' The next number for the type and location (-1: all locations): the one stored in GeneralLedgerNextID,
+    ''' or, with no row yet, one after the highest GLID of that type (and location) in GeneralLedger. It only
+    ''' reads: the caller reserves the number by storing the one after it (GeneralLedgerNextIDUpdater), and
+    ''' reads it to wind the counter back after deleting the last one issued.
     ''' </summary>
-    Private Shared Function TakeNextNumber(transactionTypeID As Integer, locationID As Integer) As Integer
+    Private Shared Function NextNumber(transactionTypeID As Integer, locationID As Integer) As Integer
         Using conn As NpgsqlConnection = OpenConnection()
-            Using tx As NpgsqlTransaction = conn.BeginTransaction()
-                Lock(conn, "generalledgernextid")
-                Dim current As Object
-                Using cmd As New NpgsqlCommand("SELECT glnextid FROM generalledgernextid WHERE glnextidtransactiontypeid = @type AND glnextidlocationid = @location LIMIT 1", conn)
-                    cmd.Parameters.AddWithValue("type", transactionTypeID)
-                    cmd.Parameters.AddWithValue("location", locationID)
-                    current = cmd.ExecuteScalar()
-                End Using
-                Dim nextID As Integer
-                If current IsNot Nothing AndAlso Not IsDBNull(current) Then
-                    nextID = CInt(current)
-                    Using cmd As New NpgsqlCommand("UPDATE generalledgernextid SET glnextid = @next WHERE glnextidtransactiontypeid = @type AND glnextidlocationid = @location", conn)
-                        cmd.Parameters.AddWithValue("next", nextID + 1)
-                        cmd.Parameters.AddWithValue("type", transactionTypeID)
-                        cmd.Parameters.AddWithValue("location", locationID)
-                        cmd.ExecuteNonQuery()
-                    End Using
-                Else
-                    Dim sql As String = "SELECT COALESCE(MAX(glid), 0) + 1 FROM generalledger WHERE gltransactiontypeid = @type"
-                    If locationID <> AllLocations Then sql &= " AND gllocationid = @location"
-                    Using cmd As New NpgsqlCommand(sql, conn)
-                        cmd.Parameters.AddWithValue("type", transactionTypeID)
-                        cmd.Parameters.AddWithValue("location", locationID)
-                        nextID = CInt(cmd.ExecuteScalar())
-                    End Using
-                    Using cmd As New NpgsqlCommand("INSERT INTO generalledgernextid (glnextidguid, glnextidtransactiontypeid, glnextidlocationid, glnextid) VALUES (gen_random_uuid(), @type, @location, @next)", conn)
-                        cmd.Parameters.AddWithValue("type", transactionTypeID)
-                        cmd.Parameters.AddWithValue("location", locationID)
-                        cmd.Parameters.AddWithValue("next", nextID + 1)
-                        cmd.ExecuteNonQuery()
-                    End Using
-                End If
-                tx.Commit()
-                Return nextID
+            Using cmd As New NpgsqlCommand("SELECT glnextid FROM generalledgernextid WHERE glnextidtransactiontypeid = @type AND glnextidlocationid = @location LIMIT 1", conn)
+                cmd.Parameters.AddWithValue("type", transactionTypeID)
+                cmd.Parameters.AddWithValue("location", locationID)
+                Dim current As Object = cmd.ExecuteScalar()
+                If current IsNot Nothing AndAlso Not IsDBNull(current) Then Return CInt(current)
+            End Using
+            Dim sql As String = "SELECT COALESCE(MAX(glid), 0) + 1 FROM generalledger WHERE gltransactiontypeid = @type"
+            If locationID <> AllLocations Then sql &= " AND gllocationid = @location"
+            Using cmd As New NpgsqlCommand(sql, conn)
+                cmd.Parameters.AddWithValue("type", transactionTypeID)
+                cmd.Parameters.AddWithValue("location", locationID)
+                Return CInt(cmd.ExecuteScalar())
             End Using
         End Using
     End Function

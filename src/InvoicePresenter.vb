@@ -795,7 +795,7 @@ Public Class InvoicePresenter
 
         If lAppointmentGUID <> Nothing Then
 
-          RecordAppointmentGLGUID(lAppointmentGUID, InvoiceGUID)
+          RecordAppointmentGLGUID(lAppointmentGUID, InvoiceRow.GLGUID)
 
         End If
 

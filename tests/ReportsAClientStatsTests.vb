@@ -19,17 +19,21 @@ Public Class ReportsAClientStatsTests
         Next
     End Sub
 
+    Private Shared Sub Has(uow As UnitOfWork, client As Client, ParamArray conditions As MedicalConditions())
+        For Each condition In conditions
+            Dim link As New ClientMedicalConditions(uow) With {.Client = client, .MedicalCondition = condition}
+        Next
+    End Sub
+
     <Fact>
     Public Sub CountsEachClientOncePerMedicalConditionFromPastAppointments()
         Dim uow = NewUow()
         Dim asthma As New MedicalConditions(uow) With {.MedicalConditionDescription = "Asthma"}
         Dim diabetes As New MedicalConditions(uow) With {.MedicalConditionDescription = "Diabetes"}
         Dim ann = NewClient(uow, "Ann", "Lee"), bob = NewClient(uow, "Bob", "Ray"), cat = NewClient(uow, "Cat", "Cole")
-        For Each c In {New ClientMedicalConditions(uow) With {.Client = ann, .MedicalCondition = asthma},
-                       New ClientMedicalConditions(uow) With {.Client = ann, .MedicalCondition = diabetes},
-                       New ClientMedicalConditions(uow) With {.Client = bob, .MedicalCondition = asthma},
-                       New ClientMedicalConditions(uow) With {.Client = cat, .MedicalCondition = diabetes}}
-        Next
+        Has(uow, ann, asthma, diabetes)
+        Has(uow, bob, asthma)
+        Has(uow, cat, diabetes)
         Visit(uow, ann, -1, -10, -20)
         Visit(uow, bob, -5)
         Visit(uow, cat, 5)
@@ -65,8 +69,8 @@ Public Class ReportsAClientStatsTests
         Dim uow = NewUow()
         Dim asthma As New MedicalConditions(uow) With {.MedicalConditionDescription = "Asthma"}
         Dim ann = NewClient(uow, "Ann", "Lee"), bob = NewClient(uow, "Bob", "Ray")
-        Dim c1 As New ClientMedicalConditions(uow) With {.Client = ann, .MedicalCondition = asthma}
-        Dim c2 As New ClientMedicalConditions(uow) With {.Client = bob, .MedicalCondition = asthma}
+        Has(uow, ann, asthma)
+        Has(uow, bob, asthma)
         Visit(uow, ann, -60)
         Visit(uow, bob, -210)
         uow.CommitChanges()

@@ -13,7 +13,7 @@ Namespace DevExpress.Xpo
     ''' of the session, and Add/Remove set that reference.
     ''' </summary>
     Public MustInherit Class XPBaseCollection
-        Implements IList, IDisposable
+        Implements IList, IBindingList, IDisposable
 
         Private ReadOnly _session As Session
         Private ReadOnly _classInfo As XPClassInfo
@@ -235,6 +235,73 @@ Namespace DevExpress.Xpo
                 Return False
             End Get
         End Property
+#End Region
+
+#Region "IBindingList (what binding to a list uses: a new object of the collection's class in its session)"
+        Private Function IBindingListAddNew() As Object Implements IBindingList.AddNew
+            Dim obj = Activator.CreateInstance(_classInfo.ClassType, _session)
+            BaseAdd(obj)
+            Return obj
+        End Function
+        Private ReadOnly Property IBindingListAllowNew As Boolean Implements IBindingList.AllowNew
+            Get
+                Return True
+            End Get
+        End Property
+        Private ReadOnly Property IBindingListAllowEdit As Boolean Implements IBindingList.AllowEdit
+            Get
+                Return True
+            End Get
+        End Property
+        Private ReadOnly Property IBindingListAllowRemove As Boolean Implements IBindingList.AllowRemove
+            Get
+                Return True
+            End Get
+        End Property
+        Private ReadOnly Property IBindingListSupportsChangeNotification As Boolean Implements IBindingList.SupportsChangeNotification
+            Get
+                Return False
+            End Get
+        End Property
+        Private ReadOnly Property IBindingListSupportsSearching As Boolean Implements IBindingList.SupportsSearching
+            Get
+                Return False
+            End Get
+        End Property
+        Private ReadOnly Property IBindingListSupportsSorting As Boolean Implements IBindingList.SupportsSorting
+            Get
+                Return False
+            End Get
+        End Property
+        Private ReadOnly Property IBindingListIsSorted As Boolean Implements IBindingList.IsSorted
+            Get
+                Return False
+            End Get
+        End Property
+        Private ReadOnly Property IBindingListSortProperty As PropertyDescriptor Implements IBindingList.SortProperty
+            Get
+                Return Nothing
+            End Get
+        End Property
+        Private ReadOnly Property IBindingListSortDirection As ListSortDirection Implements IBindingList.SortDirection
+            Get
+                Return ListSortDirection.Ascending
+            End Get
+        End Property
+        Private Event ListChanged As ListChangedEventHandler Implements IBindingList.ListChanged
+        Private Sub IBindingListAddIndex([property] As PropertyDescriptor) Implements IBindingList.AddIndex
+        End Sub
+        Private Sub IBindingListRemoveIndex([property] As PropertyDescriptor) Implements IBindingList.RemoveIndex
+        End Sub
+        Private Sub IBindingListApplySort([property] As PropertyDescriptor, direction As ListSortDirection) Implements IBindingList.ApplySort
+            Throw New NotSupportedException()
+        End Sub
+        Private Sub IBindingListRemoveSort() Implements IBindingList.RemoveSort
+            Throw New NotSupportedException()
+        End Sub
+        Private Function IBindingListFind([property] As PropertyDescriptor, key As Object) As Integer Implements IBindingList.Find
+            Throw New NotSupportedException()
+        End Function
 #End Region
     End Class
 
