@@ -38,7 +38,7 @@ Public Class OutstandingBalancePresenter
                 & "WHERE InvoiceStatus <> 5 AND InvoiceStatus <> 6 AND " _
                 & " (GeneralLedger_2.GLTransactionDateTime >= CONVERT(DATETIME, '{0}', 102)) AND " _
                 & " (GeneralLedger_2.GLTransactionDateTime < CONVERT(DATETIME, '{1}', 102)) GROUP BY ClientGUID, GLTransactionTypeID HAVING (GLTransactionTypeID = 3) )" _
-                & " AS c ON b.ClientGUID = c.ClientGUID ) AS x "
+                & " AS c ON a.ClientGUID = c.ClientGUID ) AS x "
 
     ''' <summary>
     ''' Same balance over everything dated before {0}, used for the oldest bucket.
@@ -51,7 +51,7 @@ Public Class OutstandingBalancePresenter
         & " (GeneralLedger_1.GLTransactionDateTime < CONVERT(DATETIME, '{0}', 102)) GROUP BY ClientGUID, GLTransactionTypeID HAVING (GLTransactionTypeID = 1)) AS b ON a.ClientGUID = b.ClientGUID " _
         & " Left OUTER JOIN (Select ClientGUID, SUM(GLAmount) As Refunds FROM GeneralLedger As GeneralLedger_2 " _
         & "WHERE InvoiceStatus <> 5 AND InvoiceStatus <> 6 And " _
-        & " (GeneralLedger_2.GLTransactionDateTime < CONVERT(DATETIME, '{0}', 102)) GROUP BY ClientGUID, GLTransactionTypeID HAVING (GLTransactionTypeID = 3) ) AS c ON b.ClientGUID = c.ClientGUID ) AS x"
+        & " (GeneralLedger_2.GLTransactionDateTime < CONVERT(DATETIME, '{0}', 102)) GROUP BY ClientGUID, GLTransactionTypeID HAVING (GLTransactionTypeID = 3) ) AS c ON a.ClientGUID = c.ClientGUID ) AS x"
 
     Public Sub New(ByVal view As IOutstandingBalance)
         _view = view
@@ -81,7 +81,7 @@ Public Class OutstandingBalancePresenter
                 & "HAVING (GLTransactionTypeID = 1)) AS b ON a.ClientGUID = " _
                 & "b.ClientGUID  Left OUTER JOIN (SELECT ClientGUID, SUM(GLAmount) AS Refunds FROM GeneralLedger AS GeneralLedger_2 " _
                 & "WHERE InvoiceStatus <> 5 AND InvoiceStatus <> 6 GROUP BY ClientGUID, GLTransactionTypeID HAVING (GLTransactionTypeID = 3)) AS " _
-                & "c ON b.ClientGUID = c.ClientGUID ) AS x WHERE x.Outstanding <> 0 "
+                & "c ON a.ClientGUID = c.ClientGUID ) AS x WHERE x.Outstanding <> 0 "
 
         If Not PermissionsManager.HasPermission(PermissionCodes.AllClients) Then
             ' Single quotes are doubled because UserID is placed inside a SQL string literal.
