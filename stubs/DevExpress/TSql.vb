@@ -758,11 +758,37 @@ Namespace SqlServerStandIn
 
         Private ReadOnly _r As NpgsqlDataReader
         Private ReadOnly _names As Dictionary(Of String, String)
+        Private ReadOnly _bit As Boolean()
 
         Public Sub New(reader As NpgsqlDataReader, names As Dictionary(Of String, String))
             _r = reader
             _names = names
+            ReDim _bit(Math.Max(reader.FieldCount, 1) - 1)
+            Dim bits = BitColumns()
+            For i = 0 To reader.FieldCount - 1
+                _bit(i) = reader.GetFieldType(i) Is GetType(Integer) AndAlso bits.Contains(reader.GetName(i).ToLowerInvariant())
+            Next
         End Sub
+
+        ''' <summary>
+        ''' The columns of the persistent classes' Boolean members: bit columns on SQL Server, which
+        ''' reports them as Boolean (stored here as integer 0/1).
+        ''' </summary>
+        Private Shared Function BitColumns() As HashSet(Of String)
+            Dim r As New HashSet(Of String)
+            For Each ci As DevExpress.Xpo.Metadata.XPClassInfo In DevExpress.Xpo.Metadata.XPDictionary.Default.Classes
+                For Each m As DevExpress.Xpo.Metadata.XPMemberInfo In ci.PersistentProperties
+                    If m.MemberType Is GetType(Boolean) Then r.Add(m.MappingField.ToLowerInvariant())
+                Next
+            Next
+            Return r
+        End Function
+
+        ''' <summary>A bit column's value as SQL Server gives it: Boolean.</summary>
+        Private Function Bit(i As Integer, v As Object) As Object
+            If _bit(i) AndAlso v IsNot DBNull.Value Then Return Convert.ToInt32(v) <> 0
+            Return v
+        End Function
 
         Public Function GetName(i As Integer) As String Implements IDataRecord.GetName
             Dim n = _r.GetName(i)
@@ -776,6 +802,7 @@ Namespace SqlServerStandIn
             If t IsNot Nothing Then
                 For Each row As DataRow In t.Rows
                     row("ColumnName") = GetName(CInt(row("ColumnOrdinal")))
+                    If _bit(CInt(row("ColumnOrdinal"))) Then row("DataType") = GetType(Boolean)
                 Next
             End If
             Return t
@@ -787,13 +814,13 @@ Namespace SqlServerStandIn
 
         Default Public ReadOnly Property Item(i As Integer) As Object Implements IDataRecord.Item
             Get
-                Return _r(i)
+                Return Bit(i, _r(i))
             End Get
         End Property
 
         Default Public ReadOnly Property Item(name As String) As Object Implements IDataRecord.Item
             Get
-                Return _r(name)
+                Return Bit(_r.GetOrdinal(name), _r(name))
             End Get
         End Property
 
@@ -838,11 +865,15 @@ Namespace SqlServerStandIn
         End Sub
 
         Public Function GetValue(i As Integer) As Object Implements IDataRecord.GetValue
-            Return _r.GetValue(i)
+            Return Bit(i, _r.GetValue(i))
         End Function
 
         Public Function GetValues(values() As Object) As Integer Implements IDataRecord.GetValues
-            Return _r.GetValues(values)
+            Dim n = _r.GetValues(values)
+            For i = 0 To n - 1
+                values(i) = Bit(i, values(i))
+            Next
+            Return n
         End Function
 
         Public Function IsDBNull(i As Integer) As Boolean Implements IDataRecord.IsDBNull
@@ -850,7 +881,7 @@ Namespace SqlServerStandIn
         End Function
 
         Public Function GetFieldType(i As Integer) As Type Implements IDataRecord.GetFieldType
-            Return _r.GetFieldType(i)
+            Return If(_bit(i), GetType(Boolean), _r.GetFieldType(i))
         End Function
 
         Public Function GetDataTypeName(i As Integer) As String Implements IDataRecord.GetDataTypeName
@@ -858,7 +889,7 @@ Namespace SqlServerStandIn
         End Function
 
         Public Function GetBoolean(i As Integer) As Boolean Implements IDataRecord.GetBoolean
-            Return _r.GetBoolean(i)
+            Return If(_bit(i), CBool(Bit(i, _r.GetValue(i))), _r.GetBoolean(i))
         End Function
 
         Public Function GetByte(i As Integer) As Byte Implements IDataRecord.GetByte

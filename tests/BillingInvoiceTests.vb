@@ -1,0 +1,124 @@
+Imports System.Windows.Forms
+Imports vellaLix.Data
+
+Public Class BillingInvoiceTests
+    Inherits DatabaseTest
+
+    Private ReadOnly _view As IInvoice = Substitute.For(Of IInvoice)()
+    Private _client As Guid, _item As Guid, _appointment As Guid
+
+    ' A client with a 1-hour appointment at location 3 for an item of 110.00 that includes GST (10%).
+    Public Sub New()
+        Dim uow = NewUow()
+        Dim client As New Client(uow) With {.FirstName = "Ann", .ClientEntryTypeID = 1}
+        Dim item As New Items(uow) With {.ItemCode = "C1", .ItemDescription = "Consult", .ItemSellPrice = 110D, .GSTApplicable = True, .SellPriceIncludesGST = True}
+        Dim appt As New Appointments(uow) With {.Client = client, .AppointmentItemGUID = item, .LabelID = 3, .PractitionerID = 7,
+            .AppointmentStartTime = #2024-05-01 09:00#, .AppointmentEndTime = #2024-05-01 10:00#}
+        Dim user As New Users(uow) With {.UserID = 5, .UserFirstName = "Una", .UserLastName = "User"}
+        uow.CommitChanges()
+        _client = client.ClientGUID : _item = item.ItemGUID : _appointment = appt.AppointmentGUID
+        _view.ClientGUIDToBeCharged.Returns(_client)
+        _view.ClientEntryTypeID.Returns(ApplicationEnums.ClientType.Client)
+        _view.CurrentUser.Returns(user)
+        _view.GSTRate.Returns(10.0)
+    End Sub
+
+    <Fact>
+    Public Sub InvoiceAnAppointmentSavesTheInvoiceWithItsNumberAndMarksTheAppointment()
+        Dim presenter As New InvoicePresenter(_view)
+        Dim id = presenter.CreateNewAppointmentInvoice(presenter.uOW.GetObjectByKey(Of Appointments)(_appointment))
+
+        Dim uow = NewUow()
+        Dim invoice = New XPCollection(Of GeneralLedger)(uow).Single()
+        Assert.Equal(1, id)
+        Assert.Equal(1, invoice.GLID)
+        Assert.Equal(TransactionType.Invoice, CType(invoice.GLTransactionTypeID, TransactionType))
+        Assert.Equal(CInt(InvoiceStatusType.InvoicePaymentDue), invoice.InvoiceStatus)
+        Assert.Equal(3, invoice.GLLocationID)
+        Assert.Equal(110D, invoice.GLAmount)
+        Dim line = invoice.InvoicesItems.Single()
+        Assert.Equal(100D, line.InvoiceItemSellPrice)
+        Assert.Equal(10D, line.ItemGSTAmount)
+        Assert.Equal(_appointment, line.Appointment.AppointmentGUID)
+        Dim appt = uow.GetObjectByKey(Of Appointments)(_appointment)
+        Assert.True(appt.AppointmentInvoiced)
+        Assert.Equal(invoice.GLGUID, appt.AppointmentGLGUID)
+    End Sub
+
+    <Fact>
+    Public Sub PaymentOnTheInvoiceScreenIsNumberedAndCarriesItsShareOfGST()
+        _view.TransactionTypeID.Returns(2)
+        Dim presenter As New InvoicePresenter(_view)
+        presenter.CreateNewInvoice(3)
+        presenter.AddInvoiceItem(Guid.Empty, _item)
+        Dim id = presenter.GeneratePayment(1, New PaymentDetails With {.GLRecord = New GeneralLedger(presenter.uOW), .Amount = 55D, .LocationID = 3, .PractitionerID = 7})
+        presenter.SaveInvoice()
+
+        Dim uow = NewUow()
+        Dim invoice = uow.FindObject(Of GeneralLedger)(CriteriaOperator.Parse("GLTransactionTypeID = 2"))
+        Dim link = invoice.GeneralLedgerPayments.Single()
+        Assert.Equal(1, id)
+        Assert.Equal(1, link.GLGUID.GLID)
+        Assert.Equal(55D, link.GLGUID.GLAmount)
+        Assert.Equal(55D, link.AmountPaid)
+        Assert.Equal(5D, link.GeneralLedgerPaymentGST)
+        Assert.Equal(55D, invoice.InvoiceBalanceOwing)
+    End Sub
+
+    <Fact>
+    Public Sub QuoteAnAppointmentThenConvertItToAnInvoice()
+        Dim presenter As New InvoicePresenter(_view)
+        Dim id = presenter.CreateNewAppointmentQuote(presenter.uOW.GetObjectByKey(Of Appointments)(_appointment))
+        Assert.Equal(CInt(TransactionType.Quote), NewUow().FindObject(Of GeneralLedger)(Nothing).GLTransactionTypeID)
+        presenter.ConvertToInvoice()
+
+        Dim invoice = NewUow().FindObject(Of GeneralLedger)(Nothing)
+        Assert.Equal(1, id)
+        Assert.Equal(CInt(TransactionType.Invoice), invoice.GLTransactionTypeID)
+        Assert.Equal(110D, invoice.GLAmount)
+    End Sub
+
+    <Fact>
+    Public Sub AppointmentWithoutAnItemIsNotInvoiced()
+        Dim uow = NewUow()
+        uow.GetObjectByKey(Of Appointments)(_appointment).AppointmentItemGUID = Nothing
+        uow.CommitChanges()
+        Dim presenter As New InvoicePresenter(_view)
+        Using boxes As New MessageBoxes(DialogResult.OK)
+            Assert.Equal(-1, presenter.CreateNewAppointmentInvoice(presenter.uOW.GetObjectByKey(Of Appointments)(_appointment)))
+            Assert.Contains("No Consultation Type", boxes.Texts.Single())
+        End Using
+        Assert.Equal(0, New XPCollection(Of GeneralLedger)(NewUow()).Count)
+    End Sub
+
+    <Fact>
+    Public Sub VoidAnInvoiceKeepsItVoidedAndFreesItsAppointment()
+        Dim presenter As New InvoicePresenter(_view)
+        presenter.CreateNewAppointmentInvoice(presenter.uOW.GetObjectByKey(Of Appointments)(_appointment))
+        Dim guid = presenter.InvoiceRow.GLGUID
+        presenter.Load(guid)
+        Assert.True(presenter.VoidInvoice())
+
+        Dim invoice = NewUow().GetObjectByKey(Of GeneralLedger)(guid)
+        Assert.Equal(CInt(InvoiceStatusType.VoidedByUser), invoice.InvoiceStatus)
+        Assert.Null(invoice.InvoicesItems.Single().Appointment)
+    End Sub
+
+    <Fact>
+    Public Sub VoidIsRefusedWhilePaymentsAreAssigned()
+        _view.TransactionTypeID.Returns(2)
+        Dim presenter As New InvoicePresenter(_view)
+        presenter.CreateNewInvoice(3)
+        presenter.AddInvoiceItem(Guid.Empty, _item)
+        presenter.GeneratePayment(1, New PaymentDetails With {.GLRecord = New GeneralLedger(presenter.uOW), .Amount = 55D})
+        presenter.SaveInvoice()
+        presenter.Load(presenter.InvoiceRow.GLGUID)
+
+        Using boxes As New MessageBoxes(DialogResult.OK)
+            Assert.False(presenter.VoidInvoice())
+            Assert.Contains("payments assigned", boxes.Texts.Single())
+        End Using
+        Assert.Equal(CInt(InvoiceStatusType.InvoicePaymentDue), NewUow().GetObjectByKey(Of GeneralLedger)(presenter.InvoiceRow.GLGUID).InvoiceStatus)
+    End Sub
+
+End Class
