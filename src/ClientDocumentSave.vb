@@ -92,7 +92,7 @@ Public Class ClientDocumentSave
                     LogCopyInfo("Pre Copy File")
                     ' If the user cancels the copy dialog it throws, which lands in the catch
                     ' below.
-                    My.Computer.FileSystem.CopyFile(CurrentDocumentLocation, newDocumentLocation, FileIO.UIOption.OnlyErrorDialogs, FileIO.UICancelOption.ThrowException)
+                    FileIO.FileSystem.CopyFile(CurrentDocumentLocation, newDocumentLocation, FileIO.UIOption.OnlyErrorDialogs, FileIO.UICancelOption.ThrowException)
 
                     crcCopy = CRCFileChecker.GetCRC32(newDocumentLocation)
                     LogCopyInfo(String.Format("CRC for Client File {0} = {1}", newDocumentLocation, crcCopy))

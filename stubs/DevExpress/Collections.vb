@@ -28,7 +28,7 @@ Namespace DevExpress.Xpo
             _session = session
             _classInfo = session.GetClassInfo(classType)
             _criteria = criteria
-            _sorting = New SortingCollection(If(sortProperties, New SortProperty() {}))
+            Sorting = New SortingCollection(If(sortProperties, New SortProperty() {}))
         End Sub
 
         Protected Sub New(session As Session, classType As Type, owner As PersistentBase, listMember As XPMemberInfo)
@@ -70,11 +70,19 @@ Namespace DevExpress.Xpo
                 Return _sorting
             End Get
             Set(value As SortingCollection)
+                If _sorting IsNot Nothing Then RemoveHandler _sorting.Changed, AddressOf SortingChanged
                 _sorting = If(value, New SortingCollection())
+                AddHandler _sorting.Changed, AddressOf SortingChanged
                 _items = Nothing
                 _stored = Nothing
             End Set
         End Property
+
+        ''' <summary>A sort property added to a loaded collection sorts what is loaded.</summary>
+        Private Sub SortingChanged(sender As Object, e As EventArgs)
+            If _items IsNot Nothing Then SortInMemory(_items)
+            If _stored IsNot Nothing Then SortInMemory(_stored)
+        End Sub
 
         Public ReadOnly Property IsLoaded As Boolean
             Get

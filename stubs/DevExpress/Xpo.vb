@@ -389,8 +389,12 @@ Namespace DevExpress.Xpo
             If sortProperties IsNot Nothing Then AddRange(sortProperties.Where(Function(s) s IsNot Nothing))
         End Sub
 
+        ''' <summary>Raised when a sort property is added, so that a loaded collection sorts itself again.</summary>
+        Friend Event Changed As EventHandler
+
         Public Overloads Sub Add(sortProperty As SortProperty)
             MyBase.Add(sortProperty)
+            RaiseEvent Changed(Me, EventArgs.Empty)
         End Sub
     End Class
 

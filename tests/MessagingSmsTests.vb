@@ -1,0 +1,160 @@
+Imports System.Windows.Forms
+Imports vellaLix.Data
+
+Public Class MessagingSmsTests
+    Inherits DatabaseTest
+
+    Friend Shared ReadOnly Day As New Date(2024, 5, 6)
+
+    ''' <summary>User 5 logged in, client Ann Lee (mobile 0400 111 222) visible to it, e-mail ann@example.com, her appointment with user 5 wanting an SMS and an e-mail reminder, one of client Hal (not visible to user 5), and reminder templates.</summary>
+    Friend Shared Function ArrangeAppointment() As Guid
+        MPLicense.Config.SetRegistryValue("UserID", "5")
+        MPLicense.Config.setDBOptionValue("CountryCode", "61")
+        Using uow = NewUow()
+            Dim user As New Users(uow) With {.UserID = 5, .UserFirstName = "Sam", .UserLastName = "Ray"}
+            Dim ann As New Client(uow) With {.FirstName = "Ann", .LastName = "Lee"}
+            Dim email As New vellaLix.Data.Email(uow) With {.Client = ann, .EmailAddress = "ann@example.com", .PrimaryEmail = True}
+            Dim access As New ClientAccess(uow) With {.Client = ann, .User = user, .Demographics = 1}
+            Dim mobile As New Phone(uow) With {.Client = ann, .PhoneNo = "0400 111 222", .PrimaryPhone = True,
+                .PhoneType = New PhoneType(uow) With {.PhoneType_ = "Mobile", .IsMobilePhoneType = True}}
+            Dim appt As New Appointments(uow) With {.Client = ann, .AppointmentDate = Day, .AppointmentStartTime = Day.AddHours(9), .PractitionerID = 5}
+            Dim hidden As New Appointments(uow) With {.Client = New Client(uow) With {.FirstName = "Hal"}, .AppointmentDate = Day, .PractitionerID = 5}
+            uow.CommitChanges()
+            Dim reminder As New AppointmentReminder(uow) With {.AppointmentGUID = appt.AppointmentGUID, .AppointmentSMSReminder = True, .AppointmentEmailReminder = True}
+            Dim notListed As New AppointmentReminder(uow) With {.AppointmentGUID = hidden.AppointmentGUID, .AppointmentSMSReminder = True}
+            Dim sms As New Templates(uow) With {.ContactTypeID = 3, .DefaultTemplate = True, .TemplateText = "Hi [ClientFirstName], see you at [Time]"}
+            Dim mail As New Templates(uow) With {.ContactTypeID = 2, .DefaultTemplate = True, .TemplateText = "Dear [ClientFirstName]", .MessageSubjectLine = "Your visit"}
+            Dim first As New TemplateVariables(uow) With {.TemplateVariable = "[ClientFirstName]"}
+            Dim time As New TemplateVariables(uow) With {.TemplateVariable = "[Time]"}
+            uow.CommitChanges()
+            Return appt.AppointmentGUID
+        End Using
+    End Function
+
+    Friend Shared Function Helper(provider As ApplicationEnums.SMSProvider, Optional replyOption As Integer = -1) As ISMSHelper
+        Dim sms = Substitute.For(Of ISMSHelper)()
+        sms.SMSDetailsEntered().Returns(True)
+        sms.SMSUsername.Returns("clinic")
+        sms.SMSPassword.Returns("secret")
+        sms.CountryID = "61"
+        sms.ReplyOption = replyOption
+        sms.Provider = provider
+        Return sms
+    End Function
+
+    ''' <summary>Runs body with the SMS gateway stand-in started and the setting (SMSGlobalAddress or SMSCentralAddress) pointing at it.</summary>
+    Friend Shared Sub WithGateway(setting As String, port As Integer, body As Action(Of SmsGatewayStandIn))
+        Using gw As New SmsGatewayStandIn(port)
+            gw.Start()
+            MPLicense.Config.SetRegistryValue(setting, gw.Address)
+            Try
+                body(gw)
+            Finally
+                MPLicense.Config.SetRegistryValue(setting, "")
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SmsReminderThroughSmsGlobalIsSentLoggedAndItsDeliveryRead()
+        Dim apptGuid = ArrangeAppointment()
+        WithGateway("SMSGlobalAddress", 18431,
+            Sub(gw)
+                Dim sms = Helper(ApplicationEnums.SMSProvider.SMSGlobal)
+                Dim view = Substitute.For(Of IReminders)()
+                view.SMSHelper.Returns(sms)
+                view.MPS.Returns(New MPSettings With {.DefaultDateFormat = "dd/MM/yyyy"})
+                Dim list As DataTable = Nothing
+                view.AppointmentList = Arg.Do(Of DataTable)(Sub(t) list = t)
+                Dim presenter As New ReminderPresenter(view) With {.AppointmentDate = Day}
+                presenter.GetAppointments()
+                view.SelectedRow.Returns(list.Rows.Cast(Of DataRow).Single())   ' Hal's is not listed
+
+                Assert.True(presenter.SendAppointmentSMS(view.MPS))
+
+                Dim sent = Assert.Single(gw.Messages)
+                Assert.Equal({"61400111222", "Hi Ann, see you at 09:00 AM"}, {sent.To, sent.Text})
+                Using uow = NewUow()
+                    Dim contact = Assert.Single(New XPCollection(Of Contacts)(uow))
+                    Assert.Equal({sent.MessageId, "SMSGlobal"}, {contact.SMSMsgID, contact.SMSProvider})
+                    Assert.Equal("61400111222", Assert.Single(New XPCollection(Of AutoReminderHistory)(uow)).SentTo)
+                    Assert.True(uow.GetObjectByKey(Of AppointmentReminder)(apptGuid).AppointmentSMSReminderSent)
+                End Using
+
+                ' the day's sent list, and the delivery status the gateway reports
+                Dim messages As XPCollection(Of Contacts) = Nothing
+                view.SMSMessageList = Arg.Do(Of XPCollection(Of Contacts))(Sub(c) messages = c)
+                presenter.GetSMSMessages(0)
+                sent.Status = "DELIVRD"
+                Assert.Equal(SMSResultCode.Delivered, presenter.CheckSMSResultCode(messages.Cast(Of Contacts).Single().SMSMsgID))
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub AppointmentSmsThroughSmsCentralIsSentLoggedAndRefusedWithoutCredit()
+        Dim apptGuid = ArrangeAppointment()
+        WithGateway("SMSCentralAddress", 18432,
+            Sub(gw)
+                Dim sms = Helper(ApplicationEnums.SMSProvider.SMSCentral)
+                Dim view = Substitute.For(Of IAppointmentsReminders)()
+                view.SMSHelper.Returns(sms)
+                view.MPS.Returns(New MPSettings With {.DefaultDateFormat = "dd/MM/yyyy"})
+                Dim uow = NewUow()
+                view.Appointment = uow.GetObjectByKey(Of Appointments)(apptGuid)
+                view.AppointmentReminder = uow.GetObjectByKey(Of AppointmentReminder)(apptGuid)
+                Dim presenter As New AppointmentRemindersPresenter(view)
+
+                Assert.True(presenter.SendAppointmentSMS(view.MPS, ApplicationEnums.ReminderType.ReminderSMS))
+
+                Dim sent = Assert.Single(gw.Messages)
+                Assert.Equal({"61400111222", "Hi Ann, see you at 09:00 AM", "clinic|" & sent.MessageId}, {sent.To, sent.Text, sent.Reference})
+                Using check = NewUow()
+                    Assert.Equal(sent.MessageId, Assert.Single(New XPCollection(Of Contacts)(check)).SMSMsgID)
+                    Dim history = Assert.Single(New XPCollection(Of AutoReminderHistory)(check))
+                    Assert.Equal(New Guid(sent.MessageId), history.InternalSessionID)
+                    Assert.Equal(view.Appointment.Client.ClientGUID, history.ClientGUID)
+                    Assert.True(check.GetObjectByKey(Of AppointmentReminder)(apptGuid).AppointmentSMSReminderSent)
+                End Using
+                sent.Status = "DELIVRD"
+                Assert.Equal(SMSResultCode.Delivered, presenter.CheckSMSResultCode(sent.MessageId))
+
+                ' no credit left: the presenter refuses before sending, and a refused send is not logged
+                gw.Credits = 0
+                Assert.Throws(Of ApplicationException)(Function() presenter.SendAppointmentSMS(view.MPS, ApplicationEnums.ReminderType.ReminderSMS))
+                Assert.StartsWith("ERR", New uSMS(sms).SendMessage("Again", "0400111222", "", view.Appointment.Client.ClientGUID, apptGuid))
+                Assert.Single(gw.Messages)
+                Assert.Equal(1, New XPCollection(Of Contacts)(NewUow()).Count)
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub MessageMediaSendsLogsCountsCreditsAndReportsDelivery()
+        Dim apptGuid = ArrangeAppointment()
+        MessageMedia.Api.MessageMediaSoapClient.Messages.Clear()
+        Using uow = NewUow()
+            Dim tenCredits As New SMSCreditCodes(uow) With {.CreditCode = "AAAAAAAAAAAAAAHCTMXXAAAAAAA"}
+            uow.CommitChanges()
+        End Using
+        Dim sender As New uSMS(Helper(ApplicationEnums.SMSProvider.MessageMedia))
+        Dim ann = NewUow().FindObject(Of Client)(CriteriaOperator.Parse("FirstName = 'Ann'")).ClientGUID
+        Dim id = sender.SendMessage("Hello", sender.GetMobilePhone(ann), "Clinic", ann, apptGuid)
+
+        Dim sent = Assert.Single(MessageMedia.Api.MessageMediaSoapClient.Messages)
+        Assert.Equal("61400111222", sent.ToNumber)
+        Dim contact = Assert.Single(New XPCollection(Of Contacts)(NewUow()))
+        Assert.Equal({id, CStr(sent.MessageId)}, {contact.SMSMsgID, CStr(contact.MessageMediaId)})
+        Dim lowAt20 As New MPSettings With {.SMSProvider = "MessageMedia", .MessageMediaCreditWarning = True, .MessageMediaCreditWarningCredits = 20}
+        Using boxes As New MessageBoxes(DialogResult.OK)   ' ten credits bought, one used
+            Call New ReminderPresenter(Substitute.For(Of IReminders)()).CheckCreditWarning(lowAt20)
+            Assert.Contains("You have 9 Bp SMS credits remaining.", Assert.Single(boxes.Texts))
+        End Using
+
+        Assert.Equal(4, CInt(sender.GetMsgResult(id)))   ' waiting: confirmed, so it is reported once
+        Assert.Equal(1, CInt(sender.GetMsgResult(id)))   ' no open report
+        sent.Status = MessageMedia.Api.DeliveryStatusType.delivered
+        Assert.Equal(2, CInt(sender.GetMsgResult(id)))
+        sent.Status = MessageMedia.Api.DeliveryStatusType.failed
+        Assert.Equal(7, CInt(sender.GetMsgResult(id)))
+    End Sub
+
+End Class
