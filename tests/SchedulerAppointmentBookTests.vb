@@ -3,6 +3,7 @@ Imports vellaLix.Data
 
 Public Class SchedulerAppointmentBookTests
     Inherits DatabaseTest
+    Implements IDisposable
 
     Private Shared ReadOnly Day As New Date(2026, 3, 2)
 
@@ -108,6 +109,10 @@ Public Class SchedulerAppointmentBookTests
         Assert.False(New XPCollection(Of CalendarVisibility)(check).Single(Function(c) c.Practitioner.UserID = 7).ShowCalendar)
         Assert.False(presenter.PractitionerIsReadonly(7))
         Assert.True(presenter.PractitionerIsReadonly(99))
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        MPLicense.Config.SetRegistryValue("UserID", "")
     End Sub
 
 End Class
