@@ -346,7 +346,7 @@ Namespace DevExpress.Xpo
 
     Public Class XPCollection(Of T)
         Inherits XPBaseCollection
-        Implements IEnumerable(Of T)
+        Implements IEnumerable(Of T), ICollection(Of T)
 
         Public Sub New(session As Session)
             MyBase.New(session, GetType(T), CType(Nothing, CriteriaOperator), CType(Nothing, SortProperty()))
@@ -389,6 +389,41 @@ Namespace DevExpress.Xpo
         Public Shadows Function GetEnumerator() As IEnumerator(Of T) Implements IEnumerable(Of T).GetEnumerator
             Return Items(True).Cast(Of T)().ToList().GetEnumerator()
         End Function
+
+        ' ICollection(Of T): src hands typed collections to ICollection(Of T) view properties.
+        Private Sub ICollectionOfTAdd(item As T) Implements ICollection(Of T).Add
+            BaseAdd(item)
+        End Sub
+
+        Private Sub ICollectionOfTClear() Implements ICollection(Of T).Clear
+            For Each o In Items(True).ToList()
+                BaseRemove(o)
+            Next
+        End Sub
+
+        Private Function ICollectionOfTContains(item As T) As Boolean Implements ICollection(Of T).Contains
+            Return Contains(item)
+        End Function
+
+        Private Sub ICollectionOfTCopyTo(array As T(), arrayIndex As Integer) Implements ICollection(Of T).CopyTo
+            Items(True).Cast(Of T)().ToList().CopyTo(array, arrayIndex)
+        End Sub
+
+        Private Function ICollectionOfTRemove(item As T) As Boolean Implements ICollection(Of T).Remove
+            Return Remove(item)
+        End Function
+
+        Private ReadOnly Property ICollectionOfTCount As Integer Implements ICollection(Of T).Count
+            Get
+                Return Count
+            End Get
+        End Property
+
+        Private ReadOnly Property ICollectionOfTIsReadOnly As Boolean Implements ICollection(Of T).IsReadOnly
+            Get
+                Return False
+            End Get
+        End Property
     End Class
 
 #Region "Rows of views"
