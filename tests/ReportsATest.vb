@@ -6,15 +6,7 @@ Public MustInherit Class ReportsATest
     Implements IDisposable
 
     Protected Shared Sub LogIn(userID As Integer, ParamArray permissionIDs As Integer())
-        Dim uow = NewUow()
-        Dim role As New Role(uow)
-        For Each id In permissionIDs
-            Dim granted As New RolePermissions(uow) With {.Role = role, .Permissions = New Permission(uow) With {.PermissionID = id}, .Permitted = True}
-        Next
-        uow.CommitChanges()
-        Dim user As New Users(uow) With {.UserID = userID, .RoleID = role.RoleID}
-        uow.CommitChanges()
-        MPLicense.Config.SetRegistryValue("UserID", CStr(userID))
+        RulesArrange.LogIn(NewUow(), userID, permissionIDs)
     End Sub
 
     Protected Shared Function NewClient(uow As UnitOfWork, first As String, last As String) As Client

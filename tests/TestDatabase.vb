@@ -4,7 +4,7 @@ Imports Npgsql
 
 ''' <summary>
 ''' Base of the tests that use the database: each test starts from an empty database of its own on the
-''' local PostgreSQL (a copy of a template that holds the schema), reached through the program's settings.
+''' local PostgreSQL (a copy of a template that holds the schema), reached through the program's settings, with no user logged in.
 ''' </summary>
 Public MustInherit Class DatabaseTest
 
@@ -14,6 +14,7 @@ Public MustInherit Class DatabaseTest
 
     Protected Sub New()
         MPLicense.Config.SetRegistryValue("SQLServer", "127.0.0.1")
+        MPLicense.Config.SetRegistryValue("UserID", "0")
         If Not _templateReady Then
             Recreate(TemplateName, "")
             MPLicense.Config.SetRegistryValue("DBName", TemplateName)
