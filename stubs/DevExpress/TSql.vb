@@ -70,7 +70,7 @@ Namespace SqlServerStandIn
             {"tinyint", "smallint"}, {"decimal", "numeric"}, {"numeric", "numeric"}, {"money", "numeric"},
             {"smallmoney", "numeric"}, {"float", "double precision"}, {"real", "real"}, {"uniqueidentifier", "uuid"},
             {"varchar", "varchar"}, {"nvarchar", "varchar"}, {"char", "varchar"}, {"nchar", "varchar"},
-            {"text", "text"}, {"ntext", "text"}, {"bit", "bit"}}
+            {"text", "text"}, {"ntext", "text"}, {"bit", "boolean"}}
 
         Private Shared ReadOnly DateFunctions As New HashSet(Of String)(
             "DATEADD DATEDIFF DATEPART DATENAME".Split(" "c), StringComparer.OrdinalIgnoreCase)
