@@ -7,38 +7,6 @@ Imports vellaLix.Data
 Public Class MessagingEmailTests
     Inherits DatabaseTest
 
-    ''' <summary>A one-message SMTP sink on 127.0.0.1: answers a client's commands and keeps the DATA it receives.</summary>
-    Private Shared Function SmtpSink(port As Integer) As Threading.Tasks.Task(Of String)
-        Dim listener As New TcpListener(IPAddress.Loopback, port)
-        listener.Start()
-        Return Threading.Tasks.Task.Run(
-            Function()
-                Using client = listener.AcceptTcpClient(), stream = client.GetStream(), reader As New StreamReader(stream), writer As New StreamWriter(stream) With {.AutoFlush = True, .NewLine = vbCrLf}
-                    listener.Stop()
-                    writer.WriteLine("220 sink")
-                    Dim data As New List(Of String)
-                    Do
-                        Dim line = reader.ReadLine()
-                        If line Is Nothing OrElse line.StartsWith("QUIT") Then Return String.Join(vbLf, data)
-                        If line.StartsWith("DATA") Then
-                            writer.WriteLine("354 go on")
-                            line = reader.ReadLine()
-                            While line <> "."
-                                data.Add(line)
-                                line = reader.ReadLine()
-                            End While
-                        End If
-                        writer.WriteLine("250 ok")
-                    Loop
-                End Using
-            End Function)
-    End Function
-
-    Private Shared Function Settings(port As Integer) As MPSettings
-        Return New MPSettings With {.SMTPServer = "127.0.0.1", .SMTPPort = port, .SMTPUseSSL = False, .SMTPUsername = "", .SMTPTimeout = 10,
-                                    .UserEmailAddress = "desk@clinic.example", .PracticeName = "Lee Clinic", .DefaultDateFormat = "dd/MM/yyyy"}
-    End Function
-
     ''' <summary>The reminders view on the day's one appointment row.</summary>
     Private Shared Function ReminderView(mps As MPSettings) As IReminders
         Dim view = Substitute.For(Of IReminders)()

@@ -1,0 +1,124 @@
+Imports System.IO
+Imports System.Windows.Forms
+Imports vellaLix.Data
+
+Public Class MoreLettersTests
+    Inherits DatabaseTest
+    Implements IDisposable
+
+    Private ReadOnly _folder As String = Path.Combine(Path.GetTempPath(), "more-letters-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly _storage As String = Path.Combine(_folder, "docs")
+    Private _ann As Guid
+
+    ''' <summary>User 5 logged in, client Ann with an e-mail address, document storage in a fresh folder, and the letter editor's view on Ann.</summary>
+    Private Function NewView() As ITemplateEditorTX
+        Directory.CreateDirectory(_folder)
+        MPLicense.Config.SetRegistryValue("DocumentStorageLocal", _storage)
+        Dim uow = NewUow()
+        LogIn(uow, 5)
+        Dim ann As New Client(uow) With {.FirstName = "Ann", .LastName = "Lee", .ClientEntryTypeID = 1}
+        Dim mail As New Data.Email(uow) With {.Client = ann, .EmailAddress = "ann@example.test"}
+        uow.CommitChanges()
+        _ann = ann.ClientGUID
+        Dim view = Substitute.For(Of ITemplateEditorTX)()
+        view.TemplateLocation = _folder
+        File.WriteAllText(Path.Combine(_folder, "layout.xml"), "<XtraSerializer/>")
+        view.LayoutFilePath.Returns(Path.Combine(_folder, "layout.xml"))
+        view.ClientGUID.Returns(_ann)
+        Return view
+    End Function
+
+    Private Function Letter(name As String) As String
+        Dim file = Path.Combine(_folder, name)
+        IO.File.WriteAllText(file, "Dear Ann")
+        Return file
+    End Function
+
+    ''' <summary>The SMTP settings of the options screen, pointing at a local port.</summary>
+    Private Shared Function Settings(port As Integer) As MPSettings
+        Return New MPSettings With {.SMTPServer = "127.0.0.1", .SMTPPort = port, .SMTPUsername = "", .SMTPTimeout = 10,
+                                    .UserEmailAddress = "desk@clinic.example", .PracticeName = "Lee Clinic"}
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        MPLicense.Config.SetRegistryValue("DocumentStorageLocal", "")
+        If Directory.Exists(_folder) Then Directory.Delete(_folder, True)
+    End Sub
+
+    <Fact>
+    Public Sub LetterIsEMailedToTheRecipientsAndTheClient()
+        Dim view = NewView()
+        view.Recipients.Returns({"rob@example.test", ""})
+        view.EmailSubject.Returns("Your letter")
+        view.FileAttachment.Returns(Letter("letter.pdf"))
+        Dim presenter As New TemplateEditorDXPresenter(view)
+        Dim received = SmtpSink(18451)
+
+        ' Filing the sent mail (MailMessageExt.Save) needs System.Net.Mail.MailWriter, which Mono lacks,
+        ' so the closing box and the client's .eml record are not checked here.
+        Using boxes As New MessageBoxes(DialogResult.OK)
+            presenter.EMailDoco("Please find attached", True, Settings(18451))
+        End Using
+
+        Dim message = If(received.Wait(10000), received.Result, "nothing received")
+        Assert.Contains("To: rob@example.test, ann@example.test", message)
+        Assert.Contains("From: ""Lee Clinic"" <desk@clinic.example>", message)
+        Assert.Contains("Subject: Your letter", message)
+        Assert.Contains("Please find attached", message)
+        Assert.Contains("filename=letter.pdf", message)
+        Dim audit = New XPCollection(Of Audit)(NewUow()).Single(Function(a) a.RecordKey = "EMAIL:SENT")
+        Assert.Equal({"Ann", "rob@example.test, ann@example.test"}, {audit.Client.FirstName, audit.AuditedRecord})
+    End Sub
+
+    <Fact>
+    Public Sub FailedSendIsReportedAndNothingFiled()
+        Dim view = NewView()
+        view.Recipients.Returns({"rob@example.test"})
+        view.EmailSubject.Returns("Your letter")
+        Dim presenter As New TemplateEditorDXPresenter(view)
+        Using boxes As New MessageBoxes(DialogResult.OK)
+            presenter.EMailDoco("Hello", False, Settings(18452))   ' nothing listens there
+            Assert.Contains("Error sending email", Assert.Single(boxes.Texts))
+        End Using
+        Using uow = NewUow()
+            Assert.Equal({"EMAIL:EXCEPTION", "EMAIL:SENT"}, New XPCollection(Of Audit)(uow).Select(Function(a) a.RecordKey).OrderBy(Function(k) k))
+            Assert.Empty(New XPCollection(Of Contacts)(uow))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SavedLetterIsCopiedUnderATimestampedNameAndRecordedAsALetter()
+        Dim view = NewView()
+        Dim presenter As New TemplateEditorDXPresenter(view)
+        Dim result As String
+        Using boxes As New MessageBoxes(DialogResult.OK)
+            result = presenter.RecordLetterSent(_ann, Letter("Referral Letter.docx"), ApplicationEnums.DocumentType.PDF)
+            Assert.EndsWith("Referral Letter saved to the Clients record.", Assert.Single(boxes.Texts))
+        End Using
+
+        Dim contact = Assert.Single(New XPCollection(Of Contacts)(NewUow()))
+        Assert.Matches("^Referral Letter \d{8}_\d{6}$", contact.MessageDetail)
+        Assert.Equal($"\{_ann}\{contact.MessageDetail.Replace(" ", "_")}.pdf", contact.DocumentLocation)
+        Assert.Equal(_storage & contact.DocumentLocation, result)
+        Assert.Equal({"4", "Dear Ann"}, {CStr(contact.ContactTypes.ContactTypeID), File.ReadAllText(result.Replace("\", "/"))})
+        Assert.False(File.Exists(Path.Combine(Path.GetTempPath(), contact.MessageDetail.Replace(" ", "_") & ".pdf")))
+    End Sub
+
+    <Fact>
+    Public Sub LetterAlreadyInTheClientFolderIsRecordedWhereItIs()
+        Dim view = NewView()
+        Dim presenter As New TemplateEditorDXPresenter(view)
+        Dim inPlace = _storage & $"\{_ann}\Plan.docx"
+        Directory.CreateDirectory(Path.Combine(_storage, _ann.ToString()))
+        File.WriteAllText(Path.Combine(_storage, _ann.ToString(), "Plan.docx"), "plan")
+        Using boxes As New MessageBoxes(DialogResult.OK)
+            Assert.Equal(inPlace, presenter.RecordLetterSent(_ann, inPlace, ".docx"))
+        End Using
+
+        Dim contact = Assert.Single(New XPCollection(Of Contacts)(NewUow()))
+        Assert.Equal({"Plan", $"\{_ann}\Plan.docx"}, {contact.MessageDetail, contact.DocumentLocation})
+        Assert.Null(contact.CRC)
+        Assert.Equal({"Plan.docx"}, Directory.GetFiles(Path.Combine(_storage, _ann.ToString())).Select(Function(f) Path.GetFileName(f)))
+    End Sub
+
+End Class
