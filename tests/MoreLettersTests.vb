@@ -34,12 +34,6 @@ Public Class MoreLettersTests
         Return file
     End Function
 
-    ''' <summary>The SMTP settings of the options screen, pointing at a local port.</summary>
-    Private Shared Function Settings(port As Integer) As MPSettings
-        Return New MPSettings With {.SMTPServer = "127.0.0.1", .SMTPPort = port, .SMTPUsername = "", .SMTPTimeout = 10,
-                                    .UserEmailAddress = "desk@clinic.example", .PracticeName = "Lee Clinic"}
-    End Function
-
     Public Sub Dispose() Implements IDisposable.Dispose
         MPLicense.Config.SetRegistryValue("DocumentStorageLocal", "")
         If Directory.Exists(_folder) Then Directory.Delete(_folder, True)
