@@ -17,6 +17,7 @@ Public Class NDISReportPresenter
     Public Sub New(ByVal view As INDISReport)
 
         NDISView = view
+        view.ThirdPartyList = Data.vwClientList.GetThirdPartyList(New Data.UOWBPA(DevExpress.Xpo.XpoDefault.DataLayer))
     End Sub
 
     ''' <summary>

@@ -119,9 +119,8 @@ Public Class OutstandingBalancePresenter
     End Function
 
     ''' <summary>
-    ''' Windows count back from _baseDate: 0_30 is [-30, 0) days, 31_60 is [-60, -30), 61_90 is
-    ''' [-90, -60), and Over90 is everything before -90. The upper bound is _baseDate at midnight
-    ''' and exclusive, so entries dated on _baseDate fall in no bucket but still count in the total.
+    ''' Windows count back from _baseDate: 0_30 is [-30, 1) days, so it includes _baseDate, 31_60 is
+    ''' [-60, -30), 61_90 is [-90, -60), and Over90 is everything before -90.
     ''' A cell stays DBNull when the client has no invoices in that window.
     ''' </summary>
     Private Function ProcessAgedBalance306090(ByVal cmd As IDbCommand, ByRef dt As DataTable) As DataTable
@@ -135,7 +134,7 @@ Public Class OutstandingBalancePresenter
         With cmd
             .Connection.Open()
 
-            .CommandText = String.Format(sqlTab, Format(DateMinus30, "yyyy-MM-dd"), Format(_baseDate, "yyyy-MM-dd"))
+            .CommandText = String.Format(sqlTab, Format(DateMinus30, "yyyy-MM-dd"), Format(_baseDate.AddDays(1), "yyyy-MM-dd"))
             Table1.Load(.ExecuteReader)
 
             .CommandText = String.Format(sqlTab, Format(DateMinus60, "yyyy-MM-dd"), Format(DateMinus30, "yyyy-MM-dd"))

@@ -116,11 +116,10 @@ Public Class toDataTable(Of T As {Class, New}) 'change this to a collection you 
             Dim TempRow As New T
             Dim TheType As Type = TempRow.GetType
             Dim SubTypes = TheType.GetProperties
-            ' The upper bound here is Length - 1, so the row holds one value per property and none
-            ' for the extra PractitionerID column.
-            Dim row(TheType.GetProperties().Length - 1) As Object
-            For i As Integer = 0 To row.Length - 1
-                Dim z As Type = SubTypes(i).PropertyType
+            Dim row(TheType.GetProperties().Length) As Object
+            row(0) = PractitionerID
+            For i As Integer = 1 To row.Length - 1
+                Dim z As Type = SubTypes(i - 1).PropertyType
                 If z Is GetType(String) Then
                     ' String members get a visible marker text, and other types get a fresh
                     ' instance, e.g. 0 for Integer.
@@ -159,9 +158,9 @@ Public Class toDataTable(Of T As {Class, New}) 'change this to a collection you 
             Dim TempRow As New T
             Dim TheType As Type = TempRow.GetType
             Dim SubTypes = TheType.GetProperties
-            Dim row(TheType.GetProperties().Length - 1) As Object
-            For i As Integer = 0 To row.Length - 1
-                Dim z As Type = SubTypes(i).PropertyType
+            Dim row(TheType.GetProperties().Length) As Object
+            For i As Integer = 1 To row.Length - 1
+                Dim z As Type = SubTypes(i - 1).PropertyType
                 If z Is GetType(String) Then
                     row(i) = "No results found"
                 Else

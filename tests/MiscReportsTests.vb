@@ -102,4 +102,17 @@ Public Class MiscReportsTests
         Assert.Equal({"Ann Lee"}, clients.Select(Function(c) c.ClientFirstLastName))
     End Sub
 
+    Public Class Line
+        Public Property Name As String
+        Public Property Count As Integer
+    End Class
+
+    <Fact>
+    Public Sub ToDataTableOfAnEmptyListPutsThePlaceholderUnderItsColumns()
+        Dim convert As New toDataTable(Of Line)
+        Dim row = Function(t As DataTable) String.Join("|", t.Rows.Cast(Of DataRow)().Single().ItemArray)
+        Assert.Equal("5|No results found|0", row(convert.ToDataTable(New DevExpress.Utils.NotificationCollection(Of Line), 5)))
+        Assert.Equal("|No results found|0", row(convert.ToDataTable(New DevExpress.Utils.NotificationCollection(Of Line))))
+    End Sub
+
 End Class

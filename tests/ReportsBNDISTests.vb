@@ -55,6 +55,17 @@ Public Class ReportsBNDISTests
     End Sub
 
     <Fact>
+    Public Sub NDISReportOffersTheThirdPartyPayers()
+        _uow.CommitChanges()
+        Dim payers As XPCollection(Of Client) = Nothing
+        _view.ThirdPartyList = Arg.Do(Of XPCollection(Of Client))(Sub(l) payers = l)
+
+        Dim presenter As New NDISReportPresenter(_view)
+
+        Assert.Equal({"NDIA", "Plan Co"}, payers.Cast(Of Client)().Select(Function(c) c.FirstName))
+    End Sub
+
+    <Fact>
     Public Sub PostProcessMergesTheAdjacentLinesOfOneSupportAndClaim()
         Invoice(_agency, 11, #3/4/2024#, {2D, 10D}, {3D, 10D})
         Invoice(_agency, 14, #3/4/2024#, {1D, 10D})
