@@ -18,6 +18,7 @@ Public Class Config
     Private Const PaymentType As Integer = 1
     Private Const InvoiceType As Integer = 2
     Private Const RefundType As Integer = 3
+    Private Const CreditType As Integer = 4
     ' The location key that GeneralLedgerNextID uses for numbering shared by all locations.
     Private Const AllLocations As Integer = -1
 
@@ -314,6 +315,14 @@ Public Class Config
 
     Public Shared Function GetNextRefundIDByLocationID(locationID As Integer) As Integer
         Return NextNumber(RefundType, locationID)
+    End Function
+
+    Public Shared Function GetNextCreditID() As Integer
+        Return NextNumber(CreditType, AllLocations)
+    End Function
+
+    Public Shared Function GetNextCreditIDByLocationID(locationID As Integer) As Integer
+        Return NextNumber(CreditType, locationID)
     End Function
 
     ''' <summary>

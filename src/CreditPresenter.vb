@@ -20,7 +20,7 @@ Public Class CreditPresenter
     Private _creditRow As GeneralLedger
     Private _preferredPaymentTypeGUID As Guid
     Private _CreditGUID As Guid
-    Private _invoiceNumberingPerLocation As Boolean
+    Private _invoiceNumberingPerLocation As Boolean = MPLicense.Config.GetInvoiceNumberingPerLocation()
     Private _invoicesToBeCredited As DataSet
 
 
@@ -346,8 +346,7 @@ Public Class CreditPresenter
 
         Const x As Boolean = True
 
-        ' _invoiceNumberingPerLocation is only refreshed when InvoiceNumberingPerLocation is read,
-        ' and it is False until then. When it is False, numbering is shared and location -1 is
+        ' When _invoiceNumberingPerLocation is False, numbering is shared and location -1 is
         ' passed.
         If _invoiceNumberingPerLocation = 0 Then
 
@@ -624,12 +623,12 @@ Public Class CreditPresenter
 
         Dim newRow As DataRow = _view.InvoicesCredited.Tables(0).NewRow()
 
-        ' Columns are copied by position, up to but not including Selected. The order of the
-        ' outstanding query's columns must line up with the layout in
-        ' GetNewInvoicesToBeCreditedDataSet.
+        ' Columns are copied by name, up to but not including Selected; those that the layout in
+        ' GetNewInvoicesToBeCreditedDataSet lacks are skipped.
         For i As Integer = 0 To _view.ClientOutstandingInvoices.Tables(0).Columns.Count - 2
 
-            newRow(i) = OutstandingInvoiceRow(i)
+            Dim name As String = OutstandingInvoiceRow.Table.Columns(i).ColumnName
+            If newRow.Table.Columns.Contains(name) Then newRow(name) = OutstandingInvoiceRow(i)
 
         Next
 
@@ -785,7 +784,7 @@ Public Class CreditPresenter
                         .GLPaymentForGLGUID = uow.GetObjectByKey(Of GeneralLedger)(CType(newRow.Item("InvoiceGUID"), Guid))
                         .AmountPaid = CDec(newRow.Item("PaidAmount"))
 
-                        If IsNothing(newRow.Item("PaidGSTAmount")) Then
+                        If IsDBNull(newRow.Item("PaidGSTAmount")) Then
 
                             .GeneralLedgerPaymentGST = 0
 

@@ -906,7 +906,7 @@ Public Class InvoicePresenter
       ' Add the date before including the items from the previous appointment attended
       finalItemDescription += $" - {strDate} {strTime}"
 
-      If Not IsDBNull(apt.AppointmentReferralGUID) Then
+      If Not IsNothing(apt.AppointmentReferralGUID) Then
         ' Here we have concatenated the referral details to the (currently selected) 3rd party appointment item for this patient
         If Not Guid.Empty.Equals(apt.AppointmentReferralGUID) Then
 
@@ -1313,7 +1313,7 @@ Public Class InvoicePresenter
 
       Dim apt = aptUOW.GetObjectByKey(Of Appointments)(AppointmentGUID)
 
-      If Not IsDBNull(apt.AppointmentReferralGUID) Then
+      If Not IsNothing(apt.AppointmentReferralGUID) Then
         ' Here we have concatenated the referral details to the appointment item for this client
         If Not Guid.Empty.Equals(apt.AppointmentReferralGUID) Then
 

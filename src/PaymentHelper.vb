@@ -4,7 +4,7 @@ Module PaymentHelper
 
     ''' <summary>
     ''' LocationID -1 means no location, so the global counters are used. A transaction type other
-    ''' than payment or refund returns 0, the Integer default.
+    ''' than payment, refund or credit returns 0, the Integer default.
     ''' </summary>
     Public Function GetNextTransactionID(ByVal TType As Data.TransactionType, Optional ByVal LocationID As Integer = -1) As Integer
         If LocationID = -1 Then
@@ -13,6 +13,8 @@ Module PaymentHelper
                     Return Config.GetNextPaymentID
                 Case Data.TransactionType.REFUND
                     Return Config.GetNextRefundID
+                Case Data.TransactionType.Credit
+                    Return Config.GetNextCreditID
                 Case Else
 
             End Select
@@ -22,6 +24,8 @@ Module PaymentHelper
                     Return Config.GetNextPaymentIDByLocationID(LocationID)
                 Case Data.TransactionType.REFUND
                     Return Config.GetNextRefundIDByLocationID(LocationID)
+                Case Data.TransactionType.Credit
+                    Return Config.GetNextCreditIDByLocationID(LocationID)
             End Select
 
         End If

@@ -13,7 +13,7 @@ Public Class PaymentPresenter
     Private _paymentID As Integer
     Private _paymentRow As GeneralLedger
     Private _preferredPaymentTypeGUID As Guid
-    Private _invoiceNumberingPerLocation As Boolean
+    Private _invoiceNumberingPerLocation As Boolean = Config.GetInvoiceNumberingPerLocation
     Private _invoicesToBePaidFromPayment As DataSet
     Private _gLPaymentDSExistingRecords As DevExpress.Xpo.XPCollection(Of GeneralLedgerPayment)
 
@@ -585,7 +585,7 @@ WHERE
                         .GLGUID = _view.Payment
                         .GLPaymentForGLGUID = uow.GetObjectByKey(Of GeneralLedger)(CType(row.Item("InvoiceGUID"), Guid))
                         .AmountPaid = CType(row.Item("PaidAmount"), Decimal)
-                        If IsNothing(row.Item("PaidGSTAmount")) Then
+                        If IsDBNull(row.Item("PaidGSTAmount")) Then
                             .GeneralLedgerPaymentGST = 0.0
                         Else
                             .GeneralLedgerPaymentGST = CType(row.Item("PaidGSTAmount"), Decimal)

@@ -34,7 +34,29 @@ Public Class BillingCreditTests
         Dim saved = check.GetObjectByKey(Of GeneralLedger)(invoice.GLGUID)
         Assert.Equal(InvoiceStatus.Partial, saved.InvoiceStatus)
         Assert.Equal(30D, saved.InvoiceBalanceOwing)
-        Assert.Equal(credit.GLGUID, saved.GeneralLedgerPayments.Single().GLGUID.GLGUID)
+        Dim link = saved.GeneralLedgerPayments.Single()
+        Assert.Equal({80D, 0D}, {link.AmountPaid, link.GeneralLedgerPaymentGST})
+        Assert.Equal(credit.GLGUID, link.GLGUID.GLGUID)
+        Assert.Equal(2, view.InvoicesCredited.Tables(0).Rows(0)("GLTransactionTypeID"))
+    End Sub
+
+    <Fact>
+    Public Sub CreditsAreNumberedFromTheCreditCounterOverallAndPerLocation()
+        Dim uow = NewUow()
+        Dim client As New Client(uow) With {.FirstName = "Ann", .ClientEntryTypeID = 1}
+        uow.CommitChanges()
+        Dim newCredit = Function(location As Integer)
+                            Dim view = Substitute.For(Of ICreditView)()
+                            view.Credit = New GeneralLedger(NewUow())
+                            view.ClientGUID.Returns(client.ClientGUID)
+                            view.LocationID.Returns(location)
+                            Return New CreditPresenter(view).CreateNewCredit()
+                        End Function
+        Assert.Equal({1, 2}, {newCredit(2), newCredit(2)})
+        MPLicense.Config.setDBOptionValue("InvoiceNumberingPerLocation", "True")
+        Call New GeneralLedgerNextIDUpdater().ProcessNewID(TransactionType.Credit, 3, 41)
+        Assert.Equal({41, 42}, {newCredit(3), newCredit(3)})
+        Assert.Equal({"2:1", "2:2", "3:41", "3:42"}, New XPCollection(Of GeneralLedger)(NewUow()).Select(Function(g) g.GLLocationID & ":" & g.GLID).OrderBy(Function(s) s).ToArray())
     End Sub
 
 End Class

@@ -39,6 +39,7 @@ Public Class BillingInvoiceTests
         Dim line = invoice.InvoicesItems.Single()
         Assert.Equal(100D, line.InvoiceItemSellPrice)
         Assert.Equal(10D, line.ItemGSTAmount)
+        Assert.Equal("Consult", line.InvoiceItemDescription)
         Assert.Equal(_appointment, line.Appointment.AppointmentGUID)
         Dim appt = uow.GetObjectByKey(Of Appointments)(_appointment)
         Assert.True(appt.AppointmentInvoiced)

@@ -36,7 +36,7 @@ Public Class BillingPaymentTests
         For Each outstanding As DataRow In _view.ClientOutstandingInvoices.Tables(0).Select("", "InvoiceID")
             outstanding("Allocated") = If(outstanding("InvoiceID") = 1, 110D, 55D)
             Dim row = presenter.AddInvoice(outstanding)
-            row("PaidGSTAmount") = row("PaidAmount") / 11D
+            If outstanding("InvoiceID") = 2 Then row("PaidGSTAmount") = 5D
         Next
         presenter.SavePaymentDetail(_view.InvoicesToBePaid)
 
@@ -49,6 +49,7 @@ Public Class BillingPaymentTests
         Assert.Equal(7, payment.GLPractitionerID)
         Dim a = uow.GetObjectByKey(Of GeneralLedger)(_invoiceA), b = uow.GetObjectByKey(Of GeneralLedger)(_invoiceB)
         Assert.Equal(InvoiceStatus.Paid, a.InvoiceStatus)
+        Assert.Equal({110D, 0D}, {a.GeneralLedgerPayments.Single().AmountPaid, a.GeneralLedgerPayments.Single().GeneralLedgerPaymentGST})
         Assert.Equal(InvoiceStatus.Unpaid, b.InvoiceStatus)
         Assert.Equal(55D, b.InvoiceBalanceOwing)
         Assert.Equal(5D, b.GeneralLedgerPayments.Single().GeneralLedgerPaymentGST)

@@ -92,7 +92,6 @@ Public Class RulesNextNumberTests
         MPLicense.Config.setDBOptionValue("InvoiceNumberingPerLocation", "True")
         Dim payments = {1, 2, 1}.Select(Function(l) NewPaymentPresenter(l)).ToArray()
         For Each p In payments
-            Assert.True(p.InvoiceNumberingPerLocation)
             p.CreateNewPayment()
             p.SavePayment()
         Next
