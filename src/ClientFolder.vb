@@ -21,7 +21,7 @@ Public Class ClientFolder
     Private Function getLocalSaveLocation() As String
         Dim clientFilePath As String = Config.getDocumentStorageLocal
 
-        clientFilePath = clientFilePath & "\" & _clientGUID.ToString
+        clientFilePath = Path.Combine(clientFilePath, _clientGUID.ToString)
         If My.Computer.FileSystem.DirectoryExists(clientFilePath) = False Then
             My.Computer.FileSystem.CreateDirectory(clientFilePath)
         End If
@@ -35,7 +35,7 @@ Public Class ClientFolder
 
         Try
             If sNetwork <> String.Empty Then
-                sNetwork = sNetwork & "\" & _clientGUID.ToString
+                sNetwork = Path.Combine(sNetwork, _clientGUID.ToString)
                 If My.Computer.FileSystem.DirectoryExists(sNetwork) = False Then
                     My.Computer.FileSystem.CreateDirectory(sNetwork)
                 End If

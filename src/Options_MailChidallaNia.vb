@@ -113,6 +113,7 @@ Public Class Options_MailChidallaNia
 
         'Process Add/Change Subscribes
         _view.LogMC("Start Process Add/Update Subscribe to Mailchimp")
+        viewClientemail.Reload()
         Dim SubscribeAddOrUpdate As Integer = 0
         For xx = 0 To viewClientemail.Count - 1
             Dim CliEmail As DevExpress.Xpo.ViewRecord = viewClientemail(xx)

@@ -299,11 +299,11 @@ Public Class SMSInfoMessageMedia : Implements ISMSInfo
                 If reportItem.uid = CUInt(messageMediaID) Then
 
                     If reportItem.status = DeliveryStatusType.waiting Then
-                        smsResult = "4" 'awaiting delivery
+                        smsResult = "2" 'awaiting delivery
                         'confirm the report to make sure it only comes back once
                         receitsToConfirm.Add(reportItem.receiptId)
                     ElseIf reportItem.status = DeliveryStatusType.delivered Then
-                        smsResult = "2" 'success
+                        smsResult = "4" 'success
                     ElseIf reportItem.status = DeliveryStatusType.failed Then
                         smsResult = "7" ' failed
                     Else

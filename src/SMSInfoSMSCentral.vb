@@ -269,7 +269,7 @@ Public Class SMSInfoSMSCentral
 
 	''' <summary>
 	''' Maps gateway status words to numeric codes. With several status elements the last one wins.
-	''' Unknown words give "ERR", and no status element gives "".
+	''' Unknown words give "0", and no status element gives "".
 	''' </summary>
 	Private Function GetReturnCode(ByVal rslt As String) As String
 		Dim Doc As XmlDocument = New XmlDocument
@@ -290,7 +290,7 @@ Public Class SMSInfoSMSCentral
 				Case "ENROUTE"  'On the way
                     rtnCode = "002"
                 Case Else
-                    rtnCode = "ERR"
+                    rtnCode = "0"
             End Select
 		Next
 		Return rtnCode

@@ -187,7 +187,7 @@ Public Class SMSInfoSMSGlobal
         If IsNothing(strHttp) Then Return ""
         sMSMsgID = RequestForResponse(strHttp)
 
-        Return sMSMsgID
+        Return If(sMSMsgID = "", "ERR", sMSMsgID)
 
     End Function
 

@@ -349,8 +349,7 @@ Public Class uSMS
     End Function
     Public Function GetMsgResult(ByVal SMSMsgID As String) As SMSResultCode Implements ISMS.GetMsgResult
 
-        ' SMSCentral and MessageMedia replies must be numeric, or CInt throws
-        ' InvalidCastException. An unlisted provider leaves the code at 0.
+        ' An unlisted provider leaves the code at 0.
         Dim SMSResult As String = SMS.QueryMsgResult(SMSMsgID)
         Dim SMSResultID As Integer
 

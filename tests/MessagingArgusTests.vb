@@ -37,14 +37,33 @@ Public Class MessagingArgusTests
         Assert.Equal({"12-34", "two@argus.example", "none@argus.example", "one@argus.example"}, {stored("Una"), stored("Tom"), stored("Ned"), stored("Oli")})
     End Sub
 
-    <Fact>
-    Public Sub UpdateReportsAnUnreachableServerAndChangesNothing()
+    ''' <summary>Argus lists one@argus.example as service 12, practitioner 34; referrer Una Doe has that address and the given provider.</summary>
+    Private Shared Sub ArrangeUna(provider As String)
         HL7_ArgusWeb.Directory.Clear()
         HL7_ArgusWeb.Directory.Add(New ServicePractitioner With {.recipient_email = "one@argus.example", .service_foreign_key = "12", .prac_foreign_key = "34"})
         Using uow = NewUow()
-            AddReferrer(uow, "Una", "2", "one@argus.example")
+            AddReferrer(uow, "Una", provider, "one@argus.example")
             uow.CommitChanges()
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub ReferrerSetToArgusOnTheReferrersScreenIsUpdated()
+        ArrangeUna(Nothing)
+        Dim view = Substitute.For(Of IReferrers)()
+        Dim providers As DataTable = Nothing
+        view.SecureMessagingProviderList = Arg.Do(Of DataTable)(Sub(t) providers = t)
+        Dim screen As New ReferrersPresenter(view)
+        view.ReferrersList(0).ReferrerSecureMessagingProvider = CStr(providers.Select("SecureMessagingProviderName = 'Argus'")(0)("ID"))
+        screen.Update()
+
+        Assert.Equal("", New ArgusUpdater().Update(New MPSettings With {.ArgusServerHostname = "localhost", .ArgusServerPort = "60000"}))
+        Assert.Equal("12-34", NewUow().FindObject(Of Referrers)(Nothing).ArgusEmailAddress)
+    End Sub
+
+    <Fact>
+    Public Sub UpdateReportsAnUnreachableServerAndChangesNothing()
+        ArrangeUna("2")
         Dim updater As New ArgusUpdater()
         Dim result = updater.Update(New MPSettings With {.ArgusServerHostname = "argus.far.example", .ArgusServerPort = "60000"})
         Assert.StartsWith("Error connecting to Argus Database" & vbCrLf & "URL:http://argus.far.example:60000/", result)

@@ -47,8 +47,10 @@ Public Class MessagingMailChimpTests
         Assert.Equal({"101", "Ann", "Lee"}, {ann.MergeFields("CLIENTID"), ann.MergeFields("FNAME"), ann.MergeFields("LNAME")})
         Assert.Equal(Status.Unsubscribed, members.Single(Function(m) m.EmailAddress = "cat@example.com").Status)
         Assert.False(NewUow().FindObject(Of Client)(CriteriaOperator.Parse("FriendlyClientID = '102'")).MailingList)
-        Assert.StartsWith("Clients that Unsubscribed via MailChimp and are now flagged the same in vellaLix : 1" & Environment.NewLine &
-                          "Clients that were Unsubscribed via vellaLix and are now flagged the same in MailChimp : 1", summary)
+        Assert.Equal(Status.Unsubscribed, members.Single(Function(m) m.EmailAddress = "bob@example.com").Status)   ' not put back
+        Assert.Equal("Clients that Unsubscribed via MailChimp and are now flagged the same in vellaLix : 1" & Environment.NewLine &
+                     "Clients that were Unsubscribed via vellaLix and are now flagged the same in MailChimp : 1" & Environment.NewLine &
+                     "Clients that are Subscribed via vellaLix and are now added or updated the same in MailChimp : 1", summary)
         Assert.Equal(4, members.Count)
     End Sub
 

@@ -42,6 +42,17 @@ Public Class MessagingSmsTests
         Return sms
     End Function
 
+    ''' <summary>The appointment screen's reminder view on the arranged appointment, sending through provider.</summary>
+    Private Shared Function AppointmentView(provider As ApplicationEnums.SMSProvider, apptGuid As Guid) As IAppointmentsReminders
+        Dim sms = Helper(provider), view = Substitute.For(Of IAppointmentsReminders)()
+        view.SMSHelper.Returns(sms)
+        view.MPS.Returns(New MPSettings With {.DefaultDateFormat = "dd/MM/yyyy"})
+        Dim uow = NewUow()
+        view.Appointment = uow.GetObjectByKey(Of Appointments)(apptGuid)
+        view.AppointmentReminder = uow.GetObjectByKey(Of AppointmentReminder)(apptGuid)
+        Return view
+    End Function
+
     ''' <summary>Runs body with the SMS gateway stand-in started and the setting (SMSGlobalAddress or SMSCentralAddress) pointing at it.</summary>
     Friend Shared Sub WithGateway(setting As String, port As Integer, body As Action(Of SmsGatewayStandIn))
         Using gw As New SmsGatewayStandIn(port)
@@ -95,13 +106,7 @@ Public Class MessagingSmsTests
         Dim apptGuid = ArrangeAppointment()
         WithGateway("SMSCentralAddress", 18432,
             Sub(gw)
-                Dim sms = Helper(ApplicationEnums.SMSProvider.SMSCentral)
-                Dim view = Substitute.For(Of IAppointmentsReminders)()
-                view.SMSHelper.Returns(sms)
-                view.MPS.Returns(New MPSettings With {.DefaultDateFormat = "dd/MM/yyyy"})
-                Dim uow = NewUow()
-                view.Appointment = uow.GetObjectByKey(Of Appointments)(apptGuid)
-                view.AppointmentReminder = uow.GetObjectByKey(Of AppointmentReminder)(apptGuid)
+                Dim view = AppointmentView(ApplicationEnums.SMSProvider.SMSCentral, apptGuid)
                 Dim presenter As New AppointmentRemindersPresenter(view)
 
                 Assert.True(presenter.SendAppointmentSMS(view.MPS, ApplicationEnums.ReminderType.ReminderSMS))
@@ -117,13 +122,31 @@ Public Class MessagingSmsTests
                 End Using
                 sent.Status = "DELIVRD"
                 Assert.Equal(SMSResultCode.Delivered, presenter.CheckSMSResultCode(sent.MessageId))
+                sent.Status = "REJECTD"   ' a status SMSCentral's five words do not cover
+                Assert.Equal(SMSResultCode.NotProcessed, presenter.CheckSMSResultCode(sent.MessageId))
 
                 ' no credit left: the presenter refuses before sending, and a refused send is not logged
                 gw.Credits = 0
                 Assert.Throws(Of ApplicationException)(Function() presenter.SendAppointmentSMS(view.MPS, ApplicationEnums.ReminderType.ReminderSMS))
-                Assert.StartsWith("ERR", New uSMS(sms).SendMessage("Again", "0400111222", "", view.Appointment.Client.ClientGUID, apptGuid))
+                Assert.StartsWith("ERR", New uSMS(view.SMSHelper).SendMessage("Again", "0400111222", "", view.Appointment.Client.ClientGUID, apptGuid))
                 Assert.Single(gw.Messages)
                 Assert.Equal(1, New XPCollection(Of Contacts)(NewUow()).Count)
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub FailedSmsGlobalSendIsReportedAndNeitherFlaggedNorLogged()
+        Dim apptGuid = ArrangeAppointment()
+        WithGateway("SMSGlobalAddress", 18433,
+            Sub(gw)
+                gw.FailSends = True
+                Dim view = AppointmentView(ApplicationEnums.SMSProvider.SMSGlobal, apptGuid)
+                Dim ex = Assert.Throws(Of ApplicationException)(Function() New AppointmentRemindersPresenter(view).SendAppointmentSMS(view.MPS, ApplicationEnums.ReminderType.ReminderSMS))
+                Assert.StartsWith("Error sending Reminder to Ann Lee.", ex.Message)
+                Using check = NewUow()
+                    Assert.Empty(New XPCollection(Of Contacts)(check))
+                    Assert.False(check.GetObjectByKey(Of AppointmentReminder)(apptGuid).AppointmentSMSReminderSent)
+                End Using
             End Sub)
     End Sub
 
@@ -149,10 +172,10 @@ Public Class MessagingSmsTests
             Assert.Contains("You have 9 Bp SMS credits remaining.", Assert.Single(boxes.Texts))
         End Using
 
-        Assert.Equal(4, CInt(sender.GetMsgResult(id)))   ' waiting: confirmed, so it is reported once
+        Assert.Equal(SMSResultCode.Sent, sender.GetMsgResult(id))   ' waiting: confirmed, so it is reported once
         Assert.Equal(1, CInt(sender.GetMsgResult(id)))   ' no open report
         sent.Status = MessageMedia.Api.DeliveryStatusType.delivered
-        Assert.Equal(2, CInt(sender.GetMsgResult(id)))
+        Assert.Equal(SMSResultCode.Delivered, sender.GetMsgResult(id))
         sent.Status = MessageMedia.Api.DeliveryStatusType.failed
         Assert.Equal(7, CInt(sender.GetMsgResult(id)))
     End Sub

@@ -32,9 +32,6 @@ Public Class MoreClientTests
             Dim presenter As New ClientPresenter(Substitute.For(Of IClient)())
             presenter.LoadClient(c.ClientGUID)
             Dim stored = {Path.Combine(root, "local", c.ClientGUID.ToString(), "ClientImage"), Path.Combine(root, "net", c.ClientGUID.ToString(), "ClientImage")}
-            ' GDI+ (native under Mono) opens "local\<guid>\ClientImage" without MONO_IOMAP: a link of that name stands for Windows' separator.
-            Directory.CreateDirectory(Path.GetDirectoryName(stored(0)))
-            Diagnostics.Process.Start("ln", $"-s ""{Path.GetDirectoryName(stored(0))}"" ""{root}/local\{c.ClientGUID}""").WaitForExit()
 
             Using boxes As New MessageBoxes(DialogResult.OK)
                 Assert.Equal(500, presenter.SaveClientImage(photo, True).Width)

@@ -48,10 +48,9 @@ Public Class MoreLettersTests
         Dim presenter As New TemplateEditorDXPresenter(view)
         Dim received = SmtpSink(18451)
 
-        ' Filing the sent mail (MailMessageExt.Save) needs System.Net.Mail.MailWriter, which Mono lacks,
-        ' so the closing box and the client's .eml record are not checked here.
         Using boxes As New MessageBoxes(DialogResult.OK)
             presenter.EMailDoco("Please find attached", True, Settings(18451))
+            Assert.Equal("MelreLio: Email successfully Sent", Assert.Single(boxes.Texts))
         End Using
 
         Dim message = If(received.Wait(10000), received.Result, "nothing received")
@@ -62,6 +61,12 @@ Public Class MoreLettersTests
         Assert.Contains("filename=letter.pdf", message)
         Dim audit = New XPCollection(Of Audit)(NewUow()).Single(Function(a) a.RecordKey = "EMAIL:SENT")
         Assert.Equal({"Ann", "rob@example.test, ann@example.test"}, {audit.Client.FirstName, audit.AuditedRecord})
+        Dim filed = Assert.Single(New XPCollection(Of Contacts)(NewUow()))   ' the sent mail, filed to Ann
+        Assert.Equal($"\{_ann}\Your-letter.eml", filed.DocumentLocation)
+        Dim eml = File.ReadAllText(_storage & filed.DocumentLocation.Replace("\", "/"))
+        Assert.Contains("Subject: Your letter", eml)
+        Assert.Contains("filename=letter.pdf", eml)
+        Assert.Contains("RGVhciBBbm4=", eml)   ' letter.pdf's "Dear Ann"
     End Sub
 
     <Fact>

@@ -97,7 +97,7 @@ Namespace vellaLix
 
         ''' <summary>Referrers' secure messaging service: Argus, Medical-Objects, ReferralNet, Unknown/None.</summary>
         Public Enum SecureMessagingProvider
-            A
+            A = 2
             M
             R
             U

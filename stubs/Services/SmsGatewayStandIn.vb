@@ -56,6 +56,9 @@ Public Class SmsGatewayStandIn
     ''' <summary>The account's credit; each accepted message uses one, and sends fail when none is left.</summary>
     Public Property Credits As Decimal = 100
 
+    ''' <summary>When set, SMSGlobal's send requests are answered "500 Internal Server Error" and nothing is kept.</summary>
+    Public Property FailSends As Boolean
+
     ''' <summary>When set, only this username with Password is accepted; otherwise any account is.</summary>
     Public Property Username As String
     Public Property Password As String
@@ -106,11 +109,14 @@ Public Class SmsGatewayStandIn
                     head.Append(ChrW(b))
                 Loop Until head.Length >= 4 AndAlso head.ToString(head.Length - 4, 4) = vbCrLf & vbCrLf
                 Dim target As New Uri(New Uri(Address), head.ToString().Split(" "c)(1)) ' request line: METHOD target HTTP/1.1
-                Dim body As Byte()
-                SyncLock _replies
-                    body = Encoding.UTF8.GetBytes(Answer(target.AbsolutePath.ToLowerInvariant(), HttpUtility.ParseQueryString(target.Query), target.Query))
-                End SyncLock
-                Dim header = Encoding.ASCII.GetBytes($"HTTP/1.1 200 OK{vbCrLf}Content-Type: text/plain; charset=utf-8{vbCrLf}Content-Length: {body.Length}{vbCrLf}Connection: close{vbCrLf}{vbCrLf}")
+                Dim body As Byte() = {}
+                Dim failed = FailSends AndAlso target.AbsolutePath.ToLowerInvariant() = "/http-api.php"
+                If Not failed Then
+                    SyncLock _replies
+                        body = Encoding.UTF8.GetBytes(Answer(target.AbsolutePath.ToLowerInvariant(), HttpUtility.ParseQueryString(target.Query), target.Query))
+                    End SyncLock
+                End If
+                Dim header = Encoding.ASCII.GetBytes($"HTTP/1.1 {If(failed, "500 Internal Server Error", "200 OK")}{vbCrLf}Content-Type: text/plain; charset=utf-8{vbCrLf}Content-Length: {body.Length}{vbCrLf}Connection: close{vbCrLf}{vbCrLf}")
                 stream.Write(header, 0, header.Length)
                 stream.Write(body, 0, body.Length)
             End Using
