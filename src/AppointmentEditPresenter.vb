@@ -777,7 +777,7 @@ Public Class AppointmentEditPresenter
                     ' block with the same start as a kept one is added separately.
                     If Date.Compare(CType(mergedAppointments(i), Appointment).Start, scheduledAppointment.Start) < 0 _
                     AndAlso Date.Compare(CType(mergedAppointments(i), Appointment).End, scheduledAppointment.Start) >= 0 Then
-                        CType(mergedAppointments(i), Appointment).End = scheduledAppointment.End
+                        If CType(mergedAppointments(i), Appointment).End < scheduledAppointment.End Then CType(mergedAppointments(i), Appointment).End = scheduledAppointment.End
                         needAddAppointmentToArray = True
                     End If
                 Next i

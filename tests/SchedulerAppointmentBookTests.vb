@@ -20,7 +20,7 @@ Public Class SchedulerAppointmentBookTests
         Dim u8 As New Users(uow) With {.UserID = 8, .UserFirstName = "Old", .UserEnabled = False}
         Dim cv7 As New CalendarVisibility(uow) With {.User = u5, .Practitioner = u7, .ShowCalendar = True}
         Dim cv8 As New CalendarVisibility(uow) With {.User = u5, .Practitioner = u8, .ShowCalendar = True}
-        Dim booked As New AppointmentStatus(uow) With {.DisplayName = "Booked"}
+        Dim booked As New AppointmentStatus(uow) With {.DisplayName = "Booked", .Color = &HFF0000FF}
         Dim retired As New AppointmentStatus(uow) With {.DisplayName = "Retired", .Inactive = True}
         Dim rows = {Appt(uow, Day.AddHours(9)), Appt(uow, Day.AddDays(20).AddHours(9)), Appt(uow, Day.AddDays(-40).AddHours(9), 1)}
         uow.CommitChanges()
@@ -51,6 +51,31 @@ Public Class SchedulerAppointmentBookTests
         ' the day in the interval, and the typed row whatever its date
         Assert.Equal({rows(0).AppointmentGUID, rows(2).AppointmentGUID}.OrderBy(Function(g) g),
                      view.AppointmentList.Select(Function(a) a.AppointmentGUID).OrderBy(Function(g) g))
+    End Sub
+
+    <Fact>
+    Public Sub ConsultColoursAreTheItemsStoredColours()
+        Dim uow = NewUow()
+        Dim item As New Items(uow) With {.ItemDescription = "Consult", .ItemColour = &HFF00FF00}
+        uow.CommitChanges()
+        Dim view = NewView(Nothing)
+        Call New AppointmentBookPresenter(view, False).Init()
+        Assert.Equal(&HFF00FF00, view.ConsultColourList(item.ItemGUID))
+    End Sub
+
+    <Fact>
+    Public Sub TheSchedulerShowsTheStatusAndLocationColours()
+        Arrange()
+        Dim uow = NewUow()
+        Dim clinic As New Locations(uow) With {.Location = "Clinic", .LocationColour = &HFFFF0000}
+        uow.CommitChanges()
+        Dim view = NewView(Nothing)
+        Call New AppointmentBookPresenter(view, False).Init()
+        Dim scheduler As New MPSchedulerControl() With {.Storage = New SchedulerStorage()}
+        scheduler.StatusDataSource = view.StatusList
+        scheduler.LabelsDataSource = New XPCollection(Of Locations)(NewUow())
+        Assert.Equal(&HFF0000FF, DirectCast(scheduler.Storage.Appointments.Statuses.Single().Brush, Drawing.SolidBrush).Color.ToArgb())
+        Assert.Equal(&HFFFF0000, scheduler.Storage.Appointments.Labels.Single().Color.ToArgb())
     End Sub
 
     <Fact>

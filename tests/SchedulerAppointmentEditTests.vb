@@ -17,13 +17,23 @@ Public Class SchedulerAppointmentEditTests
             For Each field In {"Client", "AppointmentTypeID", "AppointmentReferralGUID", "AppointmentNotes", "AppointmentCancelled",
                                "CancellationReasonGUID", "ClientHasArrived", "ReminderSent", "AppointmentInvoiced", "AppointmentCreated",
                                "AppointmentCreatedBy", "AppointmentConfirmationLetter", "AppointmentConfirmationLetterSent",
-                               "AppointmentConfirmationLetterDate"}
+                               "AppointmentConfirmationLetterDate", "OutlookEntryID"}
                 .CustomFieldMappings.Add(New AppointmentCustomFieldMapping(field, field))
             Next
             .CustomFieldMappings.Add(New AppointmentCustomFieldMapping("ItemGUID", "AppointmentItemGUID"))
             .DataSource = appointments
         End With
         Return New MPSchedulerControl() With {.Storage = storage}
+    End Function
+
+    ''' <summary>A practitioner schedule's storage, bound to blocks' Start, End and PractitionerID.</summary>
+    Private Shared Function ScheduleStorage(blocks As Object) As SchedulerStorage
+        Dim schedule As New SchedulerStorage()
+        schedule.Appointments.Mappings.Start = "Start"
+        schedule.Appointments.Mappings.End = "End"
+        schedule.Appointments.Mappings.ResourceId = "PractitionerID"
+        schedule.Appointments.DataSource = blocks
+        Return schedule
     End Function
 
     Private Shared Function OpenBook() As AppointmentBookPresenter
@@ -95,6 +105,9 @@ Public Class SchedulerAppointmentEditTests
         Assert.Equal({7, 5, 0}, {saved.PractitionerID, saved.AppointmentCreatedBy, saved.AppointmentTypeID})
         Assert.Equal("First visit", saved.AppointmentNotes)
         Assert.True(saved.AppointmentCreated > Date.Now.AddMinutes(-5))
+        ' the book's next load of that day shows it
+        book.GetAppointments()
+        Assert.Equal(saved.AppointmentGUID, book.AppointmentList.Single().AppointmentGUID)
     End Sub
 
     <Fact>
@@ -127,11 +140,7 @@ Public Class SchedulerAppointmentEditTests
         blocks.Rows.Add(Day.AddHours(9), Day.AddHours(12), 7)
         blocks.Rows.Add(Day.AddHours(12), Day.AddHours(17), 7)
         blocks.Rows.Add(Day.AddHours(8), Day.AddHours(20), 8)
-        Dim schedule As New SchedulerStorage()
-        schedule.Appointments.Mappings.Start = "Start"
-        schedule.Appointments.Mappings.End = "End"
-        schedule.Appointments.Mappings.ResourceId = "PractitionerID"
-        schedule.Appointments.DataSource = blocks
+        Dim schedule = ScheduleStorage(blocks)
 
         Dim apt As New Appointment() With {.Start = Day.AddHours(11.5), .End = Day.AddHours(12.5), .ResourceId = 7}
         Dim view = EditView(BookScheduler(Nothing), apt)
@@ -145,6 +154,34 @@ Public Class SchedulerAppointmentEditTests
         view.ContinueWithInvalidTime().Returns(False, True)
         Assert.False(form.IsAppointmentTimeValid())
         Assert.True(form.IsAppointmentTimeValid())
+    End Sub
+
+    <Fact>
+    Public Sub ABlockInsideAnotherDoesNotShortenIt()
+        Dim uow = NewUow()
+        Dim schedule = ScheduleStorage({New PractitionerSchedule(uow) With {.PractitionerID = 7, .Start = Day.AddHours(9), .End = Day.AddHours(17)},
+                                        New PractitionerSchedule(uow) With {.PractitionerID = 7, .Start = Day.AddHours(10), .End = Day.AddHours(11)}})
+        Dim view = EditView(BookScheduler(Nothing), New Appointment() With {.Start = Day.AddHours(14), .End = Day.AddHours(15), .ResourceId = 7})
+        view.practitionerSchedule.Returns(schedule)
+        Assert.True(New AppointmentEditPresenter(view, Nothing, uow).IsAppointmentTimeValid())
+        view.DidNotReceive().ContinueWithInvalidTime()
+    End Sub
+
+    <Fact>
+    Public Sub ABlockAppliedInTheScheduleEditorIsStoredAndReadBack()
+        Dim view = Substitute.For(Of IPractitionerSchedule)()
+        Dim schedules As New PractitionerSchedulePresenter(view)
+        Dim scheduler As New MPSchedulerControl() With {.Storage = ScheduleStorage(view.ScheduleList)}
+        Dim editView = Substitute.For(Of IPractitionerScheduleEditView)()
+        editView.schedular.Returns(scheduler)
+        editView.apt.Returns(New Appointment() With {.Start = Day.AddHours(9), .End = Day.AddHours(12), .ResourceId = 7})
+        Dim form As New PractitionerScheduleEditPresenter(editView)
+        form.ApplyChanges()
+        schedules.UpdateSchedule()
+
+        Dim saved = New XPCollection(Of PractitionerSchedule)(NewUow()).Single()
+        Assert.Equal({Day.AddHours(9), Day.AddHours(12)}, {saved.Start, saved.End})
+        Assert.Equal(7, saved.PractitionerID)
     End Sub
 
 End Class

@@ -24,15 +24,18 @@ Public Class SchedulerOutlookTests
         Dim stale = Item(nine, 7), foreign = Item(nine, 9), old = Item(nine.AddDays(-10), 7)
         folder.AddRange({stale, foreign, old})
 
-        Dim storage = SchedulerAppointmentEditTests.BookScheduler(New XPCollection(Of Appointments)(NewUow())).Storage
+        Dim session = NewUow()
+        Dim storage = SchedulerAppointmentEditTests.BookScheduler(New XPCollection(Of Appointments)(session)).Storage
         Dim sync As New OutlookSynchroniser()
         Assert.Equal(2, sync.ExportUpdate(storage, 7, "Calendar\Ann", 7, 30))
         Dim exported = folder.Except({foreign, old}).Single()
         Assert.Equal(nine, exported.Start)
         Assert.Equal(7, exported.UserProperties.Find(OutlookSynchroniser.OutlookUserPropertyName).Value)
 
-        ' a second run updates the exported item in place
+        ' a second run, in a new session, updates the exported item in place
+        session.CommitChanges()
         exported.Start = nine.AddHours(1)
+        storage = SchedulerAppointmentEditTests.BookScheduler(New XPCollection(Of Appointments)(NewUow())).Storage
         Assert.Equal(1, sync.ExportUpdate(storage, 7, "Calendar\Ann", 7, 30))
         Assert.Equal({foreign, old, exported}, folder)
         Assert.Equal(nine, exported.Start)

@@ -10,6 +10,8 @@ Namespace vellaLix.Data
         <Key(True)> Public Property Id As Integer
         Public Property DisplayName As String
         Public Property Inactive As Boolean
+        ''' <summary>The status colour on the scheduler, as an ARGB integer.</summary>
+        Public Property Color As Integer
 
         Public Shared ReadOnly Property Fields As New FieldsClass()
 

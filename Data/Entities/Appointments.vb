@@ -10,7 +10,17 @@ Namespace vellaLix.Data
         <Key(True)> Public Property AppointmentGUID As Guid
         <Persistent("ClientGUID"), Association("Client-Appointments")> Public Property Client As Client
         Public Property AppointmentDate As Date
+        Private _appointmentStartTime As Date
+        ''' <summary>A start time given sets AppointmentDate to its day, which the book, reminders and reports read.</summary>
         Public Property AppointmentStartTime As Date
+            Get
+                Return _appointmentStartTime
+            End Get
+            Set(value As Date)
+                _appointmentStartTime = value
+                If value <> Date.MinValue Then AppointmentDate = value.Date
+            End Set
+        End Property
         Public Property AppointmentEndTime As Date
         Public Property AllDay As Boolean
         ''' <summary>The consultation item (column AppointmentItemGUID).</summary>
@@ -35,6 +45,8 @@ Namespace vellaLix.Data
         Public Property AppointmentConfirmationLetter As Boolean
         Public Property AppointmentConfirmationLetterSent As Boolean
         Public Property AppointmentConfirmationLetterDate As Date
+        ''' <summary>The EntryID of the appointment's Outlook item (OutlookSynchroniser's foreign id).</summary>
+        Public Property OutlookEntryID As String
 
         Private _reminders As XPCollection(Of AppointmentReminder)
         ''' <summary>The appointment's reminder (AppointmentReminder is keyed by AppointmentGUID, so at most one).</summary>

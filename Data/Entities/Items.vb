@@ -18,6 +18,8 @@ Namespace vellaLix.Data
         Public Property GroupConsultation As Boolean
         Public Property AccountGUID As Guid
         Public Property GSTCodeGUID As Guid
+        ''' <summary>The item's colour on the calendar, as an ARGB integer.</summary>
+        Public Property ItemColour As Integer
 
         Public Shared ReadOnly Property Fields As New FieldsClass()
 

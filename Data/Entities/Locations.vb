@@ -17,6 +17,8 @@ Namespace vellaLix.Data
         Public Property LocationEmail As String
         Public Property LocationInactive As Boolean
         Public Property System As Boolean
+        ''' <summary>The location's label colour on the scheduler, as an ARGB integer.</summary>
+        Public Property LocationColour As Integer
 
         Public Shared ReadOnly Property Fields As New FieldsClass()
 

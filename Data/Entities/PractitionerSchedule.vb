@@ -1,6 +1,6 @@
 Namespace vellaLix.Data
 
-    ''' <summary>Named by src only as a list bound to a view: the key only.</summary>
+    ''' <summary>One block of a practitioner's working hours, as the schedule's scheduler storage binds it.</summary>
     Public Class PractitionerSchedule
         Inherits XPLiteObject
 
@@ -9,6 +9,9 @@ Namespace vellaLix.Data
         End Sub
 
         <Key(True)> Public Property PractitionerScheduleGUID As Guid
+        Public Property PractitionerID As Integer
+        Public Property Start As Date
+        Public Property [End] As Date
     End Class
 
 End Namespace

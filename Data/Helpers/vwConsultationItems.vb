@@ -5,12 +5,12 @@ Namespace vellaLix.Data
     ''' <summary>
     ''' The items an appointment can be booked as, by description: ItemGUID, ItemCode, ItemDescription,
     ''' ItemSellPrice, GroupConsultation, ItemColour (the colour shown for the item on the calendar, as
-    ''' an ARGB integer; none is stored, so it is empty).
+    ''' an ARGB integer).
     ''' </summary>
     Public Class vwConsultationItems
 
         Private Const ItemsSql As String =
-            "SELECT ItemGUID, ItemCode, ItemDescription, ItemSellPrice, GroupConsultation, CAST(NULL AS int) AS ItemColour " &
+            "SELECT ItemGUID, ItemCode, ItemDescription, ItemSellPrice, GroupConsultation, ItemColour " &
             "FROM Items ORDER BY ItemDescription"
 
         Public Shared Function GetData() As XPDataView
