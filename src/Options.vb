@@ -152,7 +152,9 @@ Public Class OptionsPresenter
     End Sub
 
     Public Sub Init()
-
+        Dim uow As New Xpo.UnitOfWork(Xpo.XpoDefault.DataLayer)
+        _modelCalendars = New Xpo.XPCollection(Of CalendarVisibility)(uow, CalendarVisibility.Fields.User.UserID = MPLicense.Config.GetUserID(), New Xpo.SortProperty("CalendarOrder", Xpo.DB.SortingDirection.Ascending))
+        _modelMyCalendarViewers = New Xpo.XPCollection(Of CalendarVisibility)(uow, CalendarVisibility.Fields.Practitioner = MPLicense.Config.GetUserID())
     End Sub
 
     Public ReadOnly Property ModelCalendars As Xpo.XPCollection(Of CalendarVisibility)

@@ -61,7 +61,7 @@ Public Class Options_CalendarsPresenter
         ' calendar.
         _ModelMycalendarViewers = New Xpo.XPCollection(Of Data.CalendarVisibility)(
                 uOWCalVis,
-                Data.CalendarVisibility.Fields.Practitioner = _view.UserID)
+                Data.CalendarVisibility.Fields.Practitioner = _view.UserID) With {.DeleteObjectOnRemove = True}
     End Sub
 
     Private _ModelMycalendarViewers As DevExpress.Xpo.XPCollection(Of Data.CalendarVisibility)
@@ -90,7 +90,7 @@ Public Class Options_CalendarsPresenter
     Public Sub Delete_MyCalendarViewer()
         ' Uses the row currently selected on the view. Nothing is saved until
         ' Update_MyCalendarViewers runs.
-        _ModelMycalendarViewers.Remove(_view.Calendar)
+        _ModelMycalendarViewers.Remove(_view.MyCalendarViewer)
     End Sub
 
 

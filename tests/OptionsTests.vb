@@ -92,7 +92,7 @@ Public Class OptionsTests
     End Sub
 
     <Fact>
-    Public Sub MyCalendarsComeInOrderAndEditsAreSaved()
+    Public Sub MyCalendarsComeInOrderAndEditsAndViewerDeletionsAreSaved()
         ArrangeCalendars()
         Dim view = Substitute.For(Of IOptions_Calendar)()
         view.UserID.Returns(1)
@@ -104,6 +104,25 @@ Public Class OptionsTests
         presenter.Update_MyCalendarViewers()
         presenter.RefreshCalendarList()
         Assert.Equal({2, 3}, presenter.ModelCalendars.Select(Function(c) c.Practitioner.UserID))
+
+        view.Calendar = presenter.ModelCalendars(0)
+        view.MyCalendarViewer = presenter.ModelMycalendarViewers(0)
+        presenter.Delete_MyCalendarViewer()
+        presenter.Update_MyCalendarViewers()
+        Assert.Empty(presenter.ModelMycalendarViewers)
+        Assert.Equal({"1>2", "1>3"}, New XPCollection(Of CalendarVisibility)(NewUow()).Select(Function(c) $"{c.User.UserID}>{c.Practitioner.UserID}").OrderBy(Function(s) s))
+    End Sub
+
+    <Fact>
+    Public Sub CancelRejectsEditsToTheLoggedInUsersCalendars()
+        ArrangeCalendars()
+        MPLicense.Config.SetRegistryValue("UserID", "1")
+        Dim presenter As New OptionsPresenter(Substitute.For(Of IOptions)())
+        presenter.ModelCalendars(0).CalendarOrder = 9
+        presenter.ModelMycalendarViewers(0).CalendarReadOnly = True
+        presenter.CancelCalendarUpdates()
+        Assert.Equal({"3:1", "2:2"}, presenter.ModelCalendars.Select(Function(c) $"{c.Practitioner.UserID}:{c.CalendarOrder}"))
+        Assert.Equal({"2:False"}, presenter.ModelMycalendarViewers.Select(Function(c) $"{c.User.UserID}:{c.CalendarReadOnly}"))
     End Sub
 
     <Fact>
