@@ -122,14 +122,14 @@ Public Class Config
         Return getDBOptionValue("Country", "AU")
     End Function
 
-    ''' <summary>Folder where client documents are stored on this computer (registry value "DocumentStorageLocal").</summary>
+    ''' <summary>Folder where client documents are stored on this computer (registry value "LocalDocumentFolder").</summary>
     Public Shared Function getDocumentStorageLocal() As String
-        Return GetSetting("DocumentStorageLocal", Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "vellaLix", "Documents"))
+        Return GetSetting("LocalDocumentFolder", Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "vellaLix", "Documents"))
     End Function
 
-    ''' <summary>Shared network folder for client documents (registry value "DocumentStorageNetwork"); empty when none.</summary>
+    ''' <summary>Shared network folder for client documents (registry value "RemoteDocumentPath"); empty when none.</summary>
     Public Shared Function getDocumentStorageNetwork() As String
-        Return GetSetting("DocumentStorageNetwork", String.Empty)
+        Return GetSetting("RemoteDocumentPath", String.Empty)
     End Function
 
     ''' <summary>Whether deceased (inactive) clients appear in client lists (registry value of the same name).</summary>
@@ -147,8 +147,8 @@ Public Class Config
 #Region "Database"
 
     ''' <summary>
-    ''' The database server's name: the registry value "SQLServer" (default 127.0.0.1), or this computer's
-    ''' name when that value is this computer's loopback address.
+    ''' The database server's name: the registry value "LocalSQLServer" (default 127.0.0.1), or this computer's
+    ''' name when that value is this computer's loopback address or "." (".\instance").
     ''' </summary>
     Public Shared Function getLocalSQLServer() As String
         Dim host As String = DatabaseHost()
@@ -156,13 +156,16 @@ Public Class Config
         Return host
     End Function
 
+    ''' <summary>"." or ".\instance" (this computer, as SQL Server names it) is the local PostgreSQL.</summary>
     Private Shared Function DatabaseHost() As String
-        Return GetSetting("SQLServer", "127.0.0.1")
+        Dim server As String = GetSetting("LocalSQLServer", "127.0.0.1")
+        If server = "." OrElse server.StartsWith(".\") Then Return "127.0.0.1"
+        Return server
     End Function
 
-    ''' <summary>The database name (registry value "DBName", default vellalix).</summary>
+    ''' <summary>The database name (registry value "LocalDBName", default vellalix).</summary>
     Public Shared Function getLocalDBName() As String
-        Return GetSetting("DBName", "vellalix")
+        Return GetSetting("LocalDBName", "vellalix")
     End Function
 
     ''' <summary>The name of the database service (registry value "InstanceName", default postgresql).</summary>
@@ -179,8 +182,8 @@ Public Class Config
         Dim builder As New NpgsqlConnectionStringBuilder()
         builder.Host = DatabaseHost()
         builder.Database = getLocalDBName()
-        builder.Username = GetSetting("DBUser", "postgres")
-        builder.Password = GetSetting("DBPassword", "postgres")
+        builder.Username = GetSetting("LocalDBUsername", "postgres")
+        builder.Password = Decrypt(GetSetting("LocalDBPassword", Encrypt("postgres", True)), True)
         Return builder.ConnectionString
     End Function
 

@@ -53,16 +53,21 @@ Public Class DatabaseBackupCommand
 
     Private Sub Backup(databaseName As String, backupFile As String)
         If Path.DirectorySeparatorChar <> "\"c Then backupFile = backupFile.Replace("\"c, Path.DirectorySeparatorChar)
-        Dim info As New ProcessStartInfo("pg_dump") With {
-            .Arguments = String.Format("-h ""{0}"" -U ""{1}"" -F c -f ""{2}"" ""{3}""", _builder.Host, _builder.Username, backupFile, databaseName),
+        RunTool("pg_dump", String.Format("-F c -f ""{0}"" ""{1}""", backupFile, databaseName), _builder)
+    End Sub
+
+    ''' <summary>Runs a PostgreSQL program (pg_dump, pg_restore) on the connection's server as its user; a failure throws.</summary>
+    Public Shared Sub RunTool(program As String, arguments As String, connection As NpgsqlConnectionStringBuilder)
+        Dim info As New ProcessStartInfo(program) With {
+            .Arguments = String.Format("-h ""{0}"" -U ""{1}"" ", connection.Host, connection.Username) & arguments,
             .UseShellExecute = False,
             .RedirectStandardError = True,
             .CreateNoWindow = True}
-        info.EnvironmentVariables("PGPASSWORD") = _builder.Password
+        info.EnvironmentVariables("PGPASSWORD") = connection.Password
         Using p As Process = Process.Start(info)
             Dim errors As String = p.StandardError.ReadToEnd()
             p.WaitForExit()
-            If p.ExitCode <> 0 Then Throw New IOException("The database backup failed: " & errors)
+            If p.ExitCode <> 0 Then Throw New IOException(program & " failed: " & errors)
         End Using
     End Sub
 

@@ -9,8 +9,8 @@ Imports vellaLix.Data
 Module Program
 
     Sub Main(args As String())
-        MPLicense.Config.SetRegistryValue("SQLServer", "127.0.0.1")
-        MPLicense.Config.SetRegistryValue("DBName", If(args.Length > 0, args(0), "vellalix_example"))
+        MPLicense.Config.SetRegistryValue("LocalSQLServer", "127.0.0.1")
+        MPLicense.Config.SetRegistryValue("LocalDBName", If(args.Length > 0, args(0), "vellalix_example"))
         Database.Connect()
 
         ' The practice's user logs in; the role may see every client (permission 4000).

@@ -311,7 +311,7 @@ Public Class MPSettings
             ' and the Boolean assignment turns them back into True and False.
             Me.TimeRulerScaleShowMinutes = .GetInt32(STR_TimeRulerScaleShowMinutes)
             Me.UseConsultTypeColours = .GetBoolean(STR_UseConsultTypeColours)
-            Me.UsePersonalClientLayout = .GetBoolean(STR_UsePersonalClientLayout)
+            Me.UsePersonalClientLayout = .GetInt32(STR_UsePersonalClientLayout)
             Me.UserCurrentLocation = .GetInt32(STR_UserCurrentLocation)
             Me.UserEmailAddress = .GetString(STR_UserEmailAddress)
             Me.UserFiles = .GetString(STR_UserFiles)

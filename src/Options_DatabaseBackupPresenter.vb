@@ -243,6 +243,7 @@ Public Class Options_DatabaseBackupPresenter
     Private Function SettingsRestore(FileToRestore As String) As Boolean
         _view.StatusBarText = "Unzipping backup files..."
         Unzipper(FileToRestore, IO.Directory.GetParent(_view.SettingsAndTemplatesLocation).FullName)
+        Return True
     End Function
 
     Private Sub Unzipper(FileName As String, UnzipLocation As String)
@@ -306,7 +307,7 @@ Public Class Options_DatabaseBackupPresenter
                         entryName = fi.Name
                     Else
                         ' Create the file or folder entries in the zip using relative paths
-                        entryName = ZipEntry.CleanName(filename)
+                        entryName = ZipEntry.CleanName(filename.Substring(Path.GetDirectoryName(folderName).Length))
                     End If
 
                     Dim newEntry As New ZipEntry(entryName)
@@ -351,6 +352,7 @@ Public Class Options_DatabaseBackupPresenter
         RestoreLocation = IO.Directory.GetParent(_view.DocumentStorageLocal).FullName
         _view.StatusBarText = "Unzipping backup files..."
         Unzipper(FileToRestore, RestoreLocation)
+        Return True
     End Function
 
 

@@ -42,7 +42,7 @@ Public Class ClientsContactsTests
     <Fact>
     Public Sub DocumentIsCopiedToTheClientFolderAndRecordedWithoutOverwriting()
         Dim root = Path.Combine(Path.GetTempPath(), "cli-docs-" & Guid.NewGuid().ToString("N"))
-        MPLicense.Config.SetRegistryValue("DocumentStorageLocal", root)
+        MPLicense.Config.SetRegistryValue("LocalDocumentFolder", root)
         Try
             Dim c = NewClient()
             Dim source = Path.Combine(Path.GetTempPath(), "cli-" & Guid.NewGuid().ToString("N"))
@@ -75,14 +75,14 @@ Public Class ClientsContactsTests
                              End Sub)
             Assert.Contains("CRC for Client File", File.ReadAllText(Path.Combine(source, "log", "copy.log")))
         Finally
-            MPLicense.Config.SetRegistryValue("DocumentStorageLocal", "")
+            MPLicense.Config.SetRegistryValue("LocalDocumentFolder", "")
         End Try
     End Sub
 
     <Fact>
     Public Sub MissingDocumentIsReportedAndNotRecorded()
         Dim root = Path.Combine(Path.GetTempPath(), "cli-docs-" & Guid.NewGuid().ToString("N"))
-        MPLicense.Config.SetRegistryValue("DocumentStorageLocal", root)
+        MPLicense.Config.SetRegistryValue("LocalDocumentFolder", root)
         Try
             Dim c = NewClient()
             Dim view = Substitute.For(Of IClientDocumentAdd)()
@@ -96,7 +96,7 @@ Public Class ClientsContactsTests
             Assert.Equal("", result)
             Assert.Empty(New XPCollection(Of Contacts)(NewUow()))
         Finally
-            MPLicense.Config.SetRegistryValue("DocumentStorageLocal", "")
+            MPLicense.Config.SetRegistryValue("LocalDocumentFolder", "")
         End Try
     End Sub
 

@@ -14,7 +14,7 @@ Public Class MessagingClientEmailTests
     ''' <summary>User 5 logged in, client Ann, document storage in a fresh folder, and the e-mail view set on Ann.</summary>
     Private Function ArrangeView() As IClientEmailAdd
         MPLicense.Config.SetRegistryValue("UserID", "5")
-        MPLicense.Config.SetRegistryValue("DocumentStorageLocal", _storage)
+        MPLicense.Config.SetRegistryValue("LocalDocumentFolder", _storage)
         Using uow = NewUow()
             Dim user As New Users(uow) With {.UserID = 5}
             _ann = New Client(uow) With {.FirstName = "Ann", .LastName = "Lee"}.ClientGUID
@@ -73,7 +73,7 @@ Public Class MessagingClientEmailTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Microsoft.Office.Interop.Outlook.Application.CurrentExplorer.Selection.Clear()
-        MPLicense.Config.SetRegistryValue("DocumentStorageLocal", "")
+        MPLicense.Config.SetRegistryValue("LocalDocumentFolder", "")
         If Directory.Exists(_storage) Then Directory.Delete(_storage, True)
     End Sub
 

@@ -20,8 +20,8 @@ Public Class MoreClientTests
     Public Sub PhotoIsKeptLocallyAndOnTheNetworkShareThenRemoved()
         Dim root = Path.Combine(Path.GetTempPath(), "more-photo-" & Guid.NewGuid().ToString("N"))
         Dim c = Arrange(NewUow())
-        MPLicense.Config.SetRegistryValue("DocumentStorageLocal", Path.Combine(root, "local"))
-        MPLicense.Config.SetRegistryValue("DocumentStorageNetwork", Path.Combine(root, "net"))
+        MPLicense.Config.SetRegistryValue("LocalDocumentFolder", Path.Combine(root, "local"))
+        MPLicense.Config.SetRegistryValue("RemoteDocumentPath", Path.Combine(root, "net"))
         MPLicense.Config.SetRegistryValue("NetworkVersion", "True")
         Try
             Directory.CreateDirectory(root)
@@ -49,7 +49,7 @@ Public Class MoreClientTests
             Assert.All(stored, Sub(f) Assert.False(File.Exists(f), f))
             Assert.Null(presenter.LoadClientImage())
         Finally
-            For Each key In {"DocumentStorageLocal", "DocumentStorageNetwork", "NetworkVersion"}
+            For Each key In {"LocalDocumentFolder", "RemoteDocumentPath", "NetworkVersion"}
                 MPLicense.Config.SetRegistryValue(key, "")
             Next
             Diagnostics.Process.Start("rm", $"-rf ""{root}""").WaitForExit()
@@ -143,7 +143,7 @@ Public Class MoreClientTests
     <Fact>
     Public Sub DocumentWithADoubledExtensionIsStoredUnderItsPlainName()
         Dim root = Path.Combine(Path.GetTempPath(), "more-docs-" & Guid.NewGuid().ToString("N"))
-        MPLicense.Config.SetRegistryValue("DocumentStorageLocal", root)
+        MPLicense.Config.SetRegistryValue("LocalDocumentFolder", root)
         Try
             Dim c = Arrange(NewUow())
             Directory.CreateDirectory(root)
@@ -161,7 +161,7 @@ Public Class MoreClientTests
             Assert.Equal($"\{c.ClientGUID}\scan.pdf", New XPCollection(Of Contacts)(NewUow()).Single().DocumentLocation)
             Assert.Equal("scan", File.ReadAllText(Path.Combine(root, c.ClientGUID.ToString(), "scan.pdf")))
         Finally
-            MPLicense.Config.SetRegistryValue("DocumentStorageLocal", "")
+            MPLicense.Config.SetRegistryValue("LocalDocumentFolder", "")
             If Directory.Exists(root) Then Directory.Delete(root, True)
         End Try
     End Sub

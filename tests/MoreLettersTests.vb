@@ -13,7 +13,7 @@ Public Class MoreLettersTests
     ''' <summary>User 5 logged in, client Ann with an e-mail address, document storage in a fresh folder, and the letter editor's view on Ann.</summary>
     Private Function NewView() As ITemplateEditorTX
         Directory.CreateDirectory(_folder)
-        MPLicense.Config.SetRegistryValue("DocumentStorageLocal", _storage)
+        MPLicense.Config.SetRegistryValue("LocalDocumentFolder", _storage)
         Dim uow = NewUow()
         LogIn(uow, 5)
         Dim ann As New Client(uow) With {.FirstName = "Ann", .LastName = "Lee", .ClientEntryTypeID = 1}
@@ -35,7 +35,7 @@ Public Class MoreLettersTests
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        MPLicense.Config.SetRegistryValue("DocumentStorageLocal", "")
+        MPLicense.Config.SetRegistryValue("LocalDocumentFolder", "")
         If Directory.Exists(_folder) Then Directory.Delete(_folder, True)
     End Sub
 

@@ -153,26 +153,35 @@ Public Class OptionsTests
     End Sub
 
     <Fact>
-    Public Sub SettingsBackupLeavesOutSdfFilesWhichADocumentsBackupKeeps()
+    Public Sub SettingsAndDocumentBackupsRestoreDeletedAndChangedFilesInPlaceAndOnlyDocumentsKeepSdfFiles()
         Dim root = IO.Path.Combine(IO.Path.GetTempPath(), "opt-files-" & Guid.NewGuid().ToString("N"))
         Dim source = IO.Path.Combine(root, "source")
         IO.Directory.CreateDirectory(IO.Path.Combine(source, "sub"))
         IO.File.WriteAllText(IO.Path.Combine(source, "Settings.sdf"), "x")
-        IO.File.WriteAllText(IO.Path.Combine(source, "sub", "letter.rtf"), "x")
         MPLicense.Config.SetRegistryValue("DatabaseBackupLocation", IO.Path.Combine(root, "backups"))
+        Dim view = Substitute.For(Of IOptions_DatabaseBackup)()
+        view.SettingsAndTemplatesLocation.Returns(source)
+        view.DocumentStorageLocal.Returns(source)
         Try
-            Dim presenter As New Options_DatabaseBackupPresenter()
-            Using boxes As New MessageBoxes(Windows.Forms.DialogResult.Yes)
-                presenter.SettingsBackup(source)
-                presenter.DocumentBackup(source, "Local")
-            End Using
-            Dim entries = Function(pattern As String)
-                              Using archive As New ICSharpCode.SharpZipLib.Zip.ZipFile(Assert.Single(IO.Directory.GetFiles(IO.Path.Combine(root, "backups"), pattern)))
-                                  Return archive.Cast(Of ICSharpCode.SharpZipLib.Zip.ZipEntry)().Select(Function(e) IO.Path.GetFileName(e.Name)).OrderBy(Function(n) n, StringComparer.Ordinal).ToArray()
-                              End Using
-                          End Function
-            Assert.Equal({"letter.rtf"}, entries("mpSettings_*.zip"))
-            Assert.Equal({"Settings.sdf", "letter.rtf"}, entries("mpDocs_local_*.zip"))
+            Dim presenter As New Options_DatabaseBackupPresenter(view)
+            For Each kind In {"Settings", "Documents"}
+                IO.File.WriteAllText(IO.Path.Combine(source, "a.txt"), "a")
+                IO.File.WriteAllText(IO.Path.Combine(source, "sub", "letter.rtf"), "b")
+                Using boxes As New MessageBoxes(Windows.Forms.DialogResult.Yes)
+                    If kind = "Settings" Then presenter.SettingsBackup(source) Else presenter.DocumentBackup(source, "Local")
+                End Using
+                Dim zip = IO.Directory.GetFiles(IO.Path.Combine(root, "backups"), If(kind = "Settings", "mpSettings_*.zip", "mpDocs_local_*.zip")).Single()
+                Using archive As New ICSharpCode.SharpZipLib.Zip.ZipFile(zip)
+                    Assert.Equal(If(kind = "Settings", {"source/a.txt", "source/sub/letter.rtf"}, {"source/Settings.sdf", "source/a.txt", "source/sub/letter.rtf"}),
+                                 archive.Cast(Of ICSharpCode.SharpZipLib.Zip.ZipEntry)().Select(Function(e) e.Name).OrderBy(Function(n) n, StringComparer.Ordinal))
+                End Using
+                IO.File.Delete(IO.Path.Combine(source, "a.txt"))
+                IO.File.WriteAllText(IO.Path.Combine(source, "sub", "letter.rtf"), "changed")
+
+                Assert.True(presenter.RestoreFile(zip, kind))
+                Assert.Equal({"a", "b"}, {IO.File.ReadAllText(IO.Path.Combine(source, "a.txt")), IO.File.ReadAllText(IO.Path.Combine(source, "sub", "letter.rtf"))})
+                Assert.Equal({"backups", "source"}, IO.Directory.GetDirectories(root).Select(AddressOf IO.Path.GetFileName).OrderBy(Function(n) n))
+            Next
         Finally
             MPLicense.Config.SetRegistryValue("DatabaseBackupLocation", "")
             IO.Directory.Delete(root, True)
@@ -199,5 +208,81 @@ Public Class OptionsTests
             Next
         End Try
     End Sub
+
+    <Fact>
+    Public Sub DatabaseChosenInTheSettingsIsTheOneConnectedToAlsoAfterALoadAndSave()
+        Dim uow = NewUow()
+        LogIn(uow, 5, 4000)
+        Dim ada As New Client(uow) With {.FirstName = "Ada", .LastName = "Lovelace", .ClientEntryTypeID = 1}
+        uow.CommitChanges()
+        Dim found = Function() New ClientSearchPresenterNew(Substitute.For(Of IClientSearchNew)(), ClientSearchPresenterNew.SearchByOption.All, "").GetClientsByAll("Lovelace", Nothing).Rows.Count
+        Dim settings As New MPSettings()
+        settings.LoadSettings()
+        Dim chosen = settings.LocalDBName
+        settings.LocalSQLServer = ".\MP"
+        settings.LocalDBPassword = "postgres"
+        settings.LocalDBName = TemplateName
+        settings.SaveSettings()
+        Assert.Equal(0, found())
+
+        settings.LocalDBName = chosen
+        settings.SaveSettings()
+        Dim reloaded As New MPSettings()
+        reloaded.LoadSettings()
+        reloaded.SaveSettings()
+        Assert.Equal(1, found())
+    End Sub
+
+    <Fact>
+    Public Sub PersonalClientLayoutComesBackFromTheSerialiser()
+        Dim file = IO.Path.GetTempFileName()
+        Dim settings As New MPSettings()
+        settings.LoadSettings()
+        settings.UsePersonalClientLayout = 1
+        Dim serialiser As New Serialiser()
+        serialiser.SerializeObject(file, settings)
+        Assert.Equal(1, serialiser.DeSerializeObject(file).UsePersonalClientLayout)
+        IO.File.Delete(file)
+    End Sub
+
+    <Fact>
+    Public Sub DatabaseRestoreBringsBackADeletedClient()
+        Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), "opt-dbrestore-" & Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(folder)
+        Dim uow = NewUow()
+        Dim ada As New Client(uow) With {.FirstName = "Ada", .LastName = "Lovelace", .ClientEntryTypeID = 1}
+        uow.CommitChanges()
+        Try
+            Assert.True(New Options_DatabaseBackupPresenter(Substitute.For(Of IOptions_DatabaseBackup)()).DatabaseBackup(folder, False))
+            uow.Delete(ada)
+            uow.CommitChanges()
+            Assert.Empty(New XPCollection(Of Client)(NewUow()))
+
+            ' The program's part runs as a program (RestoreProgram), so that the updater it starts is in its folder.
+            Dim info As New ProcessStartInfo(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "vellaLix.Tests.exe"),
+                                             $"""{IO.Directory.GetFiles(folder, "*.zip").Single()}"" ""{folder}""") With {.UseShellExecute = False}
+            Using restore = Process.Start(info)
+                restore.WaitForExit()
+                Assert.Equal(0, restore.ExitCode)
+            End Using
+            Assert.Equal({"Ada Lovelace"}, New XPCollection(Of Client)(NewUow()).Select(Function(c) c.FirstName & " " & c.LastName))
+        Finally
+            IO.Directory.Delete(folder, True)
+        End Try
+    End Sub
+
+End Class
+
+''' <summary>
+''' The program's part in a database restore, as a program of its own (vellaLix.Tests.exe zip folder): the restore starts
+''' mpnetworkdbupdater.exe from the program's folder, which for a test run is the test host's, not the tests'.
+''' </summary>
+Public NotInheritable Class RestoreProgram
+
+    Shared Function Main(args As String()) As Integer
+        Dim view = Substitute.For(Of IOptions_DatabaseBackup)()
+        view.BackupLocation.Returns(args(1))
+        Return If(New Options_DatabaseBackupPresenter(view).RestoreFile(args(0), "Databases"), 0, 1)
+    End Function
 
 End Class

@@ -37,6 +37,7 @@ Public Class RulesLoginTests
 
         Dim presenter As New Options_AdminAuthorisePresenter(view, 3001)
 
+        Assert.Throws(Of NullReferenceException)(Function() presenter.Authenticate(6, "boss"))
         Assert.Equal({5}, listed.Cast(Of Users)().Select(Function(u) u.UserID).ToArray())
         Assert.True(presenter.Authenticate(5, "boss"))
         Assert.False(presenter.Authenticate(5, "Boss"))

@@ -9,20 +9,22 @@ Imports Npgsql
 Public MustInherit Class DatabaseTest
 
     Private Shared ReadOnly DatabaseName As String = If(Environment.GetEnvironmentVariable("VELLALIX_TEST_DB"), "vellalix_test")
-    Private Shared ReadOnly TemplateName As String = DatabaseName & "_template"
+    Protected Shared ReadOnly TemplateName As String = DatabaseName & "_template"
     Private Shared _templateReady As Boolean
 
     Protected Sub New()
-        MPLicense.Config.SetRegistryValue("SQLServer", "127.0.0.1")
+        MPLicense.Config.SetRegistryValue("LocalSQLServer", "127.0.0.1")
+        MPLicense.Config.SetRegistryValue("LocalDBUsername", "postgres")
+        MPLicense.Config.SetRegistryValue("LocalDBPassword", MPLicense.Config.Encrypt("postgres", True))
         MPLicense.Config.SetRegistryValue("UserID", "0")
         If Not _templateReady Then
             Recreate(TemplateName, "")
-            MPLicense.Config.SetRegistryValue("DBName", TemplateName)
+            MPLicense.Config.SetRegistryValue("LocalDBName", TemplateName)
             vellaLix.Data.Database.Connect()
             _templateReady = True
         End If
         Recreate(DatabaseName, " TEMPLATE " & TemplateName)
-        MPLicense.Config.SetRegistryValue("DBName", DatabaseName)
+        MPLicense.Config.SetRegistryValue("LocalDBName", DatabaseName)
         vellaLix.Data.Database.Connect()
     End Sub
 

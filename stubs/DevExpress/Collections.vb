@@ -173,12 +173,12 @@ Namespace DevExpress.Xpo
             Return removed
         End Function
 
-        ''' <summary>The object of the collection with that key, or Nothing.</summary>
+        ''' <summary>The object of the collection with that key, or Nothing; objects marked deleted are left out, as XPO does.</summary>
         Protected Function BaseLookup(key As Object) As Object
             Dim k = _classInfo.KeyProperty
             If k Is Nothing OrElse key Is Nothing Then Return Nothing
             Dim wanted = XPMemberInfo.ConvertTo(If(TypeOf key Is PersistentBase, SqlBuilder.KeyOf(key), key), k.MemberType)
-            Return Items().FirstOrDefault(Function(o) wanted.Equals(k.GetValue(o)))
+            Return Items(True).FirstOrDefault(Function(o) wanted.Equals(k.GetValue(o)))
         End Function
 
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
