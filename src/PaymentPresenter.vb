@@ -552,7 +552,7 @@ WHERE
                     Dim currentGuid As Guid = GLPaymentDSExistingRecords(paymentItem).GLPaymentForGLGUID.GLGUID
                     If currentGuid.Equals(CType(row.Item("InvoiceGUID"), Guid)) Then
                         GLPaymentDSExistingRecords(paymentItem).AmountPaid = CType(row.Item("PaidAmount"), Decimal)
-                        GLPaymentDSExistingRecords(paymentItem).GeneralLedgerPaymentGST = CType(row.Item("PaidGSTAmount"), Decimal)
+                        GLPaymentDSExistingRecords(paymentItem).GeneralLedgerPaymentGST = CType(If(IsDBNull(row.Item("PaidGSTAmount")), 0, row.Item("PaidGSTAmount")), Decimal)
                         foundExistingInDS = True
                         Exit For
                     End If

@@ -39,6 +39,7 @@ Public Class BillingPaymentTests
             If outstanding("InvoiceID") = 2 Then row("PaidGSTAmount") = 5D
         Next
         presenter.SavePaymentDetail(_view.InvoicesToBePaid)
+        presenter.SavePaymentDetail(_view.InvoicesToBePaid) ' saved again: the links now exist
 
         Dim uow = NewUow()
         Dim payment = uow.FindObject(Of GeneralLedger)(CriteriaOperator.Parse("GLTransactionTypeID = 1"))
