@@ -184,7 +184,8 @@ Public Class Config
         builder.Host = DatabaseHost()
         builder.Database = getLocalDBName()
         builder.Username = GetSetting("LocalDBUsername", "postgres")
-        builder.Password = Decrypt(GetSetting("LocalDBPassword", Encrypt("postgres", True)), True)
+        Dim password As String = GetSetting("LocalDBPassword", "")
+        builder.Password = If(password = "", "postgres", Decrypt(password, True))
         Return builder.ConnectionString
     End Function
 
