@@ -148,7 +148,7 @@ Public Class Config
 #Region "Database"
 
     ''' <summary>
-    ''' The database server's name: the registry value "LocalSQLServer" (default 127.0.0.1), or this computer's
+    ''' The database server's name: the registry value "LocalSQLServer" (default .\MP), or this computer's
     ''' name when that value is this computer's loopback address or "." (".\instance").
     ''' </summary>
     Public Shared Function getLocalSQLServer() As String
@@ -159,14 +159,15 @@ Public Class Config
 
     ''' <summary>"." or ".\instance" (this computer, as SQL Server names it) is the local PostgreSQL.</summary>
     Private Shared Function DatabaseHost() As String
-        Dim server As String = GetSetting("LocalSQLServer", "127.0.0.1")
+        ' The defaults of LocalSQLServer, LocalDBName, LocalDBUsername and LocalDBPassword are MPSettings.LoadSettings' built-in values.
+        Dim server As String = GetSetting("LocalSQLServer", ".\MP")
         If server = "." OrElse server.StartsWith(".\") Then Return "127.0.0.1"
         Return server
     End Function
 
-    ''' <summary>The database name (registry value "LocalDBName", default vellalix).</summary>
+    ''' <summary>The database name (registry value "LocalDBName", default vellaLix).</summary>
     Public Shared Function getLocalDBName() As String
-        Return GetSetting("LocalDBName", "vellalix")
+        Return GetSetting("LocalDBName", "vellaLix")
     End Function
 
     ''' <summary>The name of the database service (registry value "InstanceName", default postgresql).</summary>
@@ -183,9 +184,9 @@ Public Class Config
         Dim builder As New NpgsqlConnectionStringBuilder()
         builder.Host = DatabaseHost()
         builder.Database = getLocalDBName()
-        builder.Username = GetSetting("LocalDBUsername", "postgres")
+        builder.Username = GetSetting("LocalDBUsername", "vellaLixApp")
         Dim password As String = GetSetting("LocalDBPassword", "")
-        builder.Password = If(password = "", "postgres", Decrypt(password, True))
+        builder.Password = If(password = "", "DB_PASSWORD_PLACEHOLDER", Decrypt(password, True))
         Return builder.ConnectionString
     End Function
 

@@ -253,6 +253,17 @@ Public Class OptionsTests
     End Sub
 
     <Fact>
+    Public Sub OptionsSavedUnchangedWithNoDatabaseAccountStoredKeepTheConnection()
+        MPLicense.Config.SetRegistryValue("LocalDBUsername", "")
+        MPLicense.Config.SetRegistryValue("LocalDBPassword", "")
+        MPLicense.Config.setDBOptionValue("Country", "NZ")
+        Dim settings As New MPSettings()
+        settings.LoadSettings()
+        settings.SaveSettings()
+        Assert.Equal("NZ", MPLicense.Config.getDBOptionValue("Country", "AU"))
+    End Sub
+
+    <Fact>
     Public Sub PersonalClientLayoutComesBackFromTheSerialiser()
         Dim file = IO.Path.GetTempFileName()
         Dim settings As New MPSettings()
