@@ -219,12 +219,16 @@ Public Class Config
 
     Public Shared Sub setDBOptionValue(optionName As String, value As String)
         Using conn As NpgsqlConnection = OpenOptionsConnection()
-            Using cmd As New NpgsqlCommand("INSERT INTO " & OptionsTable & " (optionname, optionvalue) VALUES (@name, @value) " &
-                                           "ON CONFLICT (optionname) DO UPDATE SET optionvalue = EXCLUDED.optionvalue", conn)
-                cmd.Parameters.AddWithValue("name", optionName)
-                cmd.Parameters.AddWithValue("value", If(CObj(value), DBNull.Value))
-                cmd.ExecuteNonQuery()
-            End Using
+            StoreOption(conn, optionName, value)
+        End Using
+    End Sub
+
+    Private Shared Sub StoreOption(conn As NpgsqlConnection, optionName As String, value As String)
+        Using cmd As New NpgsqlCommand("INSERT INTO " & OptionsTable & " (optionname, optionvalue) VALUES (@name, @value) " &
+                                       "ON CONFLICT (optionname) DO UPDATE SET optionvalue = EXCLUDED.optionvalue", conn)
+            cmd.Parameters.AddWithValue("name", optionName)
+            cmd.Parameters.AddWithValue("value", If(CObj(value), DBNull.Value))
+            cmd.ExecuteNonQuery()
         End Using
     End Sub
 
@@ -263,7 +267,7 @@ Public Class Config
                     Dim value As Object = cmd.ExecuteScalar()
                     If value IsNot Nothing AndAlso Not IsDBNull(value) Then Long.TryParse(CStr(value), nextID)
                 End Using
-                StoreNextClientID(conn, nextID + 1)
+                StoreOption(conn, "NextClientID", (nextID + 1).ToString())
                 tx.Commit()
                 Return nextID.ToString("000000")
             End Using
@@ -284,17 +288,9 @@ Public Class Config
                         End While
                     End Using
                 End Using
-                StoreNextClientID(conn, highest + 1)
+                StoreOption(conn, "NextClientID", (highest + 1).ToString())
                 tx.Commit()
             End Using
-        End Using
-    End Sub
-
-    Private Shared Sub StoreNextClientID(conn As NpgsqlConnection, nextID As Long)
-        Using cmd As New NpgsqlCommand("INSERT INTO " & OptionsTable & " (optionname, optionvalue) VALUES ('NextClientID', @value) " &
-                                       "ON CONFLICT (optionname) DO UPDATE SET optionvalue = EXCLUDED.optionvalue", conn)
-            cmd.Parameters.AddWithValue("value", nextID.ToString())
-            cmd.ExecuteNonQuery()
         End Using
     End Sub
 
