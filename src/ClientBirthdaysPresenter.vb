@@ -21,7 +21,8 @@ Public Class ClientBirthdaysPresenter
         _view.EndDate = EndDate
     End Sub
     ''' <summary>
-    ''' Returns Nothing when no rows come back, and also when an error occurs before the first row.
+    ''' Returns Nothing when no rows come back. An error is shown to the user and also gives Nothing,
+    ''' never the rows read before it.
     ''' </summary>
     Public Function GetClientBirthdays(Optional ByVal startDate As Date = #1/1/1900#, Optional ByVal endDate As Date = #1/1/1900#) As DataTable
 
@@ -73,14 +74,15 @@ Public Class ClientBirthdaysPresenter
                     Dim cols(dt.Columns.Count - 1) As Object
                     myReader.GetValues(cols)
                     newRow.ItemArray = cols
-                    ' A null DateOfBirth makes CDate throw. The empty Catch then returns only the
-                    ' rows added so far.
+                    ' A null DateOfBirth makes CDate throw, which the Catch below reports.
                     newRow.Item("ClientAge") = Client.CalculateAge(CDate(newRow.Item("DateOfBirth")))
                     newRow.Item("ClientFirstLastName") = String.Format("{0} {1}", newRow.Item("FirstName"), newRow.Item("LastName"))
                     dt.Rows.Add(newRow)
                 End While
             End With
-        Catch
+        Catch ex As Exception
+            XtraMessageBox.Show(ex.Message, "GetClientBirthdays")
+            dt = Nothing
         Finally
             ' Runs even when opening the connection failed.
             myCommand.Connection.Close()

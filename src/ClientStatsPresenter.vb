@@ -136,42 +136,45 @@ Public Class ClientStatsPresenter
         End Select
 
         conn.Connection.Open()
-        Dim rdr As IDataReader = conn.ExecuteReader()
-        Dim ds As New DataSet
-        Dim dt As DataTable = Nothing
+        Try
+            Dim rdr As IDataReader = conn.ExecuteReader()
+            Dim ds As New DataSet
+            Dim dt As DataTable = Nothing
 
-        ' The table is built from the reader's schema on the first row. A query with no rows
-        ' therefore leaves dt as Nothing rather than an empty table.
-        Do While rdr.Read
+            ' The table is built from the reader's schema on the first row. A query with no rows
+            ' therefore leaves dt as Nothing rather than an empty table.
+            Do While rdr.Read
 
-            If IsNothing(dt) Then
-                dt = New DataTable
-                Dim schemaTable As DataTable = rdr.GetSchemaTable()
-                For Each row As DataRow In schemaTable.Rows
-                    ' Column types come from the schema's DataType names, which Type.GetType
-                    ' resolves to framework types.
-                    dt.Columns.Add(row("ColumnName").ToString(), System.Type.[GetType](row("DataType").ToString()))
-                Next
+                If IsNothing(dt) Then
+                    dt = New DataTable
+                    Dim schemaTable As DataTable = rdr.GetSchemaTable()
+                    For Each row As DataRow In schemaTable.Rows
+                        ' Column types come from the schema's DataType names, which Type.GetType
+                        ' resolves to framework types.
+                        dt.Columns.Add(row("ColumnName").ToString(), System.Type.[GetType](row("DataType").ToString()))
+                    Next
+                End If
+
+                Dim dr As DataRow = dt.NewRow()
+                ' The array is sized to the column count so that GetValues fills every column in
+                ' one call.
+                Dim values(dt.Columns.Count - 1) As Object
+                rdr.GetValues(values)
+                dr.ItemArray = values
+                dt.Rows.Add(dr)
+            Loop
+            If Not IsNothing(dt) Then
+                ds.Tables.Add(dt)
+                _view.reportdata = ds
+            Else
+                ' No rows gives the view Nothing, so callers must treat Nothing as an empty
+                ' report.
+                _view.reportdata = Nothing
             End If
 
-            Dim dr As DataRow = dt.NewRow()
-            ' The array is sized to the column count so that GetValues fills every column in
-            ' one call.
-            Dim values(dt.Columns.Count - 1) As Object
-            rdr.GetValues(values)
-            dr.ItemArray = values
-            dt.Rows.Add(dr)
-        Loop
-        If Not IsNothing(dt) Then
-            ds.Tables.Add(dt)
-            _view.reportdata = ds
-        Else
-            ' No rows gives the view Nothing, so callers must treat Nothing as an empty
-            ' report.
-            _view.reportdata = Nothing
-        End If
-
-        conn.Connection.Close()
+        Finally
+            conn.Connection.Close()
+        End Try
         conn = Nothing
 
     End Sub

@@ -57,42 +57,45 @@ Public Class HIServiceAuditReportPresenter
 
 		cmd.CommandText = sql
 		cmd.Connection.Open()
-		rdr = cmd.ExecuteReader
+		Try
+			rdr = cmd.ExecuteReader
 
-		Dim ds As New DataSet
-		Dim dt As DataTable = Nothing
+			Dim ds As New DataSet
+			Dim dt As DataTable = Nothing
 
-		Do While rdr.Read
-			' Columns are built once from the first row's schema, including ClientName and
-			' UserName.
-			If dt Is Nothing Then
+			Do While rdr.Read
+				' Columns are built once from the first row's schema, including ClientName and
+				' UserName.
+				If dt Is Nothing Then
 
-				dt = New DataTable
-				Dim schema As DataTable = rdr.GetSchemaTable
-				For Each col As DataRow In schema.Rows
-					dt.Columns.Add(col("ColumnName").ToString, System.Type.GetType(col("DataType").ToString))
+					dt = New DataTable
+					Dim schema As DataTable = rdr.GetSchemaTable
+					For Each col As DataRow In schema.Rows
+						dt.Columns.Add(col("ColumnName").ToString, System.Type.GetType(col("DataType").ToString))
 
 
-				Next
+					Next
+				End If
+				Dim dr As DataRow = dt.NewRow
+				Dim rowValues(dt.Columns.Count - 1) As Object
+
+				rdr.GetValues(rowValues)
+				dr.ItemArray = rowValues
+				dt.Rows.Add(dr)
+
+			Loop
+			' No matching entries leaves dt as Nothing, so the view gets Nothing rather than an empty
+			' DataSet.
+			If Not dt Is Nothing Then
+				ds.Tables.Add(dt)
+				_view.reportdata = ds
+			Else
+				_view.reportdata = Nothing
 			End If
-			Dim dr As DataRow = dt.NewRow
-			Dim rowValues(dt.Columns.Count - 1) As Object
 
-			rdr.GetValues(rowValues)
-			dr.ItemArray = rowValues
-			dt.Rows.Add(dr)
-
-		Loop
-		' No matching entries leaves dt as Nothing, so the view gets Nothing rather than an empty
-		' DataSet.
-		If Not dt Is Nothing Then
-			ds.Tables.Add(dt)
-			_view.reportdata = ds
-		Else
-			_view.reportdata = Nothing
-		End If
-
-		cmd.Connection.Close()
+		Finally
+			cmd.Connection.Close()
+		End Try
 		cmd = Nothing
 	End Sub
 

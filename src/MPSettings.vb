@@ -1889,6 +1889,12 @@ Public Class MPSettings
             End If
             SetRegistryValue(STR_ReferralNetCertificateThumbprint, ReferralNetCertificateThumbprint)
             SetRegistryValue(STR_DisableAllReplies, DisableAllReplies)
+            SetRegistryValue(STR_OnlineAppointmentSyncPeriod, OnlineAppointmentSyncPeriod.ToString)
+            SetRegistryValue(STR_OnlineBookingDatabase, OnlineBookingDatabase)
+            SetRegistryValue(STR_OnlineBookingPassword, OnlineBookingPassword)
+            SetRegistryValue(STR_OnlineBookingServer, OnlineBookingServer)
+            SetRegistryValue(STR_OnlineBookingUserName, OnlineBookingUserName)
+            SetRegistryValue(STR_OnlinePractitionerScheduleUpdate, OnlinePractitionerScheduleUpdate.ToString)
             If Not String.IsNullOrEmpty(MYOBUsername) Then
                 Dim x As String = Encrypt(MYOBUsername, True)
                 SetRegistryValue(STR_MYOBUsername, x)
@@ -1908,6 +1914,7 @@ Public Class MPSettings
             SetRegistryValue(STR_ShowDeletedVoidedTransactions, ShowDeletedVoidedTransactions)
             SetRegistryValue(STR_StatementTemplate, StatementTemplate)
             SetRegistryValue(STR_StatementLocationID, StatementLocationID)
+            SetRegistryValue(STR_TyroSiteReference, TyroSiteReference)
             SetRegistryValue(STR_ShowCalendarButtons, ShowCalendarButtons.ToString)
             SetRegistryValue(STR_ShowCalendarNavigationTabs, ShowCalendarNavigationTabs.ToString)
             SetRegistryValue(STR_FTPSiteAddress, FTPSiteAddress)

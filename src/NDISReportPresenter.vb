@@ -124,15 +124,14 @@ Public Class NDISReportPresenter
                         (Not IsDBNull(nDISData1.Rows(l + 1).Item("Quantity"))) AndAlso
                         Not (nDISData1.Rows(l + 1).Item("Quantity").ToString = "") Then
                     ' Example: quantities 2 and 3 with UnitPrice 10 give adjustedPrice 20.
-                    ' With a second Price of 30, UnitPrice becomes (20 + 30) / 5 = 10. The
-                    ' second row's Price is rounded to a whole number first.
+                    ' With a second Price of 30, UnitPrice becomes (20 + 30) / 5 = 10.
                     quantity = CDec(nDISData1.Rows(l).Item("Quantity")) + CDec(nDISData1.Rows(l + 1).Item("Quantity"))
                     If CDec(nDISData1.Rows(l).Item("Quantity")) > 1 Then
                         adjustedPrice = CDec(nDISData1.Rows(l).Item("UnitPrice")) * CDec(nDISData1.Rows(l).Item("Quantity"))
                     Else
                         adjustedPrice = CDec(nDISData1.Rows(l).Item("Price"))
                     End If
-                    nDISData1.Rows(l).Item("UnitPrice") = Math.Round((adjustedPrice + Math.Round(CDec(nDISData1.Rows(l + 1).Item("Price").ToString))) / Math.Round(quantity, 2), 2).ToString
+                    nDISData1.Rows(l).Item("UnitPrice") = Math.Round((adjustedPrice + CDec(nDISData1.Rows(l + 1).Item("Price").ToString)) / Math.Round(quantity, 2), 2).ToString
                 End If
                 If (Not IsDBNull(nDISData1.Rows(l).Item("Hours"))) AndAlso
                         Not (nDISData1.Rows(l).Item("Hours").ToString = "") AndAlso
@@ -141,21 +140,21 @@ Public Class NDISReportPresenter
                     hours1 = nDISData1.Rows(l).Item("Hours").ToString
                     hours2 = nDISData1.Rows(l + 1).Item("Hours").ToString
                     ' Hours hold "h:mm" text, and the minutes come from the last two
-                    ' characters. Above 60 minutes, the first line's rounded UnitPrice is
-                    ' scaled by 1/hours rounded to two places.
+                    ' characters. Above 60 minutes, the first line's price is its hourly
+                    ' UnitPrice times its hours.
                     If CDec(hours1.Substring(0, hours1.IndexOf(":"))) * 60 + CDec(Right(hours1, 2)) > 60 Then
                         totalMinutes = CDec(hours1.Substring(0, hours1.IndexOf(":"))) * 60 + CDec(Right(hours1, 2))
                         'use 1st line's price for adjusting price
-                        adjustedPrice = Math.Round(Math.Round(CDec(nDISData1.Rows(l).Item("UnitPrice"))) * Math.Round(1 / (totalMinutes / 60), 2), 2)
+                        adjustedPrice = Math.Round(CDec(nDISData1.Rows(l).Item("UnitPrice")) * (totalMinutes / 60), 2)
                     Else
                         adjustedPrice = CDec(nDISData1.Rows(l).Item("Price"))
                     End If
                     ' Example: 1:00 and 0:30 give 90 minutes. The first line is not over 60,
                     ' so adjustedPrice is its Price, say 50. With a second Price of 25,
-                    ' UnitPrice = 75 × 0.67 = 50.25.
+                    ' UnitPrice = 75 / 1.5 hours = 50.
                     totalMinutes = (CDec(hours1.Substring(0, hours1.IndexOf(":"))) * 60 + CDec(Right(hours1, 2))) + (CDec(hours2.Substring(0, hours2.IndexOf(":"))) * 60 + CDec(Right(hours2, 2)))
                     ' recalculate  unit price
-                    nDISData1.Rows(l).Item("UnitPrice") = Math.Round((Math.Round(adjustedPrice, 2) + Math.Round(CDec(nDISData1.Rows(l + 1).Item("Price").ToString))) * Math.Round(1 / (totalMinutes / 60), 2), 2).ToString
+                    nDISData1.Rows(l).Item("UnitPrice") = Math.Round((Math.Round(adjustedPrice, 2) + CDec(nDISData1.Rows(l + 1).Item("Price").ToString)) / (totalMinutes / 60), 2).ToString
                 End If
 
                 ' If quantities merged, Hours becomes 1 when times also merged, else empty.

@@ -11,8 +11,9 @@ Public Class MyWMIQuery
         ' A server name starting with "." (for example ".\instance") means this machine, so no
         ' network lookup is done.
         If serverName.StartsWith(".") Then Return True
-        ' A prefix match also accepts "MACHINE\instance" forms, ignoring case.
-        If serverName.ToLower.StartsWith(My.Computer.Name.ToLower) Then Return True
+        ' The name before any "\", "," or "." must be this machine's, ignoring case, so "MACHINE\instance"
+        ' forms are accepted and "MACHINE2" is not.
+        If serverName.Split("\"c, ","c, "."c)(0).ToLower = My.Computer.Name.ToLower Then Return True
 
         Dim serviceName As String = MPLicense.Config.getInstanceName()
 

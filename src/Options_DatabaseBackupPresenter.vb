@@ -214,7 +214,7 @@ Public Class Options_DatabaseBackupPresenter
 
             RestoreLocation = IO.Path.Combine(_view.BackupLocation, "vellaLix.bak")
             Dim args As String = String.Empty
-            args = "/R /BUF " & RestoreLocation & " /I " & MPLicense.Config.getLocalSQLServer & " /D " & MPLicense.Config.getLocalDBName()
+            args = "/R /BUF """ & RestoreLocation & """ /I """ & MPLicense.Config.getLocalSQLServer & """ /D """ & MPLicense.Config.getLocalDBName() & """"
 
 
             Dim proc As Process

@@ -77,9 +77,10 @@ Public Class ReferralValueReportPresenter
         str_ReferralValueReport_Medical.Append("       'Medical' AS ReferrerType,")
         str_ReferralValueReport_Medical.Append("       Sum(generalledger.glamount)  AS Income")
         str_ReferralValueReport_Medical.Append(" FROM   client")
-        ' Each ledger row is summed once for every referral row its client has.
+        ' Each client's income goes to one referral: the current one, else the latest.
         str_ReferralValueReport_Medical.Append("       INNER JOIN referral")
-        str_ReferralValueReport_Medical.Append("               ON client.clientguid = referral.clientguid")
+        str_ReferralValueReport_Medical.Append("               ON referral.referralguid = (SELECT TOP 1 r.referralguid FROM referral AS r")
+        str_ReferralValueReport_Medical.Append("                   WHERE r.clientguid = client.clientguid ORDER BY r.iscurrentreferral DESC, r.referraldate DESC)")
         str_ReferralValueReport_Medical.Append("       INNER JOIN generalledger")
         str_ReferralValueReport_Medical.Append("               ON client.clientguid = generalledger.clientguid")
         str_ReferralValueReport_Medical.Append("       INNER JOIN referrers")

@@ -111,7 +111,7 @@ Public Class RelatedRecordsPresenter
                 _strSQL = String.Format("SELECT * FROM AlertType WHERE (AlertTypeGUID = '{0}')", _view.RecordID.ToString)
                 FillList()
             Case ApplicationEnums.MaintenanceTables.AlertGroup
-                _strSQL = String.Format("SELECT * FROM AlertGroup WHERE (AlertGroupGUID = '{0}')", _view.RecordID.ToString)
+                _strSQL = String.Format("SELECT * FROM AlertType WHERE (AlertGroupGUID = '{0}')", _view.RecordID.ToString)
                 FillList()
             Case ApplicationEnums.MaintenanceTables.Resources
                 ' Only the client and due date columns are returned for resources.

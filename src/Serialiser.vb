@@ -20,9 +20,12 @@ Public Class Serialiser
 
 	Public Function DeSerializeObject(filename As String) As MPSettings
 		Dim stream As Stream = File.Open(filename, FileMode.Open)
-		Dim bFormatter As New BinaryFormatter()
-		Dim objectToSerialize As MPSettings = CType(bFormatter.Deserialize(stream), MPSettings)
-		stream.Close()
-		Return objectToSerialize
+		Try
+			Dim bFormatter As New BinaryFormatter()
+			Dim objectToSerialize As MPSettings = CType(bFormatter.Deserialize(stream), MPSettings)
+			Return objectToSerialize
+		Finally
+			stream.Close()
+		End Try
 	End Function
 End Class

@@ -83,4 +83,21 @@ Public Class MiscLedgerReportsTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ReferralValueCountsEachIncomeOnceForTheClientsCurrentReferrer()
+        Dim uow = NewUow()
+        Dim ann As New Client(uow) With {.FirstName = "Ann", .LastName = "Lee"}, bob As New Client(uow) With {.FirstName = "Bob", .LastName = "Ray"}
+        Dim who As New Referrers(uow) With {.ReferrerFirstName = "Dr", .ReferrerLastName = "Who"}, no As New Referrers(uow) With {.ReferrerFirstName = "Dr", .ReferrerLastName = "No"}
+        For Each r In {(ann, who, #1/5/2024#, False), (ann, who, #2/5/2024#, False), (bob, no, #2/5/2024#, False), (bob, who, #1/5/2024#, True)}
+            Dim referral As New Referral(uow) With {.Client = r.Item1, .Referrers = r.Item2, .ReferralDate = r.Item3, .IsCurrentReferral = r.Item4}
+        Next
+        GL(uow, 1, 2, #3/5/2024#, 100D, ann)
+        GL(uow, 2, 2, #3/6/2024#, 40D, bob)
+        uow.CommitChanges()
+        Dim presenter As New ReferralValueReportPresenter(Substitute.For(Of IReferralValueReport)()) With {.StartDate = "2024.03.01", .EndDate = "2024.03.31"}
+
+        Assert.Equal({"Dr Who|140"}, presenter.GetReferralValueReport(MPLicense.Config.getDBCommand(), 1).Rows.Cast(Of DataRow).
+            Select(Function(r) r("ReferrerName") & "|" & CDec(r("Income"))).ToArray())
+    End Sub
+
 End Class

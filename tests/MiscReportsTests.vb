@@ -74,6 +74,31 @@ Public Class MiscReportsTests
     End Sub
 
     <Fact>
+    Public Sub AuditArchiveReadsTheDatesInTheUsersDayFirstCulture()
+        LogIn(5, 4000)
+        Dim uow = NewUow()
+        Dim ann = Person(uow, "Ann")
+        For Each at In {#3/1/2024 10:00:00 AM#, #1/3/2024#}
+            Dim a As New Audit(uow) With {.UserID = 5, .AuditDate = at, .Client = ann, .RecordKey = CStr(at.Month)}
+        Next
+        uow.CommitChanges()
+        Dim view = Substitute.For(Of IAuditLogArchive)()
+        view.FromDate.Returns("1/03/2024")
+        view.ToDate.Returns("2/03/2024")
+        view.AllRecords.Returns(True)
+        Dim list As DataTable = Nothing
+        view.AuditLogList = Arg.Do(Of DataTable)(Sub(t) list = t)
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-AU")
+        Try
+            Call New AuditLogArchivePresenter(view).GetAuditLogList()
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+        Assert.Equal({"3"}, Column(list, "RecordKey"))
+    End Sub
+
+    <Fact>
     Public Sub IncomingSMSListsRepliesOfTheRangeWithTheirTaskState()
         LogIn(5, 4000)
         Dim uow = NewUow()

@@ -69,6 +69,17 @@ Public Class MoreListsTests
     End Sub
 
     <Fact>
+    Public Sub AlertGroupInUseListsItsAlertTypesAndAnUnusedOneNone()
+        Dim used = Guid.NewGuid(), unused = Guid.NewGuid()
+        Dim uow = NewUow()
+        uow.ExecuteNonQuery($"INSERT INTO AlertGroup (AlertGroupGUID, AlertGroup) VALUES ('{used}', 'Medical'), ('{unused}', 'Billing')")
+        uow.ExecuteNonQuery($"INSERT INTO AlertType (AlertTypeGUID, AlertGroupGUID, AlertType) VALUES ('{Guid.NewGuid()}', '{used}', 'Allergy')")
+
+        Assert.Equal("Allergy", Assert.Single(Related(ApplicationEnums.MaintenanceTables.AlertGroup, used).RelatedRecords.Rows.Cast(Of DataRow))("AlertType"))
+        Assert.Null(Related(ApplicationEnums.MaintenanceTables.AlertGroup, unused).RelatedRecords)
+    End Sub
+
+    <Fact>
     Public Sub ClientPickerOffersTheUsersOwnClients()
         Dim uow = NewUow()
         Dim user = LogIn(uow, 5)

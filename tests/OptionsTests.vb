@@ -229,6 +229,34 @@ Public Class OptionsTests
     End Sub
 
     <Fact>
+    Public Sub OnlineBookingAndTyroSettingsAreSavedAndLoadedBack()
+        Dim keys = {"OnlineBookingServer", "OnlineBookingDatabase", "OnlineBookingUserName", "OnlineBookingPassword",
+                    "OnlineAppointmentSyncPeriod", "OnlinePractitionerScheduleUpdate", "TyroSiteReference"}
+        Dim settings As New MPSettings()
+        Assert.True(settings.LoadSettings())
+        Try
+            settings.OnlineBookingServer = "book.clinic.test"
+            settings.OnlineBookingDatabase = "bookings"
+            settings.OnlineBookingUserName = "web"
+            settings.OnlineBookingPassword = "pw"
+            settings.OnlineAppointmentSyncPeriod = 15
+            settings.OnlinePractitionerScheduleUpdate = 3
+            settings.TyroSiteReference = "SITE-42"
+            Assert.Equal(0, settings.SaveSettings())
+
+            Dim loaded As New MPSettings()
+            Assert.True(loaded.LoadSettings())
+            Assert.Equal({"book.clinic.test", "bookings", "web", "pw", "15", "3", "SITE-42"},
+                         {loaded.OnlineBookingServer, loaded.OnlineBookingDatabase, loaded.OnlineBookingUserName, loaded.OnlineBookingPassword,
+                          CStr(loaded.OnlineAppointmentSyncPeriod), CStr(loaded.OnlinePractitionerScheduleUpdate), loaded.TyroSiteReference})
+        Finally
+            For Each key In keys
+                MPLicense.Config.SetRegistryValue(key, "")
+            Next
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub DatabaseChosenInTheSettingsIsTheOneConnectedToAlsoAfterALoadAndSave()
         Dim uow = NewUow()
         LogIn(uow, 5, 4000)
@@ -277,7 +305,7 @@ Public Class OptionsTests
 
     <Fact>
     Public Sub DatabaseRestoreBringsBackADeletedClient()
-        Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), "opt-dbrestore-" & Guid.NewGuid().ToString("N"))
+        Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), "opt-dbrestore " & Guid.NewGuid().ToString("N"))
         IO.Directory.CreateDirectory(folder)
         Dim uow = NewUow()
         Dim ada As New Client(uow) With {.FirstName = "Ada", .LastName = "Lovelace", .ClientEntryTypeID = 1}

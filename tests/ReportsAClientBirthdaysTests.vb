@@ -65,4 +65,14 @@ Public Class ReportsAClientBirthdaysTests
         view.Received().ShowFlyout()
     End Sub
 
+    <Fact>
+    Public Sub DatabaseThatCannotBeReachedIsReportedNotListedAsNoBirthdays()
+        LogIn(5, AppPermissions.UserManagement_ViewAllUserReports)
+        MPLicense.Config.SetRegistryValue("LocalDBName", "vlx_no_such_database")
+        Using boxes As New MessageBoxes(Windows.Forms.DialogResult.OK)
+            Assert.Null(New ClientBirthdaysPresenter(Substitute.For(Of IClientBirthdays)()).GetClientBirthdays(#6/1/2024#, #6/7/2024#))
+            Assert.StartsWith("GetClientBirthdays: ", Assert.Single(boxes.Texts))
+        End Using
+    End Sub
+
 End Class

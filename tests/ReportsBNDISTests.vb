@@ -91,9 +91,25 @@ Public Class ReportsBNDISTests
 
         presenter.PostProcess(_tables.Last())
 
-        ' (first Price 50 + second Price 25) x round(1 / 1.5 hours, 2) = 75 x 0.67
+        ' (first Price 50 + second Price 25) / 1.5 hours
         Dim row = _tables.Last().Rows.Cast(Of DataRow)().Single()
-        Assert.Equal({"", "1:30", "50.25"}, {"Quantity", "Hours", "UnitPrice"}.Select(Function(c) row(c).ToString()))
+        Assert.Equal({"", "1:30", "50"}, {"Quantity", "Hours", "UnitPrice"}.Select(Function(c) row(c).ToString()))
+    End Sub
+
+    <Fact>
+    Public Sub PostProcessKeepsTheCentsOfMergedPricesAndTheHoursOfALongFirstLine()
+        Invoice(_agency, 11, #3/4/2024#, {2D, 10.25D}, {3D, 10.25D})
+        Invoice(_agency, 12, #3/4/2024#, {1.5D, 50.5D, 90}, {0.5D, 50.5D, 30})
+        _uow.CommitChanges()
+        Dim presenter As New NDISReportPresenter(_view)
+        presenter.GetNDISReport()
+
+        presenter.PostProcess(_tables.Last())
+
+        ' quantities: (20.50 + 30.75) / 5; hours: (50.50 x 1.5 + 25.25) / 2
+        Dim rows = _tables.Last().Rows.Cast(Of DataRow)()
+        Assert.Equal({"5", ""}, rows.Select(Function(r) r("Quantity").ToString()))
+        Assert.Equal({10.25D, 50.5D}, rows.Select(Function(r) CDec(r("UnitPrice"))))
     End Sub
 
 End Class
