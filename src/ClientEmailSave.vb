@@ -15,7 +15,10 @@ Public Class ClientEmailSave
         objsel = Explorer.Selection
         Dim tempFolder As String = My.Computer.FileSystem.SpecialDirectories.Temp
         Dim charArray = {"\", "/", ":", "*", "?", Chr(34), "<", ">", "|"}
-        For Each objMail In objsel
+        For Each item As Object In objsel
+            ' Only mails are filed; other selected items, such as meeting requests, are passed over.
+            objMail = TryCast(item, Microsoft.Office.Interop.Outlook.MailItem)
+            If IsNothing(objMail) Then Continue For
             ' A mail needs a subject because the subject becomes the file name. Mails without one
             ' are skipped with a message.
             If Not IsNothing(objMail.Subject) AndAlso objMail.Subject.Length > 0 Then
@@ -56,7 +59,7 @@ Public Class ClientEmailSave
             Else
                 MsgBox("An email cannot be saved unless it has a Subject line", vbOKOnly, "No Subject Line")
             End If
-        Next objMail
+        Next item
     End Sub
 
     Public Sub SaveEmail(ByVal ClientGUID As Guid, ByVal emailmsg As LumiSoft.Net.Mime.Mime)

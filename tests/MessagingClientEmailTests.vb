@@ -71,6 +71,20 @@ Public Class MessagingClientEmailTests
         Assert.Equal(1, New XPCollection(Of Contacts)(NewUow()).Count)
     End Sub
 
+    <Fact>
+    Public Sub TheMailsAmongOtherSelectedItemsAreFiledAndTheirCopiesLeftFree()
+        Dim presenter As New ClientEmailAddPresenter(ArrangeView())
+        Dim selection = Microsoft.Office.Interop.Outlook.Application.CurrentExplorer.Selection
+        selection.Clear()
+        selection.Add(Substitute.For(Of AppointmentItem)())
+        selection.Add(New MailItem With {.Subject = "Scan results", .SenderEmailAddress = "ray@example.com"})
+        presenter.SaveEmail()
+        Dim stored = StoredContact().DocumentLocation
+        Assert.Equal($"\{_ann}\Scan results.msg", stored)
+        ' the checksummed files are not held open: the stored copy can be written again
+        File.WriteAllText(_storage & stored.Replace("\", "/"), "")
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Microsoft.Office.Interop.Outlook.Application.CurrentExplorer.Selection.Clear()
         MPLicense.Config.SetRegistryValue("LocalDocumentFolder", "")
