@@ -103,6 +103,7 @@ Public Class ClientPresenter
 
 		_ClientAppointments_Past = Nothing
 		_ClientSegments = Nothing
+		_clientFolder = Nothing
 
 		' A fresh unit of work per client drops pending edits from the previously shown
 		' client. LoadLookups(False) then rebinds the practitioner, task template and segment
@@ -116,17 +117,19 @@ Public Class ClientPresenter
 
 		' Removing an item from these collections deletes its row on the next commit, instead
 		' of only unlinking it.
-		_theClient.ClientMedicalConditions.DeleteObjectOnRemove = True
-		_theClient.ClientMedications.DeleteObjectOnRemove = True
-		_theClient.ClientSupplements.DeleteObjectOnRemove = True
-		_theClient.Emails.DeleteObjectOnRemove = True
-		_theClient.Addresses.DeleteObjectOnRemove = True
-		_theClient.Phones.DeleteObjectOnRemove = True
-		_theClient.Referrals.DeleteObjectOnRemove = True
-		_theClient.Task.DeleteObjectOnRemove = True
-		_theClient.Segments.DeleteObjectOnRemove = True
-		_theClient.ClientAccess.DeleteObjectOnRemove = True
-		_theClient.ClientHistory.DeleteObjectOnRemove = True
+		If Not IsNothing(_theClient) Then
+			_theClient.ClientMedicalConditions.DeleteObjectOnRemove = True
+			_theClient.ClientMedications.DeleteObjectOnRemove = True
+			_theClient.ClientSupplements.DeleteObjectOnRemove = True
+			_theClient.Emails.DeleteObjectOnRemove = True
+			_theClient.Addresses.DeleteObjectOnRemove = True
+			_theClient.Phones.DeleteObjectOnRemove = True
+			_theClient.Referrals.DeleteObjectOnRemove = True
+			_theClient.Task.DeleteObjectOnRemove = True
+			_theClient.Segments.DeleteObjectOnRemove = True
+			_theClient.ClientAccess.DeleteObjectOnRemove = True
+			_theClient.ClientHistory.DeleteObjectOnRemove = True
+		End If
 
 		If Not IsNothing(_theClient) Then
 			ClientPermissions = New ClientPermissions
@@ -303,7 +306,7 @@ Public Class ClientPresenter
 
        ''' <summary>
        ''' The folder is created on first use from the current _clientGUID and reused by later
-       ''' image and location calls.
+       ''' image and location calls until another client is loaded.
        ''' </summary>
        Public Function LoadClientImage() As Image
 

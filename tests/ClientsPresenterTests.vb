@@ -144,4 +144,21 @@ Public Class ClientsPresenterTests
         Assert.False(reminders(0).AppointmentEmailReminder)
     End Sub
 
+    <Fact>
+    Public Sub EachOpenedClientHasItsOwnFolderAndAClientGoneElsewhereIsNoError()
+        Dim uow = NewUow()
+        Dim ann = Arrange(uow, 2, 1, 3)
+        Dim bob As New Client(uow) With {.FirstName = "Bob", .ClientEntryTypeID = 1}
+        uow.CommitChanges()
+        Dim view = Substitute.For(Of IClient)()
+        Dim presenter As New ClientPresenter(view)
+        presenter.LoadClient(ann.ClientGUID)
+        Assert.EndsWith(ann.ClientGUID.ToString(), presenter.LocalSaveLocation)
+        presenter.LoadClient(bob.ClientGUID)
+        Assert.EndsWith(bob.ClientGUID.ToString(), presenter.LocalSaveLocation)
+
+        ' a client deleted elsewhere is simply not loaded
+        presenter.LoadClient(Guid.NewGuid())
+    End Sub
+
 End Class
