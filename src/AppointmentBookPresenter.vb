@@ -741,71 +741,78 @@ Public Class AppointmentBookPresenter
         ' query.
         Dim reader As IDataReader
 
-        With cmd
-            .CommandType = CommandType.Text
-            .CommandText = sql
-            .Connection.Open()
-            reader = .ExecuteReader
-            Dim dt As DataTable = Nothing
-            While reader.Read
-                ' The table is created on the first row. With no matching quotes the DataSet has
-                ' no tables, and callers must check Tables.Count.
-                If dt Is Nothing Then
-                    dt = New DataTable("Quotes")
-                    Dim dtSchema As DataTable = reader.GetSchemaTable
-                    For Each row As DataRow In dtSchema.Rows
-                        dt.Columns.Add(row.Item("ColumnName").ToString, Type.GetType(row.Item("DataType").ToString))
-                    Next
-                End If
-                Dim datarow As DataRow = dt.NewRow()
-                Dim objItemArray(dt.Columns.Count - 1) As Object
-                reader.GetValues(objItemArray)
-                datarow.ItemArray = objItemArray
-                dt.Rows.Add(datarow)
-            End While
-            If Not dt Is Nothing Then
-                ds.Tables.Add(dt)
-
-                ' Closed before reopening, because the same command and connection run the second
-                ' query.
-                If .Connection.State <> ConnectionState.Closed Then
-                    .Connection.Close()
-                End If
-                ' Same filters as the quote query, so every item's GLGUID has a parent quote and
-                ' the relation below can be added.
-                sql = String.Format("SELECT InvoicesItems.ItemOrder, InvoicesItems.InvoiceItemCode, InvoicesItems.InvoiceItemDescription, InvoicesItems.GLGUID FROM GeneralLedger 
-                                INNER JOIN InvoicesItems ON InvoicesItems.GLGUID = GeneralLedger.GLGUID 
-                                WHERE GLTransactionTypeID = 5 AND (InvoiceStatus != 6 AND InvoiceStatus != 5) AND ClientGUID = '{0}' AND InvoicesItems.InvoiceItemAppointmentGUID IS NULL", Appointment.Client.ClientGUID)
+        Try
+            With cmd
+                .CommandType = CommandType.Text
                 .CommandText = sql
                 .Connection.Open()
-                ' CloseConnection closes the connection when this reader is closed.
-                reader = .ExecuteReader(CommandBehavior.CloseConnection)
-
-                Dim pt As DataTable = Nothing
+                reader = .ExecuteReader
+                Dim dt As DataTable = Nothing
                 While reader.Read
-                    If pt Is Nothing Then
-                        pt = New DataTable("InvoiceItems")
+                    ' The table is created on the first row. With no matching quotes the DataSet has
+                    ' no tables, and callers must check Tables.Count.
+                    If dt Is Nothing Then
+                        dt = New DataTable("Quotes")
                         Dim dtSchema As DataTable = reader.GetSchemaTable
                         For Each row As DataRow In dtSchema.Rows
-                            pt.Columns.Add(row.Item("ColumnName").ToString, Type.GetType(row.Item("DataType").ToString))
+                            dt.Columns.Add(row.Item("ColumnName").ToString, Type.GetType(row.Item("DataType").ToString))
                         Next
                     End If
-                    Dim datarow As DataRow = pt.NewRow()
-                    Dim objItemArray(pt.Columns.Count - 1) As Object
+                    Dim datarow As DataRow = dt.NewRow()
+                    Dim objItemArray(dt.Columns.Count - 1) As Object
                     reader.GetValues(objItemArray)
                     datarow.ItemArray = objItemArray
-                    pt.Rows.Add(datarow)
+                    dt.Rows.Add(datarow)
                 End While
-                If Not pt Is Nothing Then
-                    ds.Tables.Add(pt)
-                    ds.Relations.Add("QuoteInvoiceItems", ds.Tables("Quotes").Columns("GLGUID"), ds.Tables("InvoiceItems").Columns("GLGUID"))
-                End If
-                If .Connection.State <> ConnectionState.Closed Then
-                    .Connection.Close()
-                End If
-            End If
+                If Not dt Is Nothing Then
+                    ds.Tables.Add(dt)
 
-        End With
+                    ' Closed before reopening, because the same command and connection run the second
+                    ' query.
+                    If .Connection.State <> ConnectionState.Closed Then
+                        .Connection.Close()
+                    End If
+                    ' Same filters as the quote query, so every item's GLGUID has a parent quote and
+                    ' the relation below can be added.
+                    sql = String.Format("SELECT InvoicesItems.ItemOrder, InvoicesItems.InvoiceItemCode, InvoicesItems.InvoiceItemDescription, InvoicesItems.GLGUID FROM GeneralLedger 
+                                    INNER JOIN InvoicesItems ON InvoicesItems.GLGUID = GeneralLedger.GLGUID 
+                                    WHERE GLTransactionTypeID = 5 AND (InvoiceStatus != 6 AND InvoiceStatus != 5) AND ClientGUID = '{0}' AND InvoicesItems.InvoiceItemAppointmentGUID IS NULL", Appointment.Client.ClientGUID)
+                    .CommandText = sql
+                    .Connection.Open()
+                    ' CloseConnection closes the connection when this reader is closed.
+                    reader = .ExecuteReader(CommandBehavior.CloseConnection)
+
+                    Dim pt As DataTable = Nothing
+                    While reader.Read
+                        If pt Is Nothing Then
+                            pt = New DataTable("InvoiceItems")
+                            Dim dtSchema As DataTable = reader.GetSchemaTable
+                            For Each row As DataRow In dtSchema.Rows
+                                pt.Columns.Add(row.Item("ColumnName").ToString, Type.GetType(row.Item("DataType").ToString))
+                            Next
+                        End If
+                        Dim datarow As DataRow = pt.NewRow()
+                        Dim objItemArray(pt.Columns.Count - 1) As Object
+                        reader.GetValues(objItemArray)
+                        datarow.ItemArray = objItemArray
+                        pt.Rows.Add(datarow)
+                    End While
+                    If Not pt Is Nothing Then
+                        ds.Tables.Add(pt)
+                        ds.Relations.Add("QuoteInvoiceItems", ds.Tables("Quotes").Columns("GLGUID"), ds.Tables("InvoiceItems").Columns("GLGUID"))
+                    End If
+                    If .Connection.State <> ConnectionState.Closed Then
+                        .Connection.Close()
+                    End If
+                End If
+
+            End With
+        Finally
+            ' The connection is closed also when no quote is found or a call fails.
+            If cmd.Connection.State <> ConnectionState.Closed Then
+                cmd.Connection.Close()
+            End If
+        End Try
         Return ds
     End Function
 

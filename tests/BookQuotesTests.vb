@@ -72,4 +72,26 @@ Public Class BookQuotesTests
         Assert.Equal(2, check.GetObjectByKey(Of GeneralLedger)(second.GLGUID).GLTransactionTypeID)
     End Sub
 
+    ''' <summary>The server processes on the test database; a connection closed by its owner stays in the pool for reuse.</summary>
+    Friend Shared Function Backends() As Long
+        Using cn As New Npgsql.NpgsqlConnection(MPLicense.Config.GetConnectionString() & ";Pooling=false")
+            cn.Open()
+            Using cmd As New Npgsql.NpgsqlCommand("SELECT COUNT(*) FROM pg_stat_activity WHERE datname = current_database()", cn)
+                Return CLng(cmd.ExecuteScalar())
+            End Using
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub AClientWithoutQuotesGetsAnEmptyPickListAndNoConnectionStaysOpen()
+        Dim a = Appt()
+        uow.CommitChanges()
+        Dim book = OpenBook()
+        Dim before = Backends()
+        For i = 1 To 5
+            Assert.Equal(0, book.GetUnlinkedQuotesDataSet(book.AppointmentList.Lookup(a.AppointmentGUID)).Tables.Count)
+        Next
+        Assert.InRange(Backends(), before, before + 1)
+    End Sub
+
 End Class
