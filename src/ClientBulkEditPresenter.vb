@@ -63,7 +63,8 @@ Public Class ClientBulkEditPresenter
 		' edited values.
 		uOW.CommitChanges()
 
-		Using dbCmd As IDbCommand = MPLicense.Config.getDBCommand
+		' The connection is closed with the command, also when an update fails partway.
+		Using dbCmd As IDbCommand = MPLicense.Config.getDBCommand, dbConn As IDbConnection = dbCmd.Connection
 			With dbCmd
 				If .Connection.State <> ConnectionState.Open Then
 					.Connection.Open()

@@ -72,7 +72,10 @@ Public Class ClientFolder
 
             If My.Computer.FileSystem.FileExists(FullPath) Then
                 Try
-                    Return CType(Image.FromFile(FullPath).Clone(), Image)
+                    ' The copy is returned and the loaded image disposed, so the file is not left locked.
+                    Using loaded As Image = Image.FromFile(FullPath)
+                        Return CType(loaded.Clone(), Image)
+                    End Using
                 Catch ex As Exception
                 End Try
             End If
@@ -121,7 +124,9 @@ Public Class ClientFolder
         End If
 
         Try
-            Return CType(Image.FromFile(fullPath).Clone(), Image)
+            Using loaded As Image = Image.FromFile(fullPath)
+                Return CType(loaded.Clone(), Image)
+            End Using
         Catch ex As Exception
             MessageBox.Show("Error loading image" & vbNewLine & ex.Message, "vellaLix Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
 

@@ -61,7 +61,8 @@ Partial Public Class OutlookSynchroniser
 
         '//  Check the Outlook appointment.
         If Not IsNothing(SyncNew.OutlookAppointment) Then
-            ' Only items that already have an Outlook counterpart get the date check.
+            ' The Outlook item's date is checked here; an item still to be created is checked
+            ' by its scheduler appointment's start as well, below.
             If SyncNew.OutlookAppointment.Start < _lDateBack OrElse SyncNew.OutlookAppointment.Start > _lDateForward Then
                 e.Cancel = True
                 Return
@@ -73,9 +74,9 @@ Partial Public Class OutlookSynchroniser
             Return
         End If
 
-        '//  Block the synchronizing of the foreign appointments.
+        '//  Block the synchronizing of the foreign appointments and of those outside the window.
         If e.Operation = SynchronizeOperation.Create Then
-            If CInt(SyncNew.Appointment.ResourceId) <> _userID Then
+            If CInt(SyncNew.Appointment.ResourceId) <> _userID OrElse SyncNew.Appointment.Start < _lDateBack OrElse SyncNew.Appointment.Start > _lDateForward Then
                 e.Cancel = True
                 Return
             Else
