@@ -24,7 +24,8 @@ Public Class AppointmentRefreshRequiredNotifier
     Public Sub UpdateRegistryWithLastAppointmentUpdateTime(Online As Boolean)
         If Online Then
             Dim LastAppointmentUpdatedTime As Date = ClientState.getLastAppointmentUpdateTime()
-            Config.SetRegistryValue("LastAppointmentUpdateTime", LastAppointmentUpdatedTime.ToString())
+            ' The default date is saved as "NA", the text IsUpToDate compares it as.
+            Config.SetRegistryValue("LastAppointmentUpdateTime", If(LastAppointmentUpdatedTime = Nothing, "NA", LastAppointmentUpdatedTime.ToString()))
         End If
     End Sub
 

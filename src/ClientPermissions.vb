@@ -8,6 +8,7 @@ Public Class ClientPermissions
         Dim uow As New Xpo.UnitOfWork(Xpo.XpoDefault.DataLayer)
         Dim query As String = String.Format("SELECT TOP (1) ClientAccessGUID, ClientGUID, UserID, PrimaryPractitioner, ManualUpdate, Consultations, History, Demographics, Documents FROM ClientAccess WHERE UserID = {0} AND ClientGUID = '{1}'", PermissionsManager.CurrentUser.UserID.ToString, Client.ClientGUID.ToString)
         Dim lstAccess As System.Collections.Generic.ICollection(Of ClientAccessNP) = uow.GetObjectsFromQuery(Of ClientAccessNP)(query)
+        uow.Dispose()
         Dim clientAccess As ClientAccessNP = Nothing
         If Not IsNothing(lstAccess) AndAlso lstAccess.Count = 1 Then
             clientAccess = lstAccess.First

@@ -72,15 +72,16 @@ Public Class iCalExporter
     ''' </summary>
     Public Function GetPractitionerFileName(ByVal intUserID As Integer) As String
 
-        Dim uow As New Xpo.UnitOfWork(Xpo.XpoDefault.DataLayer)
-        Dim objUser As Data.Users = uow.GetObjectByKey(Of Data.Users)(intUserID)
+        Using uow As New Xpo.UnitOfWork(Xpo.XpoDefault.DataLayer)
+            Dim objUser As Data.Users = uow.GetObjectByKey(Of Data.Users)(intUserID)
 
-        If IsDBNull(objUser.iCalID) OrElse objUser.iCalID.Equals(Guid.Empty) Then
-            objUser.SetMemberValue("iCalID", Guid.NewGuid)
-            uow.CommitChanges()
-        End If
+            If IsDBNull(objUser.iCalID) OrElse objUser.iCalID.Equals(Guid.Empty) Then
+                objUser.SetMemberValue("iCalID", Guid.NewGuid)
+                uow.CommitChanges()
+            End If
 
-        Return objUser.iCalID.ToString
+            Return objUser.iCalID.ToString
+        End Using
 
     End Function
 

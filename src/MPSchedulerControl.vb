@@ -63,7 +63,7 @@ Public Class MPSchedulerControl
     End Property
     <System.ComponentModel.Category("Data")> _
   <System.ComponentModel.DefaultValue(defaultStatusIdMappedName)> _
-  <System.ComponentModel.TypeConverter(GetType(LabelColumnNameConverter))> _
+  <System.ComponentModel.TypeConverter(GetType(StatusColumnNameConverter))> _
   Public Property StatusIdMappedName() As String
         Get
             Return (Me._StatusIdMappedName)
@@ -74,7 +74,7 @@ Public Class MPSchedulerControl
     End Property
     <System.ComponentModel.Category("Data")> _
   <System.ComponentModel.DefaultValue(defaultStatusColorMappedName)> _
-  <System.ComponentModel.TypeConverter(GetType(LabelColumnNameConverter))> _
+  <System.ComponentModel.TypeConverter(GetType(StatusColumnNameConverter))> _
   Public Property StatusColorMappedName() As String
         Get
             Return (Me._StatusColorMappedName)
@@ -85,7 +85,7 @@ Public Class MPSchedulerControl
     End Property
     <System.ComponentModel.Category("Data")> _
   <System.ComponentModel.DefaultValue(defaultStatusDisplayNameMappedName)> _
-  <System.ComponentModel.TypeConverter(GetType(LabelColumnNameConverter))> _
+  <System.ComponentModel.TypeConverter(GetType(StatusColumnNameConverter))> _
   Public Property StatusDisplayNameMappedName() As String
         Get
             Return (Me._StatusDisplayNameMappedName)
