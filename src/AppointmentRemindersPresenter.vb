@@ -327,7 +327,7 @@ Public Class AppointmentRemindersPresenter
             UpdateAppointmentReminderInfo(ReminderType)
             Return True
         Else
-            Throw New ApplicationException(String.Format("Error sending Reminder to {0}. Error Message Details follow." & vbNewLine & vbNewLine & result, Appointment.Client.ClientFirstLastName))
+            Throw New ApplicationException(String.Format("Error sending Reminder to {0}. Error Message Details follow." & vbNewLine & vbNewLine & "{1}", Appointment.Client.ClientFirstLastName, result))
         End If
 
 
@@ -423,7 +423,7 @@ Public Class AppointmentRemindersPresenter
     ''' The user's saved template for the type is used first, then the template for
     ''' ContactTypeID = CInt(MessageType) with DefaultTemplate = 1. If the saved ID no longer
     ''' matches a template, it is reset to 0 and committed, and the lookup runs again using the
-    ''' default.
+    ''' default (confirmations use the default without resetting it).
     ''' </summary>
     Private Function GetTemplate(ByVal MessageType As ApplicationEnums.ReminderType, Optional ByRef errorStr As String = "") As Boolean
 
@@ -472,13 +472,13 @@ Public Class AppointmentRemindersPresenter
                     If IsNothing(trow) Then
                         RecallEntry.UserSMSTemplate = 0
                         uow.CommitChanges()
-                        Return GetTemplate(ApplicationEnums.ReminderType.ReminderSMS)
+                        Return GetTemplate(ApplicationEnums.ReminderType.ReminderSMS, errorStr)
                     End If
                 End If
 
             ' Confirmations read the same UserSMSTemplate setting as SMS reminders but filter
             ' on their own ContactTypeID. A saved reminder template therefore does not match
-            ' here, and the setting is reset to 0.
+            ' here; the setting is kept and the default confirmation template is used.
             Case ApplicationEnums.ReminderType.ConfirmationSMS
                 If IsDBNull(RecallEntry.UserSMSTemplate) OrElse RecallEntry.UserSMSTemplate.Equals(0) Then
                     tmplt = New XPCollection(Of Data.Templates)(uowTemplate, defaultTmpltCriteria, Nothing)
@@ -491,9 +491,11 @@ Public Class AppointmentRemindersPresenter
                     Dim userTmpltCriteria As CriteriaOperator = CriteriaOperator.Parse(String.Format("ContactTypeID = {0} AND TemplateID = {1} ", CInt(MessageType), RecallEntry.UserSMSTemplate))
                     trow = uowTemplate.FindObject(Of Data.Templates)(userTmpltCriteria)
                     If IsNothing(trow) Then
-                        RecallEntry.UserSMSTemplate = 0
-                        uow.CommitChanges()
-                        Return GetTemplate(ApplicationEnums.ReminderType.ConfirmationSMS)
+                        trow = uowTemplate.FindObject(Of Data.Templates)(defaultTmpltCriteria)
+                        If IsNothing(trow) Then
+                            errorStr = "Please go to Data Maintenance > Reminder Templates to enter the Confirmation Template."
+                            Return False
+                        End If
                     End If
                 End If
 

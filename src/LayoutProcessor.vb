@@ -284,7 +284,7 @@ Public Class LayoutProcessor
         Dim drMedCurr As DataRow = _FieldList.NewRow
         drMedCurr(ID) = 2
         drMedCurr(Field) = "Medications Current"
-        drMedCurr(FieldName) = "MedicationsAll"
+        drMedCurr(FieldName) = "MedicationsCurrent"
         _FieldList.Rows.Add(drMedCurr)
 
         Dim drMedAll As DataRow = _FieldList.NewRow

@@ -32,12 +32,12 @@ Public Class MessageTransformer
         'Initialise the message as the original message
         _message = Message
 
-        ' Requires a found appointment with a client, otherwise this line throws a
-        ' NullReferenceException.
-        Dim _FirstName As String = _Appointment.Client.FirstName
+        ' Requires a client on a found appointment. With no appointment the appointment and client
+        ' tokens are replaced with empty strings.
+        Dim _FirstName As String = _Appointment?.Client.FirstName
         ' A non-empty preferred name replaces the first name, and it is used for [ClientFirstName]
         ' only.
-        If Not String.IsNullOrEmpty(_Appointment.Client.PreferredName) Then
+        If Not String.IsNullOrEmpty(_Appointment?.Client.PreferredName) Then
             _FirstName = _Appointment.Client.PreferredName
         End If
 
@@ -54,15 +54,15 @@ Public Class MessageTransformer
 
             Select Case TemplateVariable
                 Case "[ClientFullName]"
-                    ReplacementValue = _Appointment.Client.ClientFirstLastName
+                    If Not IsNothing(_Appointment) Then ReplacementValue = _Appointment.Client.ClientFirstLastName
                 Case "[Date]"
-                    ReplacementValue = Format(_Appointment.AppointmentDate, DefaultDateFormat)
+                    If Not IsNothing(_Appointment) Then ReplacementValue = Format(_Appointment.AppointmentDate, DefaultDateFormat)
                 Case "[DayOfWeek]"
                     ' The enum name does not depend on culture, e.g. "Monday".
-                    ReplacementValue = _Appointment.AppointmentDate.DayOfWeek.ToString
+                    If Not IsNothing(_Appointment) Then ReplacementValue = _Appointment.AppointmentDate.DayOfWeek.ToString
                 Case "[Time]"
                     ' 12-hour clock, e.g. 14:05 becomes "02:05 PM".
-                    ReplacementValue = Format(_Appointment.AppointmentStartTime, "hh:mm tt")
+                    If Not IsNothing(_Appointment) Then ReplacementValue = Format(_Appointment.AppointmentStartTime, "hh:mm tt")
                 Case "[Location]",
                      "[LocationPhone]",
                      "[LocationReturnEmail]"
@@ -93,10 +93,10 @@ Public Class MessageTransformer
                     ReplacementValue = _FirstName
                 Case "[PractitionerFullName]"
                     If Not IsNothing(_Appointment) Then
-                        ' An unknown PractitionerID leaves _Practitioner as Nothing, and the next
-                        ' line throws.
+                        ' An unknown PractitionerID leaves _Practitioner as Nothing, and the token
+                        ' is replaced with an empty string.
                         Dim _Practitioner As Users = GoalSession.GetObjectByKey(Of Users)(_Appointment.PractitionerID)
-                        ReplacementValue = _Practitioner.UserFirstLastName
+                        If Not IsNothing(_Practitioner) Then ReplacementValue = _Practitioner.UserFirstLastName
                     End If
 
             End Select

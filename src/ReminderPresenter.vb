@@ -221,7 +221,7 @@ Imports System.Windows.Forms
             UpdateAppointmentReminderInfo(ReminderType.SMS)
             Return True
         Else
-            Throw New ApplicationException(String.Format("Error sending Reminder to {0}. Error Message Details follow." + vbCrLf + vbCrLf + smsMsgID, _view.SelectedRow("ClientFirstLastName")))
+            Throw New ApplicationException(String.Format("Error sending Reminder to {0}. Error Message Details follow." + vbCrLf + vbCrLf + "{1}", _view.SelectedRow("ClientFirstLastName"), smsMsgID))
         End If
 
 

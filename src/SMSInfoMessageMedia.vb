@@ -229,6 +229,7 @@ Public Class SMSInfoMessageMedia : Implements ISMSInfo
         _UserInfo = NewGuid.ToString
         _MessageMediaId = Math.Abs(NewGuid.GetHashCode)
 
+        mobileNumber = Replace(mobileNumber, "+", "")
         If mobileNumber.StartsWith("0") Then
             mobileNumber = Mid(mobileNumber, 2)
         End If
@@ -304,8 +305,10 @@ Public Class SMSInfoMessageMedia : Implements ISMSInfo
                         receitsToConfirm.Add(reportItem.receiptId)
                     ElseIf reportItem.status = DeliveryStatusType.delivered Then
                         smsResult = "4" 'success
+                        receitsToConfirm.Add(reportItem.receiptId)
                     ElseIf reportItem.status = DeliveryStatusType.failed Then
                         smsResult = "7" ' failed
+                        receitsToConfirm.Add(reportItem.receiptId)
                     Else
                         smsResult = "0"
                     End If

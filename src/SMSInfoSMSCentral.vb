@@ -61,7 +61,7 @@ Public Class SMSInfoSMSCentral
 	End Property
 
 	Public Function QueryBalance() As String Implements ISMSInfo.QueryBalance
-		Dim HTTPString As Uri = New Uri(String.Format(strBaseHTTPString, String.Format(strGetCredit, _Username, _Password)))
+		Dim HTTPString As Uri = New Uri(String.Format(strBaseHTTPString, String.Format(strGetCredit, WebUtility.UrlEncode(_Username), WebUtility.UrlEncode(_Password))))
 
 		Dim rslt As String = RequestForResponse(HTTPString)
 		Dim doc As New XmlDocument
@@ -80,7 +80,7 @@ Public Class SMSInfoSMSCentral
 
 	Public Function QueryMsgResult(ByVal sMSMsgID As String) As String Implements ISMSInfo.QueryMsgResult
 		' sMSMsgID must be the id that SendMsg returned, so the reference matches the one sent.
-		Dim HTTPString As Uri = New Uri(String.Format(strQueryResult, _Username, _Password, String.Format("{0}|{1}", _Username, sMSMsgID)))
+		Dim HTTPString As Uri = New Uri(String.Format(strQueryResult, WebUtility.UrlEncode(_Username), WebUtility.UrlEncode(_Password), WebUtility.UrlEncode(String.Format("{0}|{1}", _Username, sMSMsgID))))
 
 		Dim rslt As String = RequestForResponse(httpstring)
 		rslt = GetReturnCode(rslt)
@@ -88,7 +88,7 @@ Public Class SMSInfoSMSCentral
 	End Function
 
     Public Function QuerySMSReplies() As String Implements ISMSInfo.QuerySMSReplies
-        Return RequestForResponseMP(New Uri(String.Format(strQuerySMSReplies, _Username)))
+        Return RequestForResponseMP(New Uri(String.Format(strQuerySMSReplies, WebUtility.UrlEncode(_Username))))
     End Function
 
 	Public Function SendMsg(ByVal message As String, ByVal mobileNumber As String, ByVal fromNumber As String, Optional replyOption As Integer = -1) As String Implements ISMSInfo.SendMsg
@@ -109,6 +109,8 @@ Public Class SMSInfoSMSCentral
 			originator = "shared"
 		End If
 
+        ' A number in international form, e.g. "+61 400 111 222", already holds its country code.
+        mobileNumber = Replace(mobileNumber, "+", "")
         'Test if we have a prefix 0 on the mobile number
         If mobileNumber.StartsWith("0") Then 'Chop the first zero of the mobile number
             mobileNumber = Mid(mobileNumber, 2)
@@ -124,8 +126,8 @@ Public Class SMSInfoSMSCentral
         mobileNumber = Replace(mobileNumber, " ", "")
         mobileNumber = Replace(mobileNumber, "*", "")
 
-        ' Only the message text is URI-escaped here.
-        HTTPString = New Uri(String.Format(strBaseHTTPString, String.Format(strSend, Me.Username, Me.Password, strReply, mobileNumber, encodedVal, originator)))
+        ' Every value is URL-encoded, so "&", "#" and "+" reach the gateway as typed.
+        HTTPString = New Uri(String.Format(strBaseHTTPString, String.Format(strSend, WebUtility.UrlEncode(Me.Username), WebUtility.UrlEncode(Me.Password), WebUtility.UrlEncode(strReply), WebUtility.UrlEncode(mobileNumber), encodedVal, WebUtility.UrlEncode(originator))))
 
         If IsNothing(HTTPString) Then
             Return ""
@@ -213,7 +215,8 @@ Public Class SMSInfoSMSCentral
 			End Using
 		Catch exp As WebException
 			' On a WebException the gateway's error body is returned as the result, in place of
-			' the exception.
+			' the exception. With no response (e.g. a refused connection) the exception stands.
+			If exp.Response Is Nothing Then Throw
 			Using resp As System.IO.Stream = exp.Response.GetResponseStream()
 				Return New System.IO.StreamReader(resp).ReadToEnd()
 			End Using
@@ -237,6 +240,7 @@ Public Class SMSInfoSMSCentral
             Dim dataStream As System.IO.Stream = response.GetResponseStream()
 
             Dim msg As String = New System.IO.StreamReader(dataStream, System.Text.Encoding.UTF8).ReadToEnd
+            response.Close()
             If msg.Contains("CREDITS") Then
                 'OK: CREDITS: 05/06/2013: 69986 SMSs LEFT
                 Dim i As Integer = msg.LastIndexOf(":")

@@ -45,6 +45,7 @@ Public Class SMSInfoSMSGlobal
             request = Nothing
             Dim reader As IO.StreamReader = New IO.StreamReader(response.GetResponseStream)
             rtrnStr = reader.ReadLine
+            response.Close()
 
             If rtrnStr.Contains("CREDITS") Then
                 ' Mid is 1-based, so IndexOf(":") + 2 is the position just after the colon. For
@@ -89,7 +90,7 @@ Public Class SMSInfoSMSGlobal
         Dim strUserName As String = _Username
         Dim strPassword As String = _Password
         Dim strCountry As String = Config.GetCountry
-        Dim strHttp As String = String.Format(strGetCredit, strUserName, strPassword, strCountry)
+        Dim strHttp As String = String.Format(strGetCredit, WebUtility.UrlEncode(strUserName), WebUtility.UrlEncode(strPassword), strCountry)
         Dim UrlBalance As New Uri(String.Format(strBaseCreditString, strHttp))
         Return RequestForResponse(UrlBalance)
 
@@ -98,7 +99,7 @@ Public Class SMSInfoSMSGlobal
     Public Function QueryMsgResult(ByVal sMSMsgID As String) As String Implements ISMSInfo.QueryMsgResult
         Dim strUserName As String = _Username
         Dim strPassword As String = _Password
-        Dim strHttp As String = String.Format(strQueryResult, strUserName, strPassword, sMSMsgID)
+        Dim strHttp As String = String.Format(strQueryResult, WebUtility.UrlEncode(strUserName), WebUtility.UrlEncode(strPassword), sMSMsgID)
         Dim uRLMsgResult As New Uri(strHttp)
         Dim sMSMsgReturnCode As String = RequestForResponse(uRLMsgResult)
         sMSMsgReturnCode = GetReturnCode(sMSMsgReturnCode)
@@ -106,7 +107,7 @@ Public Class SMSInfoSMSGlobal
     End Function
 
     Public Function QuerySMSReplies() As String Implements ISMSInfo.QuerySMSReplies
-        Dim strHttp As String = String.Format(strQuerySMSReplies, _Username)
+        Dim strHttp As String = String.Format(strQuerySMSReplies, WebUtility.UrlEncode(_Username))
         Dim uRLSMSReplies As New Uri(strHttp)
         Dim sMSReplies As String = RequestForResponse(uRLSMSReplies)
 
@@ -149,8 +150,10 @@ Public Class SMSInfoSMSGlobal
         _UserInfo = Guid.NewGuid.ToString
         Dim sMSMsgID As String
 
-        ' Up to two leading zeros are removed, then the country code is added if missing. With
-        ' code "44", "0412 345 678" becomes "44412345678" once the spaces are removed below.
+        ' A leading "+" is dropped and up to two leading zeros are removed, then the country code is
+        ' added if missing. With code "44", "0412 345 678" becomes "44412345678" once the spaces
+        ' are removed below.
+        mobileNumber = Replace(mobileNumber, "+", "")
         If mobileNumber.StartsWith("0") = True Then
             mobileNumber = Mid(mobileNumber, 2)
         End If
@@ -178,11 +181,11 @@ Public Class SMSInfoSMSGlobal
         ' default -1, send the bare GUID.
         Select Case replyOption
             Case 3
-                strHttp = New Uri(String.Format(strBaseHTTPString, String.Format(strSend_ReplyToMP, _Username, _Password, userName, mobileNumber, msgToSend, fromNumber)))
+                strHttp = New Uri(String.Format(strBaseHTTPString, String.Format(strSend_ReplyToMP, WebUtility.UrlEncode(_Username), WebUtility.UrlEncode(_Password), WebUtility.UrlEncode(userName), mobileNumber, msgToSend, WebUtility.UrlEncode(fromNumber))))
             Case 1
 
             Case Else
-                strHttp = New Uri(String.Format(strBaseHTTPString, String.Format(strSend_ReplyToSenderID, _Username, _Password, _UserInfo, mobileNumber, msgToSend, fromNumber)))
+                strHttp = New Uri(String.Format(strBaseHTTPString, String.Format(strSend_ReplyToSenderID, WebUtility.UrlEncode(_Username), WebUtility.UrlEncode(_Password), _UserInfo, mobileNumber, msgToSend, WebUtility.UrlEncode(fromNumber))))
         End Select
         If IsNothing(strHttp) Then Return ""
         sMSMsgID = RequestForResponse(strHttp)

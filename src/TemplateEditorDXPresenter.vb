@@ -823,9 +823,9 @@ Public Class TemplateEditorDXPresenter
         '****************************************************************************************************REPORTS
         'Referrer
         Dim _referralFields As DataTable
-        _referralFields = Nothing
+        _referralFields = New DataTable
         ' For a Guid, Nothing is Guid.Empty, so both comparisons test the same value. With no
-        ' client selected, _referralFields stays Nothing here.
+        ' client selected, _referralFields stays an empty table here.
         If _view.ClientGUID <> Nothing And _view.ClientGUID <> Guid.Empty Then
             _referralFields = myDataTableBuilder.GetDataTable(String.Format("SELECT TM1.[ReferralGUID], TM1.[ClientGUID], TM1.[ReferrerGUID], TM1.[ReferralDetails], " _
                                                                 + "TM1.[ReferralReasonGUID], TM1.[ReferralDate], TM1.[ReferralDurationMonths], TM1.[ReferralDurationNoOfVisits], TM1.[IsCurrentReferral], " _

@@ -507,6 +507,7 @@ Public Class uEmail
 
         Catch ex As Exception
             'Unable to send email - log exception
+            If mailMessage IsNot Nothing Then mailMessage.Dispose()
             Dim NewSession As UnitOfWork = New UnitOfWork
             Dim auditEntry As New Audit(NewSession)
             auditEntry.UserID = Config.GetUserID

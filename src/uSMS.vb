@@ -186,7 +186,7 @@ Public Class uSMS
 
             If IsNothing(appt) = False Then
                 Dim ARH As New AutoReminderHistory(uow)
-                ARH.ClientGUID = Me.ClientGUID
+                ARH.ClientGUID = ClientGUID
                 ARH.AppointmentGUID = AppointmentGUID
                 ARH.AppointmentStartTime = ApptTime
                 If SMS.UserInfo = "" Then
@@ -211,7 +211,8 @@ Public Class uSMS
 
     ''' <summary>
     ''' Also sets ClientGUID as a side effect. It prefers the primary phone if it is a mobile type,
-    ''' then any mobile, and returns the cleaned number or an empty string.
+    ''' then any mobile, and returns the cleaned number or an empty string. Phones with no type
+    ''' are skipped.
     ''' </summary>
     Public Function GetMobilePhone(ByVal _ClientGUID As Guid) As String Implements ISMS.GetMobilePhone
         Me.ClientGUID = _ClientGUID
@@ -222,7 +223,7 @@ Public Class uSMS
         ' Phone types are loaded once and reused by both passes.
         Using phoneTypes As New XPCollection(Of PhoneType)(uow)
             For Each c As Phone In ClientPhoneList
-                If c.PrimaryPhone Then
+                If c.PrimaryPhone AndAlso Not IsNothing(c.PhoneType) Then
                     Dim ptGUID As Guid = c.PhoneType.PhoneTypeGUID
                     For Each pt As PhoneType In phoneTypes
                         If c.PhoneType.PhoneTypeGUID = pt.PhoneTypeGUID AndAlso pt.IsMobilePhoneType Then
@@ -234,6 +235,7 @@ Public Class uSMS
 
             'if there's no primary phone or the primary phone is not of type 'Mobile', get any phone of type 'Mobile'
             For Each c As Phone In ClientPhoneList
+                If IsNothing(c.PhoneType) Then Continue For
                 Dim ptGUID As Guid = c.PhoneType.PhoneTypeGUID
                 For Each pt As PhoneType In phoneTypes
                     If c.PhoneType.PhoneTypeGUID = pt.PhoneTypeGUID AndAlso pt.IsMobilePhoneType Then
@@ -286,7 +288,7 @@ Public Class uSMS
     ''' one ends in "*".
     ''' </summary>
     Public Function GetMobilePhones(ByVal ClientGUID As Guid) As ArrayList
-        Me.ClientGUID = m_clientGUID
+        Me.ClientGUID = ClientGUID
         Dim uow As New UnitOfWork(XpoDefault.DataLayer)
 
         Dim ClientPhoneList As XPCollection(Of Phone) = uow.GetObjectByKey(Of Client)(ClientGUID).Phones

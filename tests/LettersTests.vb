@@ -65,6 +65,7 @@ Public Class LettersTests
         Assert.Contains("LastName", clientFields)
         Assert.Contains("PractitionerFullName", view.AppointmentItems.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("FieldName"))))
         Assert.Equal({"Ann Lee"}, view.ClientList.Select(Function(c) c.ClientFirstLastName))
+        Assert.Equal("MedicationsCurrent", view.ClientTables.Select("Field = 'Medications Current'").Single()("FieldName"))
 
         presenter.GetClientAppointmentList(_client.ClientGUID)
         Assert.Equal(1, view.ClientAppointmentList.Count)
@@ -78,6 +79,16 @@ Public Class LettersTests
         Assert.Equal("Rob Ray", view.ReferrerData.Rows(0)("ReferrerFullName"))
         Assert.Equal("ann@example.test", view.ClientEmailData.Rows(0)("EmailAddress"))
         Assert.Equal("Lee", view.ClientData(0).LastName)
+    End Sub
+
+    <Fact>
+    Public Sub LetterDataLoadsWithNoClientChosen()
+        ArrangeClient()
+        Dim view = NewView()
+        Dim presenter As New TemplateEditorDXPresenter(view)
+        presenter.GetLetterData()
+        Assert.Equal(0, view.ReferrerData.Rows.Count)
+        Assert.Empty(view.ClientData)
     End Sub
 
     <Fact>
@@ -104,6 +115,8 @@ Public Class LettersTests
             "[ClientFirstName] ([ClientFullName]): [DayOfWeek] [Date] [Time] at [Location] ([LocationPhone]) with [PractitionerFullName]. [UserFullName][LocationSuburb][Unknown]",
             _appointment.AppointmentGUID, "Desk", "dd/MM/yyyy")
         Assert.Equal("Ann (Ann Lee): Monday 04/03/2030 02:05 PM at North (0299990000) with Pat Doe. Desk[Unknown]", text)
+        text = New MessageTransformer().ProcessReminderMessage("[ClientFirstName], [Date] [Time] with [PractitionerFullName]. [UserFullName]", Guid.Empty, "Desk", "dd/MM/yyyy")
+        Assert.Equal(",   with . Desk", text)   ' no appointment
     End Sub
 
     <Fact>

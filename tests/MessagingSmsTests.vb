@@ -180,4 +180,105 @@ Public Class MessagingSmsTests
         Assert.Equal(7, CInt(sender.GetMsgResult(id)))
     End Sub
 
+    <Fact>
+    Public Sub SmsCentralTakesCredentialsAndNumbersAsTypedAndReportsAnUnreachableGateway()
+        ArrangeAppointment()
+        Dim sms = Helper(ApplicationEnums.SMSProvider.SMSCentral)
+        sms.SMSPassword.Returns("Tom&Jerry#1")
+        WithGateway("SMSCentralAddress", 18471,
+            Sub(gw)
+                gw.Username = "clinic"
+                gw.Password = "Tom&Jerry#1"
+                Dim central As New SMSInfoSMSCentral(New uSMS(sms))
+                Assert.Equal("100", central.QueryBalance())
+                Dim id = central.SendMsg("Hi", "+61 400 111 222", "+61299990000")
+                Dim sent = Assert.Single(gw.Messages)
+                Assert.Equal({id, "61400111222", "+61299990000"}, {sent.MessageId, sent.To, sent.From})
+            End Sub)
+        MPLicense.Config.SetRegistryValue("SMSCentralAddress", "http://127.0.0.1:18472")   ' nothing listens there
+        Try
+            Assert.Throws(Of System.Net.WebException)(Function() New SMSInfoSMSCentral(New uSMS(sms)).SendMsg("Hi", "0400111222", "Clinic"))
+        Finally
+            MPLicense.Config.SetRegistryValue("SMSCentralAddress", "")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub SmsGlobalTakesCredentialsAsTypedAndFreesEachConnection()
+        ArrangeAppointment()
+        Dim sms = Helper(ApplicationEnums.SMSProvider.SMSGlobal)
+        sms.SMSPassword.Returns("Tom&Jerry#1")
+        WithGateway("SMSGlobalAddress", 18473,
+            Sub(gw)
+                gw.Username = "clinic"
+                gw.Password = "Tom&Jerry#1"
+                System.Net.ServicePointManager.FindServicePoint(New Uri(gw.Address)).ConnectionLimit = 2   ' the default
+                Dim sender As New uSMS(sms)
+                For i = 1 To 3
+                    Assert.Equal("100", sender.GetSMSBalance())
+                Next
+                Dim id = sender.SendMessage("Hi", "0400111222", "+61299990000", Guid.Empty, Guid.Empty)
+                Dim sent = Assert.Single(gw.Messages)
+                Assert.Equal({id, "+61299990000"}, {sent.MessageId, sent.From})
+                Assert.Equal(SMSResultCode.Accepted, sender.GetMsgResult(id))
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub MobileIsFoundPastAPhoneWithoutATypeAndHistoryNamesTheClientPassed()
+        Dim apptGuid = ArrangeAppointment()
+        MessageMedia.Api.MessageMediaSoapClient.Messages.Clear()
+        Dim bob As Client
+        Using uow = NewUow()
+            bob = New Client(uow) With {.FirstName = "Bob", .LastName = "Lee"}
+            Dim home As New Phone(uow) With {.Client = bob, .PhoneNo = "02 9999 0000", .PrimaryPhone = True}   ' no type
+            Dim mobile As New Phone(uow) With {.Client = bob, .PhoneNo = "0411 222 333",
+                .PhoneType = uow.FindObject(Of PhoneType)(CriteriaOperator.Parse("IsMobilePhoneType = True"))}
+            uow.CommitChanges()
+        End Using
+        Dim sender As New uSMS(Helper(ApplicationEnums.SMSProvider.MessageMedia))
+        Assert.Equal("61411222333", sender.GetMobilePhone(bob.ClientGUID))
+        Assert.Equal({"0411222333"}, sender.GetMobilePhones(bob.ClientGUID).Cast(Of String))
+        Dim ann = NewUow().GetObjectByKey(Of Appointments)(apptGuid).Client.ClientGUID
+        sender.GetMobilePhones(ann)
+        Assert.Equal(ann, sender.ClientGUID)
+
+        Dim annSender As New uSMS(Helper(ApplicationEnums.SMSProvider.MessageMedia))   ' no look-up first
+        annSender.SendMessage("Hello", "0400111222", "Clinic", ann, apptGuid)
+        Assert.Equal(ann, Assert.Single(New XPCollection(Of AutoReminderHistory)(NewUow())).ClientGUID)
+    End Sub
+
+    <Fact>
+    Public Sub MessageMediaDeliveryIsStillReadAfterAHundredDeliveredMessages()
+        ArrangeAppointment()
+        MessageMedia.Api.MessageMediaSoapClient.Messages.Clear()
+        Dim sender As New uSMS(Helper(ApplicationEnums.SMSProvider.MessageMedia))
+        For i = 1 To 101
+            Dim id = sender.SendMessage("Hello", "0400111222", "Clinic", Guid.Empty, Guid.Empty)
+            MessageMedia.Api.MessageMediaSoapClient.Messages.Last().Status = MessageMedia.Api.DeliveryStatusType.delivered
+            Assert.Equal(SMSResultCode.Delivered, sender.GetMsgResult(id))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub ConfirmationSmsKeepsThePractitionersSavedReminderTemplate()
+        Dim apptGuid = ArrangeAppointment()
+        Dim own As Integer
+        Using uow = NewUow()
+            Dim mine As New Templates(uow) With {.ContactTypeID = 3, .TemplateText = "Sam's reminder"}
+            Dim confirm As New Templates(uow) With {.ContactTypeID = 6, .DefaultTemplate = True, .TemplateText = "Confirmed for [Time]"}
+            uow.CommitChanges()
+            own = mine.TemplateID
+            uow.GetObjectByKey(Of Users)(5).UserSMSTemplate = own
+            uow.CommitChanges()
+        End Using
+        WithGateway("SMSCentralAddress", 18474,
+            Sub(gw)
+                Dim view = AppointmentView(ApplicationEnums.SMSProvider.SMSCentral, apptGuid)
+                Assert.True(New AppointmentRemindersPresenter(view).SendAppointmentSMS(view.MPS, ApplicationEnums.ReminderType.ConfirmationSMS))
+                Assert.Equal("Confirmed for 09:00 AM", Assert.Single(gw.Messages).Text)
+            End Sub)
+        Assert.Equal(own, NewUow().GetObjectByKey(Of Users)(5).UserSMSTemplate)
+    End Sub
+
 End Class

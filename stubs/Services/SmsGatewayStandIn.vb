@@ -73,8 +73,8 @@ Public Class SmsGatewayStandIn
 
     Public Sub Start()
         _listener.Start()
-        ' src/SMSInfoSMSGlobal.vb and RequestForResponseMP never close their responses, and Mono (unlike .NET
-        ' Framework) keeps a connection busy until its response is closed: lift this address's limit of 2.
+        ' Mono (unlike .NET Framework) keeps a connection busy until its response is closed: lift this address's
+        ' limit of 2, so that a response left open does not hold up later requests.
         ServicePointManager.FindServicePoint(New Uri(Address)).ConnectionLimit = Integer.MaxValue
         Dim listenerThread As New Thread(AddressOf Listen) With {.IsBackground = True}
         listenerThread.Start()
