@@ -423,10 +423,10 @@ GROUP BY
 
                 If Not dtInvoicePayments Is Nothing Then
                     ds.Tables.Add(dtInvoicePayments)
-                    ' With the default constraints this relation needs InvoiceGUID unique in
-                    ' Invoices, every payment's GLPaymentForGLGUID present there, and both columns
-                    ' of the same type.
-                    ds.Relations.Add("Payments", ds.Tables("Invoices").Columns("InvoiceGUID"), ds.Tables("Payments").Columns("GLPaymentForGLGUID"))
+                    ' Created without constraints: a payment of an invoice that the filters above
+                    ' leave out (deleted or voided, or another client's) simply has no parent row.
+                    ' Both columns must be of the same type.
+                    ds.Relations.Add("Payments", ds.Tables("Invoices").Columns("InvoiceGUID"), ds.Tables("Payments").Columns("GLPaymentForGLGUID"), False)
 
                     ' The first payment for an invoice fills the payment columns. A second one
                     ' replaces them with "Multiple*" and empties amount, date and method, and any
@@ -773,9 +773,9 @@ GROUP BY
                 If Not dtPay Is Nothing Then
                     ds.Tables.Add(dtPay)
                     ' Links each payment to the invoices it paid through the payment's GLGUID.
-                    ' With default constraints Payments.GLGUID must be unique and every invoice
-                    ' row's GLGUID must appear among the payments.
-                    ds.Relations.Add("Invoices", ds.Tables("Payments").Columns("GLGUID"), ds.Tables("Invoices").Columns("GLGUID"))
+                    ' Created without constraints: an invoice paid by a payment that the filters
+                    ' above leave out (deleted or voided, or another client's) has no parent row.
+                    ds.Relations.Add("Invoices", ds.Tables("Payments").Columns("GLGUID"), ds.Tables("Invoices").Columns("GLGUID"), False)
                 End If
 
                 ' Passed even when no paid invoices were found, holding only Payments.

@@ -88,4 +88,19 @@ Public Class BillingReportsTests
         Assert.Equal("Invoice 1, Invoice 2, Payment 1, Payment 2, Payment 3", String.Join(", ", rows.Select(Function(r) $"{r("TransactionType")} {r("GLID")}").OrderBy(Function(s) s)))
     End Sub
 
+    <Fact>
+    Public Sub TransactionsWithDeletedHiddenLeaveOutAVoidedInvoiceThatHasAPaymentAndItsVoidedPayment()
+        Dim uow = NewUow()
+        Dim voided = uow.FindObject(Of GeneralLedger)(CriteriaOperator.Parse("GLID = 3 AND GLTransactionTypeID = 2"))
+        Dim link As New GeneralLedgerPayment(uow) With {.GLGUID = New GeneralLedger(uow) With {.Client = voided.Client, .GLTransactionTypeID = 1,
+            .GLID = 4, .GLAmount = 70D, .InvoiceStatus = 6, .GLTransactionDateTime = Now}, .GLPaymentForGLGUID = voided, .AmountPaid = 70D}
+        uow.CommitChanges()
+
+        Dim view = Transactions()
+        Call New TransactionsPresenter(view).FillInvoicesList(False)
+        Assert.Equal({1, 2}, view.TransactionList.Tables("Invoices").Select("", "InvoiceID").Select(Function(r) CInt(r("InvoiceID"))))
+        Call New TransactionsPresenter(view).FillPaymentsList(False)
+        Assert.Equal({1, 2, 3}, view.TransactionList.Tables("Payments").Select("", "GLID").Select(Function(r) CInt(r("GLID"))))
+    End Sub
+
 End Class
