@@ -19,12 +19,11 @@ Public Class TransactionHistoryFormatter
     End Function
 
     ''' <summary>
-    ''' Quotes are doubled before CurrentMessage is appended, so only the new entry is escaped.
+    ''' The text is returned as typed, quotes included: callers store it through the GLHistory
+    ''' property, or double the quotes themselves where they place it in a SQL literal.
     ''' CurrentMessage is appended unchanged.
     ''' </summary>
     Private Shared Function AppendPreviousMessages(sb As StringBuilder, CurrentMessage As String) As StringBuilder
-        'Escape out the ' characters because this will be saved to the database
-        sb = sb.Replace("'", "''")
         sb.AppendLine()
         sb.Append(CurrentMessage)
         Return sb

@@ -67,6 +67,20 @@ Public Class BillingInvoiceTests
     End Sub
 
     <Fact>
+    Public Sub PaymentHistoryKeepsAnApostropheInTheUsersNameAsTyped()
+        _view.TransactionTypeID.Returns(2)
+        _view.CurrentUser.UserLastName = "O'Neil"
+        Dim presenter As New InvoicePresenter(_view)
+        presenter.CreateNewInvoice(3)
+        presenter.AddInvoiceItem(Guid.Empty, _item)
+        presenter.GeneratePayment(1, New PaymentDetails With {.GLRecord = New GeneralLedger(presenter.uOW), .Amount = 55D})
+        presenter.SaveInvoice()
+
+        Dim payment = NewUow().FindObject(Of GeneralLedger)(CriteriaOperator.Parse("GLTransactionTypeID = 1"))
+        Assert.Contains(", Una O'Neil, Added ", payment.GLHistory)
+    End Sub
+
+    <Fact>
     Public Sub QuoteAnAppointmentThenConvertItToAnInvoice()
         Dim presenter As New InvoicePresenter(_view)
         Dim id = presenter.CreateNewAppointmentQuote(presenter.uOW.GetObjectByKey(Of Appointments)(_appointment))
