@@ -507,9 +507,12 @@ Public Class InvoicePresenter
     End With
 
 
-    ' The number has already been reserved by the time this check runs.
+    ' The number has already been reserved by the time this check runs, so it is given back and
+    ' the unsaved row dropped.
     If IsNothing(Appointment.AppointmentItemGUID) Then
       XtraMessageBox.Show("No Consultation Type found for this Appointment. Aborting Invoice creation", "Invoice Creation Issue", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+      InvoiceRow.Delete()
+      ResetNextIDNumberOnDeletion(TransactionType.Invoice, _invoiceID)
       Return -1
     End If
 
@@ -562,6 +565,8 @@ Public Class InvoicePresenter
 
     If IsNothing(Appointment.AppointmentItemGUID) Then
       XtraMessageBox.Show("No Consultation Type found for this Appointment. Aborting Quote creation", "Quote Creation Issue", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+      InvoiceRow.Delete()
+      ResetNextIDNumberOnDeletion(TransactionType.Invoice, _invoiceID)
       Return -1
     End If
 

@@ -107,6 +107,22 @@ Public Class BillingInvoiceTests
     End Sub
 
     <Fact>
+    Public Sub AppointmentWithoutAnItemLeavesNoInvoiceOrQuoteForALaterCommitAndGivesItsNumberBack()
+        Dim uow = NewUow()
+        uow.GetObjectByKey(Of Appointments)(_appointment).AppointmentItemGUID = Nothing
+        uow.CommitChanges()
+        Dim presenter As New InvoicePresenter(_view)
+        Dim appt = presenter.uOW.GetObjectByKey(Of Appointments)(_appointment)
+        Using boxes As New MessageBoxes(DialogResult.OK)
+            Assert.Equal({-1, -1}, {presenter.CreateNewAppointmentInvoice(appt), presenter.CreateNewAppointmentQuote(appt)})
+        End Using
+        appt.AppointmentItemGUID = presenter.uOW.GetObjectByKey(Of Items)(_item)
+
+        Assert.Equal(1, presenter.CreateNewAppointmentInvoice(appt))
+        Assert.Equal({"2:1"}, New XPCollection(Of GeneralLedger)(NewUow()).Select(Function(g) g.GLTransactionTypeID & ":" & g.GLID))
+    End Sub
+
+    <Fact>
     Public Sub VoidAnInvoiceKeepsItVoidedAndFreesItsAppointment()
         Dim presenter As New InvoicePresenter(_view)
         presenter.CreateNewAppointmentInvoice(presenter.uOW.GetObjectByKey(Of Appointments)(_appointment))
