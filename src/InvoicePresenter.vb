@@ -791,7 +791,7 @@ Public Class InvoicePresenter
       _view.Invoice = InvoiceRow
 
       ' This commit also saves a newly created InvoiceRow for the first time.
-      Update()
+      If Not Update() Then Return Nothing
 
       GetAppointments()
 
@@ -997,20 +997,20 @@ Public Class InvoicePresenter
         _invoiceRow.InvoiceStatus = Integer.Parse(InvoiceStatusType.VoidedInvoice)   ' Set InvoiceStatus to voided
       End If
 
-      Update()
+      checksPassed = Update()
 
     Finally
 
       ' Runs in Finally, so the number is given back even after the code above it completes
       ' normally. It does not run after the early returns, because checksPassed is still False
-      ' then, and it is skipped for a void, which keeps its number.
+      ' then, nor after a failed commit, and it is skipped for a void, which keeps its number.
       If Remove AndAlso checksPassed Then
         Call ResetNextIDNumberOnDeletion(TransactionType.Invoice, InvoiceID)
       End If
 
     End Try
 
-    Return True
+    Return checksPassed
 
   End Function
 
@@ -1050,7 +1050,7 @@ Public Class InvoicePresenter
       ' Same checks and unlinking as DeleteInvoice, but the number is never rolled back.
       _invoiceRow.InvoiceStatus = Integer.Parse(InvoiceStatusType.VoidedByUser)  ' Set InvoiceStatus to voided
 
-      Update()
+      If Not Update() Then Return False
 
     Finally
 
@@ -1490,17 +1490,19 @@ Public Class InvoicePresenter
   End Sub
 
   ''' <summary>
-  ''' A failed commit drops every pending change in the unit of work and only shows a message.
-  ''' Callers are not told that it failed.
+  ''' A failed commit drops every pending change in the unit of work, shows a message and returns
+  ''' False.
   ''' </summary>
-  Private Sub Update()
+  Private Function Update() As Boolean
     Try
       uOW.CommitChanges()
+      Return True
     Catch ex As Exception
       MsgBox(ex.Message)
       uOW.DropChanges()
+      Return False
     End Try
-  End Sub
+  End Function
 
   Public Property InvoiceGUID As Guid
     Get

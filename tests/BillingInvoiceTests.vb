@@ -122,6 +122,32 @@ Public Class BillingInvoiceTests
         Assert.Equal({"2:1"}, New XPCollection(Of GeneralLedger)(NewUow()).Select(Function(g) g.GLTransactionTypeID & ":" & g.GLID))
     End Sub
 
+    ' Makes the database refuse the given changes to a table, as a commit meets a failing constraint.
+    Private Shared Sub Refuse(changes As String, table As String)
+        Using cn As New Npgsql.NpgsqlConnection(MPLicense.Config.GetConnectionString()), cmd As New Npgsql.NpgsqlCommand(
+            "CREATE OR REPLACE FUNCTION refuse() RETURNS trigger LANGUAGE plpgsql AS $$BEGIN RAISE EXCEPTION 'refused'; END$$; " &
+            $"CREATE TRIGGER refuse BEFORE {changes} ON {table} FOR EACH ROW EXECUTE FUNCTION refuse()", cn)
+            cn.Open()
+            cmd.ExecuteNonQuery()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ChangesTheDatabaseRefusesAreReportedAsNotMade()
+        Dim presenter As New InvoicePresenter(_view)
+        presenter.CreateNewAppointmentInvoice(presenter.uOW.GetObjectByKey(Of Appointments)(_appointment))
+        presenter.Load(presenter.InvoiceRow.GLGUID)
+        Refuse("DELETE OR UPDATE", "generalledger")
+
+        Using boxes As New MessageBoxes(DialogResult.OK)
+            Assert.False(presenter.DeleteInvoice(True))
+            Assert.False(presenter.VoidInvoice())
+            Assert.Null(presenter.AddInvoiceItem(Guid.Empty, _item))
+            Assert.Equal(3, boxes.Texts.Count)
+        End Using
+        Assert.Equal(2, MPLicense.Config.GetNextInvoiceID())
+    End Sub
+
     <Fact>
     Public Sub VoidAnInvoiceKeepsItVoidedAndFreesItsAppointment()
         Dim presenter As New InvoicePresenter(_view)
