@@ -1677,7 +1677,9 @@ Public Class InvoicePresenter
 
     Catch ex As Exception
 
-      ' Any failure returns False. Changes made before the failure stay pending in uOW.
+      ' Any failure returns False, and the deletions are dropped so that no later commit makes
+      ' them.
+      uOW.DropChanges()
       Return False
 
     End Try

@@ -149,6 +149,23 @@ Public Class BillingInvoiceTests
     End Sub
 
     <Fact>
+    Public Sub PaymentRemovalTheDatabaseRefusesIsNotLeftForTheNextCommit()
+        _view.TransactionTypeID.Returns(2)
+        Dim presenter As New InvoicePresenter(_view)
+        presenter.CreateNewInvoice(3)
+        presenter.AddInvoiceItem(Guid.Empty, _item)
+        Dim payment As New GeneralLedger(presenter.uOW)
+        presenter.GeneratePayment(1, New PaymentDetails With {.GLRecord = payment, .Amount = 55D})
+        presenter.SaveInvoice()
+        Refuse("DELETE", "generalledgerpayment")
+
+        Assert.False(presenter.RemovePaymentAndAssignToCredit(payment.GLGUID, presenter.InvoiceRow.GLGUID))
+        NewUow().ExecuteNonQuery("DROP TRIGGER refuse ON generalledgerpayment")
+        presenter.SaveInvoice()
+        Assert.Equal(1, New XPCollection(Of GeneralLedgerPayment)(NewUow()).Count)
+    End Sub
+
+    <Fact>
     Public Sub VoidAnInvoiceKeepsItVoidedAndFreesItsAppointment()
         Dim presenter As New InvoicePresenter(_view)
         presenter.CreateNewAppointmentInvoice(presenter.uOW.GetObjectByKey(Of Appointments)(_appointment))
