@@ -1164,6 +1164,8 @@ Public Class InvoicePresenter
 
       lngRecsAffected = cmd.ExecuteNonQuery()
 
+      cmd.Connection.Close()
+
     Catch
 
       cmd.Connection.Close()

@@ -166,6 +166,21 @@ Public Class BillingInvoiceTests
     End Sub
 
     <Fact>
+    Public Sub RemovingTheInvoicedFlagClosesItsConnection()
+        Dim presenter As New InvoicePresenter(_view)
+        presenter.CreateNewAppointmentInvoice(presenter.uOW.GetObjectByKey(Of Appointments)(_appointment))
+        Dim connections = Function()
+                              Npgsql.NpgsqlConnection.ClearAllPools()
+                              Return CInt(NewUow().ExecuteScalar("SELECT COUNT(*) FROM pg_stat_activity WHERE datname = current_database()"))
+                          End Function
+        Dim before = connections()
+
+        Assert.True(presenter.RemoveAppointmentInvoicedFlagWhenDeletingInvoiceItem(_appointment))
+        Assert.False(NewUow().GetObjectByKey(Of Appointments)(_appointment).AppointmentInvoiced)
+        Assert.Equal(before, connections())
+    End Sub
+
+    <Fact>
     Public Sub VoidAnInvoiceKeepsItVoidedAndFreesItsAppointment()
         Dim presenter As New InvoicePresenter(_view)
         presenter.CreateNewAppointmentInvoice(presenter.uOW.GetObjectByKey(Of Appointments)(_appointment))
