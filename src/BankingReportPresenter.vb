@@ -314,10 +314,12 @@ Public Class BankingReportPresenter
             End If
 
         Catch ex As Exception
-            ' Matches the exact message text. If that text changes, the notice is skipped. All
-            ' exceptions are caught here, and only this one produces a message.
+            ' All exceptions are caught here. The locking text gets its own notice; any other
+            ' error is shown as it is, so a failed save is never taken for done.
             If ex.Message = "GeneralLedger was modified by another user." Then
                 DevExpress.XtraEditors.XtraMessageBox.Show("Payment Records have been altered since this screen was displayed.  Click ""GO"" again to refresh your data.", "Records updated by another user", System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Information)
+            Else
+                DevExpress.XtraEditors.XtraMessageBox.Show(ex.Message, "Save", System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Error)
             End If
         End Try
 

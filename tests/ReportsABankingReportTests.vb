@@ -97,4 +97,21 @@ Public Class ReportsABankingReportTests
         Assert.Null(nowUnbanked.GLPaymentBankedDate)
     End Sub
 
+    <Fact>
+    Public Sub SaveThatTheDatabaseRefusesSaysSo()
+        LogIn(5, 1016)
+        Dim uow = NewUow()
+        Ledger(uow, 1, 1, #3/2/2024#)
+        uow.CommitChanges()
+        Dim view = Substitute.For(Of IBankingReport)()
+        Dim presenter = Fill(view, 0)
+        NewUow().ExecuteNonQuery("ALTER TABLE generalledger ADD CHECK (glpaymentbanked = 0)")
+
+        view.PaymentsList.Rows(0)("GLPaymentBankedDate") = #3/12/2024#
+        Using boxes As New MessageBoxes(System.Windows.Forms.DialogResult.OK)
+            presenter.Save()
+            Assert.Contains("glpaymentbanked", boxes.Texts.Single())
+        End Using
+    End Sub
+
 End Class
