@@ -725,7 +725,7 @@ Public Class CreditPresenter
                     If forGLID.Equals(DirectCast(row.Item("InvoiceGUID"), Guid)) Then
 
                         datasource.Item(x).AmountPaid = CType(row.Item("PaidAmount"), Decimal)
-                        datasource.Item(x).GeneralLedgerPaymentGST = CType(row.Item("PaidGSTAmount"), Decimal)
+                        datasource.Item(x).GeneralLedgerPaymentGST = CType(If(IsDBNull(row.Item("PaidGSTAmount")), 0, row.Item("PaidGSTAmount")), Decimal)
                         foundInvoice = True
                         Exit For
                     End If

@@ -25,6 +25,7 @@ Public Class BillingCreditTests
         presenter.GetInvoicesToBeCreditedList()
         presenter.AddInvoice(view.ClientOutstandingInvoices.Tables(0).Rows(0))
         presenter.SaveCreditDetail(view.InvoicesCredited)
+        presenter.SaveCreditDetail(view.InvoicesCredited) ' saved again: the link now exists
 
         Dim check = NewUow()
         Dim credit = check.FindObject(Of GeneralLedger)(CriteriaOperator.Parse("GLTransactionTypeID = 4"))
