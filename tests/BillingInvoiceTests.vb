@@ -66,15 +66,22 @@ Public Class BillingInvoiceTests
         Assert.Equal(55D, invoice.InvoiceBalanceOwing)
     End Sub
 
-    <Fact>
-    Public Sub PaymentHistoryKeepsAnApostropheInTheUsersNameAsTyped()
+    ' An invoice of the item at location 3, saved with a payment of 55.00.
+    Private Function PaidInvoice(ByRef payment As GeneralLedger) As InvoicePresenter
         _view.TransactionTypeID.Returns(2)
-        _view.CurrentUser.UserLastName = "O'Neil"
         Dim presenter As New InvoicePresenter(_view)
         presenter.CreateNewInvoice(3)
         presenter.AddInvoiceItem(Guid.Empty, _item)
-        presenter.GeneratePayment(1, New PaymentDetails With {.GLRecord = New GeneralLedger(presenter.uOW), .Amount = 55D})
+        payment = New GeneralLedger(presenter.uOW)
+        presenter.GeneratePayment(1, New PaymentDetails With {.GLRecord = payment, .Amount = 55D})
         presenter.SaveInvoice()
+        Return presenter
+    End Function
+
+    <Fact>
+    Public Sub PaymentHistoryKeepsAnApostropheInTheUsersNameAsTyped()
+        _view.CurrentUser.UserLastName = "O'Neil"
+        PaidInvoice(Nothing)
 
         Dim payment = NewUow().FindObject(Of GeneralLedger)(CriteriaOperator.Parse("GLTransactionTypeID = 1"))
         Assert.Contains(", Una O'Neil, Added ", payment.GLHistory)
@@ -99,25 +106,16 @@ Public Class BillingInvoiceTests
         uow.GetObjectByKey(Of Appointments)(_appointment).AppointmentItemGUID = Nothing
         uow.CommitChanges()
         Dim presenter As New InvoicePresenter(_view)
-        Using boxes As New MessageBoxes(DialogResult.OK)
-            Assert.Equal(-1, presenter.CreateNewAppointmentInvoice(presenter.uOW.GetObjectByKey(Of Appointments)(_appointment)))
-            Assert.Contains("No Consultation Type", boxes.Texts.Single())
-        End Using
-        Assert.Equal(0, New XPCollection(Of GeneralLedger)(NewUow()).Count)
-    End Sub
-
-    <Fact>
-    Public Sub AppointmentWithoutAnItemLeavesNoInvoiceOrQuoteForALaterCommitAndGivesItsNumberBack()
-        Dim uow = NewUow()
-        uow.GetObjectByKey(Of Appointments)(_appointment).AppointmentItemGUID = Nothing
-        uow.CommitChanges()
-        Dim presenter As New InvoicePresenter(_view)
         Dim appt = presenter.uOW.GetObjectByKey(Of Appointments)(_appointment)
         Using boxes As New MessageBoxes(DialogResult.OK)
-            Assert.Equal({-1, -1}, {presenter.CreateNewAppointmentInvoice(appt), presenter.CreateNewAppointmentQuote(appt)})
+            Assert.Equal(-1, presenter.CreateNewAppointmentInvoice(appt))
+            Assert.Contains("No Consultation Type", boxes.Texts.Single())
+            Assert.Equal(-1, presenter.CreateNewAppointmentQuote(appt))
         End Using
-        appt.AppointmentItemGUID = presenter.uOW.GetObjectByKey(Of Items)(_item)
+        Assert.Equal(0, New XPCollection(Of GeneralLedger)(NewUow()).Count)
 
+        ' a later commit saves no empty invoice or quote, and the next invoice takes the number back
+        appt.AppointmentItemGUID = presenter.uOW.GetObjectByKey(Of Items)(_item)
         Assert.Equal(1, presenter.CreateNewAppointmentInvoice(appt))
         Assert.Equal({"2:1"}, New XPCollection(Of GeneralLedger)(NewUow()).Select(Function(g) g.GLTransactionTypeID & ":" & g.GLID))
     End Sub
@@ -150,13 +148,8 @@ Public Class BillingInvoiceTests
 
     <Fact>
     Public Sub PaymentRemovalTheDatabaseRefusesIsNotLeftForTheNextCommit()
-        _view.TransactionTypeID.Returns(2)
-        Dim presenter As New InvoicePresenter(_view)
-        presenter.CreateNewInvoice(3)
-        presenter.AddInvoiceItem(Guid.Empty, _item)
-        Dim payment As New GeneralLedger(presenter.uOW)
-        presenter.GeneratePayment(1, New PaymentDetails With {.GLRecord = payment, .Amount = 55D})
-        presenter.SaveInvoice()
+        Dim payment As GeneralLedger = Nothing
+        Dim presenter = PaidInvoice(payment)
         Refuse("DELETE", "generalledgerpayment")
 
         Assert.False(presenter.RemovePaymentAndAssignToCredit(payment.GLGUID, presenter.InvoiceRow.GLGUID))
