@@ -507,9 +507,12 @@ Public Class InvoicePresenter
     End With
 
 
-    ' The number has already been reserved by the time this check runs.
+    ' The number has already been reserved by the time this check runs, so it is given back and
+    ' the unsaved row dropped.
     If IsNothing(Appointment.AppointmentItemGUID) Then
       XtraMessageBox.Show("No Consultation Type found for this Appointment. Aborting Invoice creation", "Invoice Creation Issue", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+      InvoiceRow.Delete()
+      ResetNextIDNumberOnDeletion(TransactionType.Invoice, _invoiceID)
       Return -1
     End If
 
@@ -562,6 +565,8 @@ Public Class InvoicePresenter
 
     If IsNothing(Appointment.AppointmentItemGUID) Then
       XtraMessageBox.Show("No Consultation Type found for this Appointment. Aborting Quote creation", "Quote Creation Issue", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+      InvoiceRow.Delete()
+      ResetNextIDNumberOnDeletion(TransactionType.Invoice, _invoiceID)
       Return -1
     End If
 
@@ -786,7 +791,7 @@ Public Class InvoicePresenter
       _view.Invoice = InvoiceRow
 
       ' This commit also saves a newly created InvoiceRow for the first time.
-      Update()
+      If Not Update() Then Return Nothing
 
       GetAppointments()
 
@@ -992,20 +997,20 @@ Public Class InvoicePresenter
         _invoiceRow.InvoiceStatus = Integer.Parse(InvoiceStatusType.VoidedInvoice)   ' Set InvoiceStatus to voided
       End If
 
-      Update()
+      checksPassed = Update()
 
     Finally
 
       ' Runs in Finally, so the number is given back even after the code above it completes
       ' normally. It does not run after the early returns, because checksPassed is still False
-      ' then, and it is skipped for a void, which keeps its number.
+      ' then, nor after a failed commit, and it is skipped for a void, which keeps its number.
       If Remove AndAlso checksPassed Then
         Call ResetNextIDNumberOnDeletion(TransactionType.Invoice, InvoiceID)
       End If
 
     End Try
 
-    Return True
+    Return checksPassed
 
   End Function
 
@@ -1045,7 +1050,7 @@ Public Class InvoicePresenter
       ' Same checks and unlinking as DeleteInvoice, but the number is never rolled back.
       _invoiceRow.InvoiceStatus = Integer.Parse(InvoiceStatusType.VoidedByUser)  ' Set InvoiceStatus to voided
 
-      Update()
+      If Not Update() Then Return False
 
     Finally
 
@@ -1158,6 +1163,8 @@ Public Class InvoicePresenter
       cmd.CommandText = strSQL
 
       lngRecsAffected = cmd.ExecuteNonQuery()
+
+      cmd.Connection.Close()
 
     Catch
 
@@ -1485,17 +1492,19 @@ Public Class InvoicePresenter
   End Sub
 
   ''' <summary>
-  ''' A failed commit drops every pending change in the unit of work and only shows a message.
-  ''' Callers are not told that it failed.
+  ''' A failed commit drops every pending change in the unit of work, shows a message and returns
+  ''' False.
   ''' </summary>
-  Private Sub Update()
+  Private Function Update() As Boolean
     Try
       uOW.CommitChanges()
+      Return True
     Catch ex As Exception
       MsgBox(ex.Message)
       uOW.DropChanges()
+      Return False
     End Try
-  End Sub
+  End Function
 
   Public Property InvoiceGUID As Guid
     Get
@@ -1670,7 +1679,9 @@ Public Class InvoicePresenter
 
     Catch ex As Exception
 
-      ' Any failure returns False. Changes made before the failure stay pending in uOW.
+      ' Any failure returns False, and the deletions are dropped so that no later commit makes
+      ' them.
+      uOW.DropChanges()
       Return False
 
     End Try

@@ -66,6 +66,27 @@ Public Class BillingInvoiceTests
         Assert.Equal(55D, invoice.InvoiceBalanceOwing)
     End Sub
 
+    ' An invoice of the item at location 3, saved with a payment of 55.00.
+    Private Function PaidInvoice(ByRef payment As GeneralLedger) As InvoicePresenter
+        _view.TransactionTypeID.Returns(2)
+        Dim presenter As New InvoicePresenter(_view)
+        presenter.CreateNewInvoice(3)
+        presenter.AddInvoiceItem(Guid.Empty, _item)
+        payment = New GeneralLedger(presenter.uOW)
+        presenter.GeneratePayment(1, New PaymentDetails With {.GLRecord = payment, .Amount = 55D})
+        presenter.SaveInvoice()
+        Return presenter
+    End Function
+
+    <Fact>
+    Public Sub PaymentHistoryKeepsAnApostropheInTheUsersNameAsTyped()
+        _view.CurrentUser.UserLastName = "O'Neil"
+        PaidInvoice(Nothing)
+
+        Dim payment = NewUow().FindObject(Of GeneralLedger)(CriteriaOperator.Parse("GLTransactionTypeID = 1"))
+        Assert.Contains(", Una O'Neil, Added ", payment.GLHistory)
+    End Sub
+
     <Fact>
     Public Sub QuoteAnAppointmentThenConvertItToAnInvoice()
         Dim presenter As New InvoicePresenter(_view)
@@ -85,11 +106,71 @@ Public Class BillingInvoiceTests
         uow.GetObjectByKey(Of Appointments)(_appointment).AppointmentItemGUID = Nothing
         uow.CommitChanges()
         Dim presenter As New InvoicePresenter(_view)
+        Dim appt = presenter.uOW.GetObjectByKey(Of Appointments)(_appointment)
         Using boxes As New MessageBoxes(DialogResult.OK)
-            Assert.Equal(-1, presenter.CreateNewAppointmentInvoice(presenter.uOW.GetObjectByKey(Of Appointments)(_appointment)))
+            Assert.Equal(-1, presenter.CreateNewAppointmentInvoice(appt))
             Assert.Contains("No Consultation Type", boxes.Texts.Single())
+            Assert.Equal(-1, presenter.CreateNewAppointmentQuote(appt))
         End Using
         Assert.Equal(0, New XPCollection(Of GeneralLedger)(NewUow()).Count)
+
+        ' a later commit saves no empty invoice or quote, and the next invoice takes the number back
+        appt.AppointmentItemGUID = presenter.uOW.GetObjectByKey(Of Items)(_item)
+        Assert.Equal(1, presenter.CreateNewAppointmentInvoice(appt))
+        Assert.Equal({"2:1"}, New XPCollection(Of GeneralLedger)(NewUow()).Select(Function(g) g.GLTransactionTypeID & ":" & g.GLID))
+    End Sub
+
+    ' Makes the database refuse the given changes to a table, as a commit meets a failing constraint.
+    Private Shared Sub Refuse(changes As String, table As String)
+        Using cn As New Npgsql.NpgsqlConnection(MPLicense.Config.GetConnectionString()), cmd As New Npgsql.NpgsqlCommand(
+            "CREATE OR REPLACE FUNCTION refuse() RETURNS trigger LANGUAGE plpgsql AS $$BEGIN RAISE EXCEPTION 'refused'; END$$; " &
+            $"CREATE TRIGGER refuse BEFORE {changes} ON {table} FOR EACH ROW EXECUTE FUNCTION refuse()", cn)
+            cn.Open()
+            cmd.ExecuteNonQuery()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ChangesTheDatabaseRefusesAreReportedAsNotMade()
+        Dim presenter As New InvoicePresenter(_view)
+        presenter.CreateNewAppointmentInvoice(presenter.uOW.GetObjectByKey(Of Appointments)(_appointment))
+        presenter.Load(presenter.InvoiceRow.GLGUID)
+        Refuse("DELETE OR UPDATE", "generalledger")
+
+        Using boxes As New MessageBoxes(DialogResult.OK)
+            Assert.False(presenter.DeleteInvoice(True))
+            Assert.False(presenter.VoidInvoice())
+            Assert.Null(presenter.AddInvoiceItem(Guid.Empty, _item))
+            Assert.Equal(3, boxes.Texts.Count)
+        End Using
+        Assert.Equal(2, MPLicense.Config.GetNextInvoiceID())
+    End Sub
+
+    <Fact>
+    Public Sub PaymentRemovalTheDatabaseRefusesIsNotLeftForTheNextCommit()
+        Dim payment As GeneralLedger = Nothing
+        Dim presenter = PaidInvoice(payment)
+        Refuse("DELETE", "generalledgerpayment")
+
+        Assert.False(presenter.RemovePaymentAndAssignToCredit(payment.GLGUID, presenter.InvoiceRow.GLGUID))
+        NewUow().ExecuteNonQuery("DROP TRIGGER refuse ON generalledgerpayment")
+        presenter.SaveInvoice()
+        Assert.Equal(1, New XPCollection(Of GeneralLedgerPayment)(NewUow()).Count)
+    End Sub
+
+    <Fact>
+    Public Sub RemovingTheInvoicedFlagClosesItsConnection()
+        Dim presenter As New InvoicePresenter(_view)
+        presenter.CreateNewAppointmentInvoice(presenter.uOW.GetObjectByKey(Of Appointments)(_appointment))
+        Dim connections = Function()
+                              Npgsql.NpgsqlConnection.ClearAllPools()
+                              Return CInt(NewUow().ExecuteScalar("SELECT COUNT(*) FROM pg_stat_activity WHERE datname = current_database()"))
+                          End Function
+        Dim before = connections()
+
+        Assert.True(presenter.RemoveAppointmentInvoicedFlagWhenDeletingInvoiceItem(_appointment))
+        Assert.False(NewUow().GetObjectByKey(Of Appointments)(_appointment).AppointmentInvoiced)
+        Assert.Equal(before, connections())
     End Sub
 
     <Fact>
