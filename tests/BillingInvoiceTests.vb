@@ -164,7 +164,7 @@ Public Class BillingInvoiceTests
         presenter.CreateNewAppointmentInvoice(presenter.uOW.GetObjectByKey(Of Appointments)(_appointment))
         Dim connections = Function()
                               Npgsql.NpgsqlConnection.ClearAllPools()
-                              Return CInt(NewUow().ExecuteScalar("SELECT COUNT(*) FROM pg_stat_activity WHERE datname = current_database()"))
+                              Return BookQuotesTests.Backends()
                           End Function
         Dim before = connections()
 
