@@ -264,6 +264,7 @@ Public Class SMSInfoSMSCentral
             End If
             Return msg
         Catch e As Exception
+            TryCast(e, WebException)?.Response?.Close()   ' an error status leaves its response open
             request = Nothing
             Return String.Empty
         End Try

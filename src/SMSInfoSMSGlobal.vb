@@ -64,6 +64,7 @@ Public Class SMSInfoSMSGlobal
 
             Return rtrnStr
         Catch ex As Exception
+            TryCast(ex, WebException)?.Response?.Close()   ' an error status leaves its response open
             request = Nothing
             Return String.Empty
         End Try
