@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Net
 Imports System.Net.Sockets
 Imports System.Windows.Forms
 Imports vellaLix.Data
@@ -49,11 +48,8 @@ Public Class BookMailTests
     <Fact>
     Public Sub EmailReminderIsSentOnceUnlessTheUserOverrides()
         Dim apptGuid = MessagingSmsTests.ArrangeAppointment()
-        Using web As New SmsGatewayStandIn(18613)   ' answers the connectivity check through a proxy
-            web.Start()
-            Dim direct = WebRequest.DefaultWebProxy
-            WebRequest.DefaultWebProxy = New WebProxy(web.Address)
-            Try
+        MessagingEmailTests.WithWeb(18613,
+            Sub()
                 Dim sink = SmtpSink(18614)
                 Dim view = ReminderView(apptGuid, Settings(18614))
                 Dim presenter As New AppointmentRemindersPresenter(view)
@@ -66,10 +62,7 @@ Public Class BookMailTests
 
                 view.SendEmailOverride().Returns(False)
                 Assert.False(presenter.SendAppointmentEmail(view.MPS))   ' nothing listens any more: a send would throw
-            Finally
-                WebRequest.DefaultWebProxy = direct
-            End Try
-        End Using
+            End Sub)
     End Sub
 
     <Fact>

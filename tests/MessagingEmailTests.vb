@@ -20,7 +20,7 @@ Public Class MessagingEmailTests
     End Function
 
     ''' <summary>Runs body with web requests going through a local proxy (the gateway stand-in answers any request), as uEmail.CheckInternet needs a reachable web.</summary>
-    Private Shared Sub WithWeb(port As Integer, body As System.Action)
+    Friend Shared Sub WithWeb(port As Integer, body As System.Action)
         Using web As New SmsGatewayStandIn(port)
             web.Start()
             Dim direct = WebRequest.DefaultWebProxy

@@ -9,10 +9,6 @@ Public Class MiscAppointmentReportsTests
             .PractitionerID = practitioner, .AppointmentTypeID = type, .AppointmentCancelled = cancelled, .TypeID = typeID, .StatusID = status}
     End Function
 
-    Private Shared Function Column(table As DataTable, name As String) As Object()
-        Return table.Rows.Cast(Of DataRow)().Select(Function(r) r(name)).ToArray()
-    End Function
-
     <Fact>
     Public Sub AppointmentSummaryListsTheRangeByType()
         LogIn(5, ApplicationEnums.Permissions.CanViewAllAppointments)

@@ -3,10 +3,6 @@ Imports vellaLix.Data
 Public Class MiscHIServiceTests
     Inherits MiscTest
 
-    Private Shared Function Column(table As DataTable, name As String) As Object()
-        Return table.Rows.Cast(Of DataRow)().Select(Function(r) r(name)).ToArray()
-    End Function
-
     Private Shared Sub Log(uow As UnitOfWork, table As String, monthsAgo As Double, op As Integer, client As Client, service As String)
         uow.ExecuteQuery("INSERT INTO " & table & " (Timestamp, Operator, ClientGUID, Service) VALUES (@p0, @p1, @p2, @p3)",
                             New DevExpress.Xpo.DB.QueryParameterCollection(New OperandValue(Date.Now.AddDays(-30.5 * monthsAgo)), New OperandValue(op),

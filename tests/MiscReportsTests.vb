@@ -7,10 +7,6 @@ Public Class MiscReportsTests
         Return view.Cast(Of DataViewRecord)().Select(Function(r) r(column)).ToArray()
     End Function
 
-    Private Shared Function Column(table As DataTable, name As String) As Object()
-        Return table.Rows.Cast(Of DataRow)().Select(Function(r) r(name)).ToArray()
-    End Function
-
     <Fact>
     Public Sub AccountItemsAreListedByAccountThenCode()
         Dim uow = NewUow()

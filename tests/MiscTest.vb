@@ -18,6 +18,10 @@ Public MustInherit Class MiscTest
         Return New Client(uow) With {.FirstName = first, .LastName = "Lee", .ClientEntryTypeID = 1}
     End Function
 
+    Protected Shared Function Column(table As DataTable, name As String) As Object()
+        Return table.Rows.Cast(Of DataRow)().Select(Function(r) r(name)).ToArray()
+    End Function
+
     Protected Shared Sub Access(uow As UnitOfWork, client As Client, userID As Integer, consultations As Integer, Optional demographics As Integer = 0)
         Dim a As New ClientAccess(uow) With {.Client = client, .User = uow.GetObjectByKey(Of Users)(userID), .Consultations = consultations, .Demographics = demographics}
     End Sub
