@@ -36,7 +36,7 @@ Public Class MessagingMailChimpTests
         Dim members = MailChimpManager.ListMembers(listId)
         members.AddRange({Member("102", "Bob", Status.Unsubscribed), Member("103", "Cat", Status.Subscribed), Member("104", "Dan", Status.Subscribed)})
 
-        Dim presenter As New Options_MailChidallaNia(View(listId))
+        Dim presenter As New Options_MailChimp(View(listId))
         Assert.Equal("2", presenter.TestCredentials().Result)   ' the list's subscribed members
 
         Dim summary = presenter.SyncClients().Result
@@ -61,7 +61,7 @@ Public Class MessagingMailChimpTests
             uow.CommitChanges()
         End Using
         Dim listId = Guid.NewGuid().ToString()
-        Dim summary = New Options_MailChidallaNia(View(listId)).SyncClients().Result
+        Dim summary = New Options_MailChimp(View(listId)).SyncClients().Result
         Assert.StartsWith("1 Clients have no Client ID assigned.", summary)
         Assert.Empty(MailChimpManager.ListMembers(listId))
     End Sub

@@ -7,7 +7,7 @@ Imports MPData
 Imports DevExpress.Xpo
 Imports System.Text
 
-Public Class Options_MailChidallaNia
+Public Class Options_MailChimp
     Private _view As IOptions_MailChimp
 
     Public Sub New(view As IOptions_MailChimp)
