@@ -69,7 +69,7 @@ Public Class Options_MailChimp
         _view.LogMC("Start Process MC Unsubscribes")
         Dim Unsubscribed_MC As Integer = 0
         For Each mcm1 In allPPL
-            Dim cid As String = CStr(mcm1.MergeFields("CLIENTID").ToString)
+            Dim cid As String = mcm1.MergeFields("CLIENTID").ToString
 
             ' A member unsubscribed in MailChimp whose client is not yet unsubscribed here gets
             ' MailingList cleared on every client with that FriendlyClientID. Each member commits
@@ -97,7 +97,7 @@ Public Class Options_MailChimp
         _view.LogMC("Start Process vellaLix Unsubscribes")
         Dim Unsubscribed_myP As Integer = 0
         For Each M In allSubscribedPPL
-            Dim cid As String = CStr(M.MergeFields("CLIENTID").ToString)
+            Dim cid As String = M.MergeFields("CLIENTID").ToString
             ' A member still subscribed in MailChimp whose client is unsubscribed here is pushed
             ' to MailChimp as unsubscribed. This also changes the Status on the member object kept
             ' in allSubscribedPPL.

@@ -167,7 +167,7 @@ Public Class uSMS
                 C.SMSMsgID = MessageID
             End If
             C.SMSSessionID = SMS.UserInfo
-            C.SMSResult = CType(0, SMSResultCode)
+            C.SMSResult = SMSResultCode.NotProcessed
 
             ' A Date set to Nothing equals DateTime.MinValue, so the reminder date is set only
             ' when an appointment was found above.
@@ -200,7 +200,7 @@ Public Class uSMS
                 ARH.NotificationType = "S"
                 ARH.SendDateTime = Date.Now
                 ARH.SentTo = MobileNumber
-                ARH.SMSResultCode = CType(0, SMSResultCode)
+                ARH.SMSResultCode = SMSResultCode.NotProcessed
                 ARH = Nothing
             End If
 
