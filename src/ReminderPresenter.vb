@@ -185,7 +185,7 @@ Imports System.Windows.Forms
 
         Select Case _view.SMSHelper.Provider
             Case ApplicationEnums.SMSProvider.SMSGlobal
-                If _view.SMSHelper.ReplyOption <> 1 Then
+                If _view.SMSHelper.ReplyOption <> SMS.ReplyOptionType.Email Then
                     smsMsgID = smsSender.SendMessage(Message, MobileNumber, _view.SMSHeader, _view.SelectedRow("ClientGUID"), _view.SelectedRow("AppointmentGUID"), False, _view.SMSHelper.ReplyOption)
                 Else
                     ' Send Email2SMS

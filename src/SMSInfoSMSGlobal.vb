@@ -183,7 +183,7 @@ Public Class SMSInfoSMSGlobal
         Select Case replyOption
             Case 3
                 strHttp = New Uri(String.Format(strBaseHTTPString, String.Format(strSend_ReplyToMP, WebUtility.UrlEncode(_Username), WebUtility.UrlEncode(_Password), WebUtility.UrlEncode(userName), mobileNumber, msgToSend, WebUtility.UrlEncode(fromNumber))))
-            Case 1
+            Case SMS.ReplyOptionType.Email
 
             Case Else
                 strHttp = New Uri(String.Format(strBaseHTTPString, String.Format(strSend_ReplyToSenderID, WebUtility.UrlEncode(_Username), WebUtility.UrlEncode(_Password), _UserInfo, mobileNumber, msgToSend, WebUtility.UrlEncode(fromNumber))))

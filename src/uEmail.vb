@@ -548,7 +548,7 @@ Public Class uEmail
                     newContact.MessageDetail = MessageBody
                     newContact.ContactDate = Date.Today            'Log the contact
                     newContact.ContactTime = Now
-                    newContact.ContactTypes = ContactHistorySession.GetObjectByKey(Of ContactTypes)(2)
+                    newContact.ContactTypes = ContactHistorySession.GetObjectByKey(Of ContactTypes)(ApplicationEnums.ContactType.Email)
 
                     newContact.Client = ContactHistorySession.GetObjectByKey(Of Client)(ClientGUID)
                     ' A UnitOfWork commits objects created in it, so no separate Save call is
