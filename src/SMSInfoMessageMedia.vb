@@ -318,7 +318,7 @@ Public Class SMSInfoMessageMedia : Implements ISMSInfo
 
             Next
             If receitsToConfirm.Count > 0 Then
-                Dim confirmResp As SubmitConfirmResultType = svc.ConfirmReports(receitsToConfirm)
+                svc.ConfirmReports(receitsToConfirm)
 
             End If
 

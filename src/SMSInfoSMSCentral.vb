@@ -206,7 +206,6 @@ Public Class SMSInfoSMSCentral
 
 		Try
 			Using response As HttpWebResponse = request.GetResponse()  ' Using disposes of the WebResponse here
-				Dim len As Long = response.ContentLength
 				Using sr As New System.IO.StreamReader(response.GetResponseStream())
 					Dim str As String ' This will contain the result from the server
 					str = sr.ReadToEnd()

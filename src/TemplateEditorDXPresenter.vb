@@ -230,40 +230,28 @@ Public Class TemplateEditorDXPresenter
 
     End Function
     Public Function GetClientMedicalConditions() As XPView
-        Dim oList As XPView = vwClientMedicalConditions.GetList(_view.ClientGUID)
-
-        Return oList
+        Return vwClientMedicalConditions.GetList(_view.ClientGUID)
     End Function
 
     Public Function GetClientMedications() As XPView
-        Dim oList As XPView = vwClientMedications.GetList(_view.ClientGUID)
-
-        Return oList
+        Return vwClientMedications.GetList(_view.ClientGUID)
     End Function
 
     Public Function GetBenefitType() As String
-        Dim oBT As String = vwClientBenefitType.GetBT(_view.ClientGUID)
-
-        Return oBT
+        Return vwClientBenefitType.GetBT(_view.ClientGUID)
     End Function
 
     Public Function GetClientSupplements() As XPView
-        Dim oList As XPView = vwClientSupplements.GetList(_view.ClientGUID)
-
-        Return oList
+        Return vwClientSupplements.GetList(_view.ClientGUID)
     End Function
 
     Public Function GetClientMedicalConditionsCurrent() As XPView
 
-        Dim oList As XPView = vwClientMedicalConditionsCurrent.GetList(_view.ClientGUID)
-
-        Return oList
+        Return vwClientMedicalConditionsCurrent.GetList(_view.ClientGUID)
     End Function
 
     Public Function GetClientMedicationsCurrent() As XPView
-        Dim oList As XPView = vwClientMedicationsCurrent.GetList(_view.ClientGUID)
-
-        Return oList
+        Return vwClientMedicationsCurrent.GetList(_view.ClientGUID)
     End Function
 
     Public WriteOnly Property ClientList As ICollection(Of UserVisibleClientList) Implements IClientDocumentAdd.ClientList
@@ -969,8 +957,7 @@ Public Class TemplateEditorDXPresenter
         If clientAccs.Count = 0 Then
             Return Nothing
         Else
-            Dim myPractitioner = uow.GetObjectByKey(Of Users)(clientAccs(0).User.UserID)
-            Return myPractitioner
+            Return uow.GetObjectByKey(Of Users)(clientAccs(0).User.UserID)
         End If
 
     End Function

@@ -224,7 +224,6 @@ Public Class uSMS
         Using phoneTypes As New XPCollection(Of PhoneType)(uow)
             For Each c As Phone In ClientPhoneList
                 If c.PrimaryPhone AndAlso Not IsNothing(c.PhoneType) Then
-                    Dim ptGUID As Guid = c.PhoneType.PhoneTypeGUID
                     For Each pt As PhoneType In phoneTypes
                         If c.PhoneType.PhoneTypeGUID = pt.PhoneTypeGUID AndAlso pt.IsMobilePhoneType Then
                             Return GetMobileNo(c.PhoneNo)
@@ -236,7 +235,6 @@ Public Class uSMS
             'if there's no primary phone or the primary phone is not of type 'Mobile', get any phone of type 'Mobile'
             For Each c As Phone In ClientPhoneList
                 If IsNothing(c.PhoneType) Then Continue For
-                Dim ptGUID As Guid = c.PhoneType.PhoneTypeGUID
                 For Each pt As PhoneType In phoneTypes
                     If c.PhoneType.PhoneTypeGUID = pt.PhoneTypeGUID AndAlso pt.IsMobilePhoneType Then
                         Return GetMobileNo(c.PhoneNo)
@@ -302,7 +300,6 @@ Public Class uSMS
                 If IsNothing(p.PhoneType) Then
                     Continue For
                 End If
-                Dim ptGUID As Guid = p.PhoneType.PhoneTypeGUID
                 For Each pt As PhoneType In phoneTypes
                     If p.PhoneType.PhoneTypeGUID = pt.PhoneTypeGUID AndAlso pt.IsMobilePhoneType Then
                         Dim sPhoneNo As String = p.PhoneNo
