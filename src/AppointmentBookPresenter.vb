@@ -686,7 +686,7 @@ Public Class AppointmentBookPresenter
         Dim res As Boolean = False
         Dim wUow As New UnitOfWork(XpoDefault.DataLayer)
         ' Type 5 is the quote type that ConvertQuoteToInvoice turns into type 2.
-        Dim qList As XPCollection(Of GeneralLedger) = New XPCollection(Of GeneralLedger)(wUow, (GeneralLedger.Fields.Client.ClientGUID = Appointment.Client.ClientGUID) And (GeneralLedger.Fields.GLTransactionTypeID = 5))
+        Dim qList As XPCollection(Of GeneralLedger) = New XPCollection(Of GeneralLedger)(wUow, (GeneralLedger.Fields.Client.ClientGUID = Appointment.Client.ClientGUID) And (GeneralLedger.Fields.GLTransactionTypeID = TransactionType.Quote))
         For Each q As GeneralLedger In qList
             ' Only the first quote holding an item for this appointment is changed.
             If q.InvoicesItems.FirstOrDefault(Function(r As InvoicesItems) r.Appointment IsNot Nothing AndAlso r.Appointment.AppointmentGUID = Appointment.AppointmentGUID) IsNot Nothing Then
@@ -714,7 +714,7 @@ Public Class AppointmentBookPresenter
     Public Function GetUnlinkedQuotes(ByVal Appointment As Appointments) As XPCollection(Of GeneralLedger)
         Dim wUow As New UnitOfWork(XpoDefault.DataLayer)
         ' Quotes with status 5 or 6 are excluded.
-        Dim qList As XPCollection(Of GeneralLedger) = New XPCollection(Of GeneralLedger)(wUow, (GeneralLedger.Fields.Client.ClientGUID = Appointment.Client.ClientGUID) And (GeneralLedger.Fields.GLTransactionTypeID = 5) And (GeneralLedger.Fields.InvoiceStatus <> 5) And (GeneralLedger.Fields.InvoiceStatus <> 6))
+        Dim qList As XPCollection(Of GeneralLedger) = New XPCollection(Of GeneralLedger)(wUow, (GeneralLedger.Fields.Client.ClientGUID = Appointment.Client.ClientGUID) And (GeneralLedger.Fields.GLTransactionTypeID = TransactionType.Quote) And (GeneralLedger.Fields.InvoiceStatus <> InvoiceStatusType.VoidedInvoice) And (GeneralLedger.Fields.InvoiceStatus <> InvoiceStatusType.VoidedByUser))
         ' Runs backwards because items are removed from the collection while looping.
         For x As Integer = qList.Count - 1 To 0 Step -1
             Dim glc As GeneralLedger = qList(x)
@@ -824,9 +824,9 @@ Public Class AppointmentBookPresenter
             Dim wUow As New UnitOfWork(XpoDefault.DataLayer)
             Dim qList As New XPCollection(Of GeneralLedger)(wUow, (GeneralLedger.Fields.Client.ClientGUID = Appointment.Client.ClientGUID))
             ' Only a type 5 ledger row belonging to this client is converted.
-            Dim g As GeneralLedger = qList.FirstOrDefault(Function(r As GeneralLedger) r.GLGUID = AppointmentGLGUID AndAlso r.GLTransactionTypeID = 5)
+            Dim g As GeneralLedger = qList.FirstOrDefault(Function(r As GeneralLedger) r.GLGUID = AppointmentGLGUID AndAlso r.GLTransactionTypeID = TransactionType.Quote)
             If g IsNot Nothing Then
-                g.GLTransactionTypeID = 2
+                g.GLTransactionTypeID = TransactionType.Invoice
                 g.Save()
                 wUow.CommitChanges()
                 res = True

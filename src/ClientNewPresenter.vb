@@ -134,7 +134,7 @@ Public Class ClientNewPresenter
     End Sub
 
     Private Sub LoadThirdPartyList()
-        Dim crit As CriteriaOperator = Client.Fields.ClientEntryTypeID = 3
+        Dim crit As CriteriaOperator = Client.Fields.ClientEntryTypeID = ClientEntryType.ThirdParty
         Dim sortTP As New SortProperty(Client.Fields.ClientFirstLastName.PropertyName, SortingDirection.Ascending)
         _view.ThirdPartyList = New XPCollection(Of Client)(_uow, crit, sortTP)
     End Sub

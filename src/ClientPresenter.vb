@@ -256,15 +256,15 @@ Public Class ClientPresenter
 			Case ClientPermissions.ClientDocumentVisibility.ViewListOpenEditAll, ClientPermissions.ClientDocumentVisibility.ViewListAdd
 
 				' Filters on _clientGUID, which only LoadClient sets.
-				Contacts_Docs = New XPCollection(Of Contacts)(_ContactsUOW, Contacts.Fields.ContactTypes.ContactTypeID = 4 And Contacts.Fields.Client.ClientGUID = _clientGUID)
+				Contacts_Docs = New XPCollection(Of Contacts)(_ContactsUOW, Contacts.Fields.ContactTypes.ContactTypeID = ApplicationEnums.ContactType.Letter And Contacts.Fields.Client.ClientGUID = _clientGUID)
 
-				Contacts_Other = New XPCollection(Of Contacts)(_ContactsUOW, Contacts.Fields.ContactTypes.ContactTypeID <> 4 And Contacts.Fields.Client.ClientGUID = _clientGUID)
+				Contacts_Other = New XPCollection(Of Contacts)(_ContactsUOW, Contacts.Fields.ContactTypes.ContactTypeID <> ApplicationEnums.ContactType.Letter And Contacts.Fields.Client.ClientGUID = _clientGUID)
 			Case ClientPermissions.ClientDocumentVisibility.ViewListOpenEditOwn
 				' In own-only mode, records owned by the current user are listed, and so are
 				' records with OwnerID 0 or null.
-				Contacts_Docs = New XPCollection(Of Contacts)(_ContactsUOW, Contacts.Fields.ContactTypes.ContactTypeID = 4 And Contacts.Fields.Client.ClientGUID = _clientGUID And (Contacts.Fields.OwnerID = PermissionsManager.CurrentUser.UserID Or Contacts.Fields.OwnerID = 0 Or Contacts.Fields.OwnerID.IsNull))
+				Contacts_Docs = New XPCollection(Of Contacts)(_ContactsUOW, Contacts.Fields.ContactTypes.ContactTypeID = ApplicationEnums.ContactType.Letter And Contacts.Fields.Client.ClientGUID = _clientGUID And (Contacts.Fields.OwnerID = PermissionsManager.CurrentUser.UserID Or Contacts.Fields.OwnerID = 0 Or Contacts.Fields.OwnerID.IsNull))
 
-				Contacts_Other = New XPCollection(Of Contacts)(_ContactsUOW, Contacts.Fields.ContactTypes.ContactTypeID <> 4 And Contacts.Fields.Client.ClientGUID = _clientGUID And (Contacts.Fields.OwnerID = PermissionsManager.CurrentUser.UserID Or Contacts.Fields.OwnerID = 0 Or Contacts.Fields.OwnerID.IsNull))
+				Contacts_Other = New XPCollection(Of Contacts)(_ContactsUOW, Contacts.Fields.ContactTypes.ContactTypeID <> ApplicationEnums.ContactType.Letter And Contacts.Fields.Client.ClientGUID = _clientGUID And (Contacts.Fields.OwnerID = PermissionsManager.CurrentUser.UserID Or Contacts.Fields.OwnerID = 0 Or Contacts.Fields.OwnerID.IsNull))
 			' Without document rights both lists are Nothing, so the view must accept null
 			' lists.
 			Case Else

@@ -14,7 +14,7 @@ Public Class MeetingTypePresenter
         uOW = New DevExpress.Xpo.UnitOfWork(DevExpress.Xpo.XpoDefault.DataLayer)
         ' Only Client rows whose ClientEntryTypeID equals 2 are loaded. Edits go through uOW, so
         ' Update saves them.
-        MeetingTypeList = New DevExpress.Xpo.XPCollection(Of Data.Client)(uOW, New DevExpress.Data.Filtering.BinaryOperator("ClientEntryTypeID", 2))
+        MeetingTypeList = New DevExpress.Xpo.XPCollection(Of Data.Client)(uOW, New DevExpress.Data.Filtering.BinaryOperator("ClientEntryTypeID", ClientEntryType.MeetingType))
 
         _view.MeetingTypeList = MeetingTypeList
     End Sub
