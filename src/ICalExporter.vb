@@ -42,7 +42,7 @@ Public Class iCalExporter
         With ev
             ' A stable UID lets calendar clients update an event on re-import instead of adding a
             ' duplicate.
-            DirectCast(.UniqueIdentifier, StringPropertyBase).Value = GetAppointmentGUID(apt)
+            .UniqueIdentifier.Value = GetAppointmentGUID(apt)
         End With
         Return ev
     End Function

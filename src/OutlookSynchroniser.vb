@@ -51,7 +51,7 @@ Partial Public Class OutlookSynchroniser
     Private Sub synchronizer_AppointmentExportSynchronizing(ByVal sender As Object, ByVal e As AppointmentSynchronizingEventArgs)
         If Not IsNothing(e.Appointment) Then
             ' Cancelled appointments are skipped before any date or owner check.
-            If CBool(CType(e.Appointment, IPersistentObject).CustomFields("AppointmentCancelled")) = True Then
+            If CBool(e.Appointment.CustomFields("AppointmentCancelled")) = True Then
                 e.Cancel = True
                 Return
             End If
