@@ -577,8 +577,7 @@ Public Class AppointmentBookPresenter
 
 
     Public Overloads Function GetClient(ByVal clientGUID As Guid) As Client
-        Dim clt As Client = UowAppts.GetObjectByKey(Of Client)(clientGUID)
-        Return clt
+        Return UowAppts.GetObjectByKey(Of Client)(clientGUID)
     End Function
 
 

@@ -10,10 +10,9 @@ Public Class ClientPhoneCallEditPresenter
 
     Public Sub SaveCall()
         Using uow As New UnitOfWork(XpoDefault.DataLayer)
-            Dim session1 As Session = uow
             ' PhoneCallGUID must name an existing contact, because GetObjectByKey returns Nothing
             ' when no row matches.
-            Dim contact As Contacts = session1.GetObjectByKey(Of vellaLix.Data.Contacts)(_view.PhoneCall.PhoneCallGUID)
+            Dim contact As Contacts = uow.GetObjectByKey(Of vellaLix.Data.Contacts)(_view.PhoneCall.PhoneCallGUID)
             contact.MessageDetail = _view.PhoneCall.CallNotes
             ' Only MessageDetail changes, and the commit happens before the Using block disposes
             ' the unit of work.

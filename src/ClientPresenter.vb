@@ -171,8 +171,7 @@ Public Class ClientPresenter
 		' The first open of an appointment creates and commits an empty consultation. An empty
 		' appointment GUID leaves the collection empty.
 		If _consultation.Count = 0 Then
-			Dim EmptyGuid As Guid = Guid.Empty
-			If Not EmptyGuid.Equals(AppointmentGUID) Then
+			If Not Guid.Empty.Equals(AppointmentGUID) Then
 				Dim newConsultation As New Consultation(ConsultationsUOW)
 				newConsultation.AppointmentGUID = AppointmentGUID
 				_consultation.Add(newConsultation)

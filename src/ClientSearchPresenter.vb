@@ -19,8 +19,7 @@ Public Class ClientSearchPresenter
 
     Private Sub GetClients()
         'get the user visible clients from the manager
-        Dim lst = Data.PermissionsManager.ClientList(False, False, False, False, False)
-        _view.ClientList = lst
+        _view.ClientList = Data.PermissionsManager.ClientList(False, False, False, False, False)
     End Sub
 
     Public Sub GetAppointments(ByVal ClientGUID As Guid)
@@ -43,10 +42,9 @@ Public Class ClientSearchPresenter
         If Not IsNothing(clientAppointments) Then
             For Each rw As DataRow In clientAppointments.Rows
                 If Not IsDBNull(rw("GLGUID")) Then
-                    Dim tmpDefault As Guid = Guid.Empty
                     ' An empty GUID in GLGUID becomes DBNull, so the view treats it the same as
                     ' having no ledger link.
-                    If tmpDefault.Equals(rw("GLGUID")) Then
+                    If Guid.Empty.Equals(rw("GLGUID")) Then
                         rw("GLGUID") = DBNull.Value
                     End If
                 End If
@@ -60,8 +58,7 @@ Public Class ClientSearchPresenter
     End Sub
 
     Private Sub GetInvoiceIDs()
-        Dim lst As Xpo.XPView = Data.vwInvoiceList.GetList
-        _view.InvoiceList = lst
+        _view.InvoiceList = Data.vwInvoiceList.GetList
     End Sub
 
 End Class

@@ -134,8 +134,7 @@ Public Class ClientSegmentPresenter
 	End Sub
 
 	Public Function GetUnallocatedClientList() As XPView
-		Dim lst As XPView = vwClientListWithNoSegments.GetList(False)
-		Return lst
+		Return vwClientListWithNoSegments.GetList(False)
 	End Function
 
 	''' <summary>

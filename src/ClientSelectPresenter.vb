@@ -22,8 +22,7 @@ Public Class ClientSelectPresenter
 
         ' Uses the same arguments as ClientSearchPresenter, so both screens offer the same
         ' clients.
-        Dim lst = Data.PermissionsManager.ClientList(False, False, False, False, False)
-        ClientList = lst
+        ClientList = Data.PermissionsManager.ClientList(False, False, False, False, False)
 
         _view.ClientList = ClientList
     End Sub

@@ -27,13 +27,11 @@ Public Class ContactDetailExport
     End Sub
 
     Private Sub GetAddressTypeList()
-        Dim AddressTypes As New XPCollection(Of AddressType)(New UnitOfWork(XpoDefault.DataLayer))
-        _view.AddressTypeList = AddressTypes
+        _view.AddressTypeList = New XPCollection(Of AddressType)(New UnitOfWork(XpoDefault.DataLayer))
     End Sub
 
     Private Sub GetPhoneTypeList()
-        Dim PhoneTypes As New XPCollection(Of PhoneType)(_uow)
-        _view.PhoneTypeList = PhoneTypes
+        _view.PhoneTypeList = New XPCollection(Of PhoneType)(_uow)
     End Sub
 
     ''' <summary>
