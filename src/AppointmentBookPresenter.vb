@@ -476,10 +476,10 @@ Public Class AppointmentBookPresenter
     Public Sub SavePractitioner(ByVal PractitionerID As Integer, ByVal IsVisible As Boolean)
         Dim uowPract As New UnitOfWork(XpoDefault.DataLayer)
         ' A user with no visibility row for this practitioner gets nothing saved.
-        Dim claventPracts As New XPCollection(Of CalendarVisibility)(uowPract, (CalendarVisibility.Fields.User.UserID = _view.UserID) And _
+        Dim calendarVisibilities As New XPCollection(Of CalendarVisibility)(uowPract, (CalendarVisibility.Fields.User.UserID = _view.UserID) And _
                                                                                (CalendarVisibility.Fields.Practitioner.UserID = PractitionerID))
 
-        For Each clav As CalendarVisibility In claventPracts
+        For Each clav As CalendarVisibility In calendarVisibilities
             If clav.Practitioner.UserID = PractitionerID Then
                 clav.ShowCalendar = IsVisible
             End If
@@ -632,11 +632,11 @@ Public Class AppointmentBookPresenter
         Dim CalendarReadOnly As Boolean = True
         ' The user is taken from PermissionsManager here, while SavePractitioner uses the view's
         ' UserID.
-        Dim claventPracts As New XPCollection(Of CalendarVisibility)(wUow, (CalendarVisibility.Fields.User.UserID = PermissionsManager.CurrentUser.UserID) And _
+        Dim calendarVisibilities As New XPCollection(Of CalendarVisibility)(wUow, (CalendarVisibility.Fields.User.UserID = PermissionsManager.CurrentUser.UserID) And _
                                                                                 (CalendarVisibility.Fields.Practitioner.UserID = PractitionerID))
         ' With no visibility row the calendar is treated as read-only.
-        If claventPracts.Count > 0 Then
-            CalendarReadOnly = claventPracts(0).CalendarReadOnly
+        If calendarVisibilities.Count > 0 Then
+            CalendarReadOnly = calendarVisibilities(0).CalendarReadOnly
         End If
         Return CalendarReadOnly
     End Function

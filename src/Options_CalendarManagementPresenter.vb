@@ -18,10 +18,10 @@ Public Class Options_CalendarManagementPresenter
         _view.UserList = New DevExpress.Xpo.XPCollection(Of Data.Users)(Uow, DevExpress.Data.Filtering.CriteriaOperator.Parse("UserEnabled = 1"), New DevExpress.Xpo.SortProperty("UserFirstLastName", DevExpress.Xpo.DB.SortingDirection.Ascending))
     End Sub
 
-    Public Sub GetCalendars(UserID1 As Integer)
+    Public Sub GetCalendars(userID As Integer)
         ' Rows are loaded into the shared Uow, so edits made through CalendarList are saved by
         ' SaveChanges. Rows whose practitioner is disabled are hidden.
-        _calList = New DevExpress.Xpo.XPCollection(Of Data.CalendarVisibility)(Uow, DevExpress.Data.Filtering.CriteriaOperator.Parse("User.UserID = " & UserID1 & " AND Practitioner.UserEnabled = 1"))
+        _calList = New DevExpress.Xpo.XPCollection(Of Data.CalendarVisibility)(Uow, DevExpress.Data.Filtering.CriteriaOperator.Parse("User.UserID = " & userID & " AND Practitioner.UserEnabled = 1"))
         _view.CalendarList = _calList
     End Sub
 
@@ -34,11 +34,11 @@ Public Class Options_CalendarManagementPresenter
     ''' ID matches no user, FindObject returns Nothing, and the row is still committed with that
     ''' reference empty.
     ''' </summary>
-    Public Sub AddCV(Userid1 As Integer, PractitionerId As Integer)
+    Public Sub AddCV(userID As Integer, PractitionerId As Integer)
         Dim newUow As New DevExpress.Xpo.UnitOfWork(DevExpress.Xpo.XpoDefault.DataLayer)
         Dim cv As New Data.CalendarVisibility(newUow)
         cv.Practitioner = newUow.FindObject(Of Data.Users)(DevExpress.Data.Filtering.CriteriaOperator.Parse("UserID = " & PractitionerId))
-        cv.User = newUow.FindObject(Of Data.Users)(DevExpress.Data.Filtering.CriteriaOperator.Parse("UserID = " & Userid1))
+        cv.User = newUow.FindObject(Of Data.Users)(DevExpress.Data.Filtering.CriteriaOperator.Parse("UserID = " & userID))
         newUow.CommitChanges()
     End Sub
 

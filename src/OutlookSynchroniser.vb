@@ -57,31 +57,31 @@ Partial Public Class OutlookSynchroniser
             End If
         End If
 
-        Dim SyncNew As Outlook.OutlookAppointmentSynchronizingEventArgs = CType(e, Outlook.OutlookAppointmentSynchronizingEventArgs)
+        Dim outlookArgs As Outlook.OutlookAppointmentSynchronizingEventArgs = CType(e, Outlook.OutlookAppointmentSynchronizingEventArgs)
 
         '//  Check the Outlook appointment.
-        If Not IsNothing(SyncNew.OutlookAppointment) Then
+        If Not IsNothing(outlookArgs.OutlookAppointment) Then
             ' The Outlook item's date is checked here; an item still to be created is checked
             ' by its scheduler appointment's start as well, below.
-            If SyncNew.OutlookAppointment.Start < _lDateBack OrElse SyncNew.OutlookAppointment.Start > _lDateForward Then
+            If outlookArgs.OutlookAppointment.Start < _lDateBack OrElse outlookArgs.OutlookAppointment.Start > _lDateForward Then
                 e.Cancel = True
                 Return
             End If
         End If
         '//  Block the removeing of the foreign appointments.
-        If e.Operation = SynchronizeOperation.Delete AndAlso GetOutlookAppointmentUserId(SyncNew.OutlookAppointment) <> _userID Then
+        If e.Operation = SynchronizeOperation.Delete AndAlso GetOutlookAppointmentUserId(outlookArgs.OutlookAppointment) <> _userID Then
             e.Cancel = True
             Return
         End If
 
         '//  Block the synchronizing of the foreign appointments and of those outside the window.
         If e.Operation = SynchronizeOperation.Create Then
-            If CInt(SyncNew.Appointment.ResourceId) <> _userID OrElse SyncNew.Appointment.Start < _lDateBack OrElse SyncNew.Appointment.Start > _lDateForward Then
+            If CInt(outlookArgs.Appointment.ResourceId) <> _userID OrElse outlookArgs.Appointment.Start < _lDateBack OrElse outlookArgs.Appointment.Start > _lDateForward Then
                 e.Cancel = True
                 Return
             Else
                 ' This tag is what later lets the delete check treat the item as this user's.
-                SetOutlookAppointmentUserId(SyncNew.OutlookAppointment)
+                SetOutlookAppointmentUserId(outlookArgs.OutlookAppointment)
             End If
         End If
     End Sub
@@ -96,9 +96,9 @@ Partial Public Class OutlookSynchroniser
             Return
         End If
 
-        Dim OutlookAppointment As Outlook.OutlookAppointmentSynchronizingEventArgs = CType(e, Outlook.OutlookAppointmentSynchronizingEventArgs)
+        Dim outlookArgs As Outlook.OutlookAppointmentSynchronizingEventArgs = CType(e, Outlook.OutlookAppointmentSynchronizingEventArgs)
         '//  Block the synchronizing of the foreign appointments.
-        e.Cancel = Not GetOutlookAppointmentUserId(OutlookAppointment.OutlookAppointment) = _userID
+        e.Cancel = Not GetOutlookAppointmentUserId(outlookArgs.OutlookAppointment) = _userID
     End Sub
 
 End Class
