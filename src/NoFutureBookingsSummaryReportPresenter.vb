@@ -82,9 +82,9 @@ Public Class NoFutureBookingsSummaryReportPresenter
 
 		Dim sql As String = String.Format(strSQL, strStartDate, strEndDate)
 
-		' Without permission 1016, rows are limited to clients this user has ClientAccess to
+		' Without permission to view all appointments, rows are limited to clients this user has ClientAccess to
 		' at the listed Consultations values, and the view is told to show its flyout.
-		If Not PermissionsManager.HasPermission(1016) Then
+		If Not PermissionsManager.HasPermission(ApplicationEnums.Permissions.CanViewAllAppointments) Then
 			sql &= String.Format(" WHERE ((Appointments.PractitionerID = {0} AND (Client.ClientGUID IN (SELECT ClientGUID FROM ClientAccess WHERE " &
 																				" (ClientAccess.UserID = {0}) AND (Consultations = 1 OR Consultations = 3))))  OR  " &
 																				"(Appointments.ClientGUID IN (SELECT ClientGUID FROM ClientAccess WHERE  " &

@@ -10,7 +10,7 @@ Public Class TasksMasterReportPresenter
 
 #Region " Constructors "
 
-    Private _hasPermission1016 As Boolean
+    Private _canViewAllUserReports As Boolean
     Private _uow As UnitOfWork
 
     Private _view As ITasksMasterReport
@@ -29,7 +29,7 @@ Public Class TasksMasterReportPresenter
         _uow = New UnitOfWork(XpoDefault.DataLayer)
         _view = view
         ' The permission is read once, so a change to it takes effect only in a new presenter.
-        _hasPermission1016 = Data.PermissionsManager.HasPermission(1016)
+        _canViewAllUserReports = Data.PermissionsManager.HasPermission(Data.AppPermissions.UserManagement_ViewAllUserReports)
     End Sub
 
 #End Region
@@ -48,7 +48,7 @@ Public Class TasksMasterReportPresenter
 
         'Need to check if a user has permission to view other users tasks
 
-        If _hasPermission1016 Then
+        If _canViewAllUserReports Then
             ' Tasks with no due date are always listed, and SMS-reply tasks never are.
             l = New XPCollection(Of vellaLix.Data.Task)(_uow, ((New NullOperator("DateDue") Or (New BinaryOperator("DateDue", CDate(strStartDate), BinaryOperatorType.GreaterOrEqual) And New BinaryOperator("DateDue", CDate(strEndDate), BinaryOperatorType.Less))) And New BinaryOperator("IsSMSReply", 0, BinaryOperatorType.Equal)), New SortProperty("DateDue", DevExpress.Xpo.DB.SortingDirection.Ascending))
         Else
@@ -61,7 +61,7 @@ Public Class TasksMasterReportPresenter
     End Sub
 
     Public Sub GetClientList()
-        _view.ClientList = Data.PermissionsManager.ClientList(False, False, False, False, _hasPermission1016)
+        _view.ClientList = Data.PermissionsManager.ClientList(False, False, False, False, _canViewAllUserReports)
     End Sub
 
     Public Sub GetPractitionerList()
