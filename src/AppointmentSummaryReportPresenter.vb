@@ -44,18 +44,18 @@ Public Class AppointmentSummaryReportPresenter
 
     Public Sub GetAppointmentList(ByVal AppointmentType As ApplicationEnums.AppointmentTypes)
 
-        Dim mud As New DataTableBuilder
+        Dim db As New DataTableBuilder
         ' Doubled braces give literal braces, so the result is {ts 'yyyy-MM-dd HH:mm:ss'}. The
         ' invariant culture keeps the literal the same under any user locale.
         Dim FormattedStartDate As String = String.Format("{{ts '{0}'}}", _view.StartDate.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture))
         Dim FormattedEndDate As String = String.Format("{{ts '{0}'}}", _view.EndDate.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture))
         ' BETWEEN includes both bounds, time parts included.
-        Dim srtSQL As String = String.Format(strSQL, FormattedStartDate, FormattedEndDate)
+        Dim sql As String = String.Format(strSQL, FormattedStartDate, FormattedEndDate)
 
         ' The appended condition sits inside one pair of parentheses, so its OR cannot widen
         ' the date and type filter before it.
         If Not Data.PermissionsManager.HasPermission(ApplicationEnums.Permissions.CanViewAllAppointments) Then
-            srtSQL &= String.Format(" AND ((Appointments.PractitionerID = {0} AND (Client.ClientGUID IN (SELECT ClientGUID FROM ClientAccess WHERE " & _
+            sql &= String.Format(" AND ((Appointments.PractitionerID = {0} AND (Client.ClientGUID IN (SELECT ClientGUID FROM ClientAccess WHERE " & _
                                     " (ClientAccess.UserID = {0}) AND (Consultations = 1 OR Consultations = 3)))) " & _
                                     " OR  (Appointments.ClientGUID IN (SELECT ClientGUID FROM ClientAccess WHERE  (ClientAccess.UserID = {0})" & _
                                     " AND (Consultations = 4 OR Consultations = 5 or Consultations = 2))))", _view.UserID)
@@ -65,7 +65,7 @@ Public Class AppointmentSummaryReportPresenter
 
         End If
 
-        Dim dt As DataTable = mud.GetDataTable(srtSQL)
+        Dim dt As DataTable = db.GetDataTable(sql)
 
         ' Type filtering happens in memory, after the query.
         Select Case AppointmentType

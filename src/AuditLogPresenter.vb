@@ -21,7 +21,7 @@ Public Class AuditLogPresenter
 
     Public Sub GetAuditLogList()
         Dim uow As New UnitOfWork
-        Dim datatable As DevExpress.Xpo.DB.SelectedData = uow.ExecuteQuery(strSQLALL, New DevExpress.Xpo.DB.QueryParameterCollection(New DevExpress.Data.Filtering.OperandValue(_view.FromDate), New DevExpress.Data.Filtering.OperandValue(_view.ToDate)))
+        Dim selectedData As DevExpress.Xpo.DB.SelectedData = uow.ExecuteQuery(strSQLALL, New DevExpress.Xpo.DB.QueryParameterCollection(New DevExpress.Data.Filtering.OperandValue(_view.FromDate), New DevExpress.Data.Filtering.OperandValue(_view.ToDate)))
 
 
         Dim view As New DevExpress.Xpo.XPDataView
@@ -38,7 +38,7 @@ Public Class AuditLogPresenter
         view.Properties.Add(New DevExpress.Xpo.DataViewProperty("NewValue"))
         view.Properties.Add(New DevExpress.Xpo.DataViewProperty("ClientFirstLastName"))
 
-        view.LoadData(datatable)
+        view.LoadData(selectedData)
 
         ' A new view is built and handed over on every call, so the list reflects the current date
         ' range.

@@ -18,8 +18,8 @@ Public Class ClientStatsPresenter
     End Sub
 
     Public Sub GetReportData()
-        Dim conn As IDbCommand = getDBCommand()
-        conn.CommandType = CommandType.Text
+        Dim cmd As IDbCommand = getDBCommand()
+        cmd.CommandType = CommandType.Text
 
         Dim Sqlstr As String = ""
 
@@ -116,15 +116,15 @@ Public Class ClientStatsPresenter
         ' up to now, since GETDATE() bounds both ends.
         Select Case _view.filtervalue
             Case 0
-                conn.CommandText = String.Format(Sqlstr, "")
+                cmd.CommandText = String.Format(Sqlstr, "")
             Case 1
-                conn.CommandText = String.Format(Sqlstr, " AND Appointments.AppointmentDate >= DATEADD(month, - 1, GETDATE())")
+                cmd.CommandText = String.Format(Sqlstr, " AND Appointments.AppointmentDate >= DATEADD(month, - 1, GETDATE())")
             Case 3
-                conn.CommandText = String.Format(Sqlstr, " AND Appointments.AppointmentDate >= DATEADD(month, - 3, GETDATE())")
+                cmd.CommandText = String.Format(Sqlstr, " AND Appointments.AppointmentDate >= DATEADD(month, - 3, GETDATE())")
             Case 6
-                conn.CommandText = String.Format(Sqlstr, " AND Appointments.AppointmentDate >= DATEADD(month, - 6, GETDATE())")
+                cmd.CommandText = String.Format(Sqlstr, " AND Appointments.AppointmentDate >= DATEADD(month, - 6, GETDATE())")
             Case 12
-                conn.CommandText = String.Format(Sqlstr, " AND Appointments.AppointmentDate >= DATEADD(month, - 12, GETDATE())")
+                cmd.CommandText = String.Format(Sqlstr, " AND Appointments.AppointmentDate >= DATEADD(month, - 12, GETDATE())")
             Case 2
                 Exit Sub
             Case 4
@@ -135,9 +135,9 @@ Public Class ClientStatsPresenter
                 Exit Sub
         End Select
 
-        conn.Connection.Open()
+        cmd.Connection.Open()
         Try
-            Dim rdr As IDataReader = conn.ExecuteReader()
+            Dim rdr As IDataReader = cmd.ExecuteReader()
             Dim ds As New DataSet
             Dim dt As DataTable = Nothing
 
@@ -173,9 +173,9 @@ Public Class ClientStatsPresenter
             End If
 
         Finally
-            conn.Connection.Close()
+            cmd.Connection.Close()
         End Try
-        conn = Nothing
+        cmd = Nothing
 
     End Sub
 End Class
