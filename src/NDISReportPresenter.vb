@@ -100,7 +100,7 @@ Public Class NDISReportPresenter
     ''' SupportNumber and ClaimReference into the first row of the run. Only neighbours are
     ''' compared, so matching rows must arrive next to each other.
     ''' </summary>
-    Public Sub PostProcess(nDISData1 As DataTable)
+    Public Sub PostProcess(ndisData As DataTable)
         Dim l As Integer = 0
         Dim quantity As Decimal = 0
         Dim totalMinutes As Decimal = 0
@@ -109,76 +109,76 @@ Public Class NDISReportPresenter
         Dim adjustedPrice As Decimal = 0
         ' l only advances when two rows differ. After a merge, the same row is compared with
         ' its new neighbour, so three matching rows collapse into one.
-        While nDISData1.Rows.Count > l + 1
+        While ndisData.Rows.Count > l + 1
             quantity = 0
             totalMinutes = 0
             hours1 = ""
             hours2 = ""
             adjustedPrice = 0
-            If (nDISData1.Rows(l).Item("NDISNumber").Equals(nDISData1.Rows(l + 1).Item("NDISNumber")) AndAlso
-                nDISData1.Rows(l).Item("SupportsDeliveredFrom").Equals(nDISData1.Rows(l + 1).Item("SupportsDeliveredFrom")) AndAlso
-                nDISData1.Rows(l).Item("SupportNumber").Equals(nDISData1.Rows(l + 1).Item("SupportNumber")) AndAlso
-                nDISData1.Rows(l).Item("ClaimReference").Equals(nDISData1.Rows(l + 1).Item("ClaimReference"))) Then
-                If (Not IsDBNull(nDISData1.Rows(l).Item("Quantity"))) AndAlso
-                        Not (nDISData1.Rows(l).Item("Quantity").ToString = "") AndAlso
-                        (Not IsDBNull(nDISData1.Rows(l + 1).Item("Quantity"))) AndAlso
-                        Not (nDISData1.Rows(l + 1).Item("Quantity").ToString = "") Then
+            If (ndisData.Rows(l).Item("NDISNumber").Equals(ndisData.Rows(l + 1).Item("NDISNumber")) AndAlso
+                ndisData.Rows(l).Item("SupportsDeliveredFrom").Equals(ndisData.Rows(l + 1).Item("SupportsDeliveredFrom")) AndAlso
+                ndisData.Rows(l).Item("SupportNumber").Equals(ndisData.Rows(l + 1).Item("SupportNumber")) AndAlso
+                ndisData.Rows(l).Item("ClaimReference").Equals(ndisData.Rows(l + 1).Item("ClaimReference"))) Then
+                If (Not IsDBNull(ndisData.Rows(l).Item("Quantity"))) AndAlso
+                        Not (ndisData.Rows(l).Item("Quantity").ToString = "") AndAlso
+                        (Not IsDBNull(ndisData.Rows(l + 1).Item("Quantity"))) AndAlso
+                        Not (ndisData.Rows(l + 1).Item("Quantity").ToString = "") Then
                     ' Example: quantities 2 and 3 with UnitPrice 10 give adjustedPrice 20.
                     ' With a second Price of 30, UnitPrice becomes (20 + 30) / 5 = 10.
-                    quantity = CDec(nDISData1.Rows(l).Item("Quantity")) + CDec(nDISData1.Rows(l + 1).Item("Quantity"))
-                    If CDec(nDISData1.Rows(l).Item("Quantity")) > 1 Then
-                        adjustedPrice = CDec(nDISData1.Rows(l).Item("UnitPrice")) * CDec(nDISData1.Rows(l).Item("Quantity"))
+                    quantity = CDec(ndisData.Rows(l).Item("Quantity")) + CDec(ndisData.Rows(l + 1).Item("Quantity"))
+                    If CDec(ndisData.Rows(l).Item("Quantity")) > 1 Then
+                        adjustedPrice = CDec(ndisData.Rows(l).Item("UnitPrice")) * CDec(ndisData.Rows(l).Item("Quantity"))
                     Else
-                        adjustedPrice = CDec(nDISData1.Rows(l).Item("Price"))
+                        adjustedPrice = CDec(ndisData.Rows(l).Item("Price"))
                     End If
-                    nDISData1.Rows(l).Item("UnitPrice") = Math.Round((adjustedPrice + CDec(nDISData1.Rows(l + 1).Item("Price").ToString)) / Math.Round(quantity, 2), 2).ToString
+                    ndisData.Rows(l).Item("UnitPrice") = Math.Round((adjustedPrice + CDec(ndisData.Rows(l + 1).Item("Price").ToString)) / Math.Round(quantity, 2), 2).ToString
                 End If
-                If (Not IsDBNull(nDISData1.Rows(l).Item("Hours"))) AndAlso
-                        Not (nDISData1.Rows(l).Item("Hours").ToString = "") AndAlso
-                        (Not IsDBNull(nDISData1.Rows(l + 1).Item("Hours"))) AndAlso
-                        Not (nDISData1.Rows(l + 1).Item("Hours").ToString = "") Then
-                    hours1 = nDISData1.Rows(l).Item("Hours").ToString
-                    hours2 = nDISData1.Rows(l + 1).Item("Hours").ToString
+                If (Not IsDBNull(ndisData.Rows(l).Item("Hours"))) AndAlso
+                        Not (ndisData.Rows(l).Item("Hours").ToString = "") AndAlso
+                        (Not IsDBNull(ndisData.Rows(l + 1).Item("Hours"))) AndAlso
+                        Not (ndisData.Rows(l + 1).Item("Hours").ToString = "") Then
+                    hours1 = ndisData.Rows(l).Item("Hours").ToString
+                    hours2 = ndisData.Rows(l + 1).Item("Hours").ToString
                     ' Hours hold "h:mm" text, and the minutes come from the last two
                     ' characters. Above 60 minutes, the first line's price is its hourly
                     ' UnitPrice times its hours.
                     If CDec(hours1.Substring(0, hours1.IndexOf(":"))) * 60 + CDec(Right(hours1, 2)) > 60 Then
                         totalMinutes = CDec(hours1.Substring(0, hours1.IndexOf(":"))) * 60 + CDec(Right(hours1, 2))
                         'use 1st line's price for adjusting price
-                        adjustedPrice = Math.Round(CDec(nDISData1.Rows(l).Item("UnitPrice")) * (totalMinutes / 60), 2)
+                        adjustedPrice = Math.Round(CDec(ndisData.Rows(l).Item("UnitPrice")) * (totalMinutes / 60), 2)
                     Else
-                        adjustedPrice = CDec(nDISData1.Rows(l).Item("Price"))
+                        adjustedPrice = CDec(ndisData.Rows(l).Item("Price"))
                     End If
                     ' Example: 1:00 and 0:30 give 90 minutes. The first line is not over 60,
                     ' so adjustedPrice is its Price, say 50. With a second Price of 25,
                     ' UnitPrice = 75 / 1.5 hours = 50.
                     totalMinutes = (CDec(hours1.Substring(0, hours1.IndexOf(":"))) * 60 + CDec(Right(hours1, 2))) + (CDec(hours2.Substring(0, hours2.IndexOf(":"))) * 60 + CDec(Right(hours2, 2)))
                     ' recalculate  unit price
-                    nDISData1.Rows(l).Item("UnitPrice") = Math.Round((Math.Round(adjustedPrice, 2) + CDec(nDISData1.Rows(l + 1).Item("Price").ToString)) / (totalMinutes / 60), 2).ToString
+                    ndisData.Rows(l).Item("UnitPrice") = Math.Round((Math.Round(adjustedPrice, 2) + CDec(ndisData.Rows(l + 1).Item("Price").ToString)) / (totalMinutes / 60), 2).ToString
                 End If
 
                 ' If quantities merged, Hours becomes 1 when times also merged, else empty.
                 ' Otherwise Quantity is cleared and Hours gets the summed time, for example 90
                 ' minutes gives "1:30".
                 If quantity > 0 Then
-                    nDISData1.Rows(l).Item("Quantity") = quantity
+                    ndisData.Rows(l).Item("Quantity") = quantity
                     If totalMinutes > 0 Then
-                        nDISData1.Rows(l).Item("Hours") = 1
+                        ndisData.Rows(l).Item("Hours") = 1
                     Else
-                        nDISData1.Rows(l).Item("Hours") = ""
+                        ndisData.Rows(l).Item("Hours") = ""
                     End If
                 Else
-                    nDISData1.Rows(l).Item("Quantity") = ""
-                    nDISData1.Rows(l).Item("Hours") = CInt(Fix(totalMinutes / 60)).ToString + ":" + (totalMinutes Mod 60).ToString.PadLeft(2, "0"c)
+                    ndisData.Rows(l).Item("Quantity") = ""
+                    ndisData.Rows(l).Item("Hours") = CInt(Fix(totalMinutes / 60)).ToString + ":" + (totalMinutes Mod 60).ToString.PadLeft(2, "0"c)
                 End If
 
                 ' Both practitioner names are kept, joined with "-".
-                nDISData1.Rows(l).Item("Remove Column - PractitionerFullName") = nDISData1.Rows(l).Item("Remove Column - PractitionerFullName") & "-" & nDISData1.Rows(l + 1).Item("Remove Column - PractitionerFullName")
+                ndisData.Rows(l).Item("Remove Column - PractitionerFullName") = ndisData.Rows(l).Item("Remove Column - PractitionerFullName") & "-" & ndisData.Rows(l + 1).Item("Remove Column - PractitionerFullName")
 
                 ' AcceptChanges removes the deleted row from Rows, so Count shrinks and l + 1
                 ' now points at the next row.
-                nDISData1.Rows(l + 1).Delete()
-                nDISData1.AcceptChanges()
+                ndisData.Rows(l + 1).Delete()
+                ndisData.AcceptChanges()
 
             Else
                 l = l + 1
@@ -186,7 +186,7 @@ Public Class NDISReportPresenter
 
         End While
 
-        NDISView.NDISData = nDISData1
+        NDISView.NDISData = ndisData
     End Sub
 
 End Class
