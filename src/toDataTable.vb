@@ -115,17 +115,17 @@ Public Class toDataTable(Of T As {Class, New}) 'change this to a collection you 
 
             Dim TempRow As New T
             Dim TheType As Type = TempRow.GetType
-            Dim SubTypes = TheType.GetProperties
+            Dim properties = TheType.GetProperties
             Dim row(TheType.GetProperties().Length) As Object
             row(0) = PractitionerID
             For i As Integer = 1 To row.Length - 1
-                Dim z As Type = SubTypes(i - 1).PropertyType
-                If z Is GetType(String) Then
+                Dim propertyType As Type = properties(i - 1).PropertyType
+                If propertyType Is GetType(String) Then
                     ' String members get a visible marker text, and other types get a fresh
                     ' instance, e.g. 0 for Integer.
                     row(i) = "No results found"
                 Else
-                    row(i) = Activator.CreateInstance(z)
+                    row(i) = Activator.CreateInstance(propertyType)
                 End If
             Next
 
@@ -157,14 +157,14 @@ Public Class toDataTable(Of T As {Class, New}) 'change this to a collection you 
             End If
             Dim TempRow As New T
             Dim TheType As Type = TempRow.GetType
-            Dim SubTypes = TheType.GetProperties
+            Dim properties = TheType.GetProperties
             Dim row(TheType.GetProperties().Length) As Object
             For i As Integer = 1 To row.Length - 1
-                Dim z As Type = SubTypes(i - 1).PropertyType
-                If z Is GetType(String) Then
+                Dim propertyType As Type = properties(i - 1).PropertyType
+                If propertyType Is GetType(String) Then
                     row(i) = "No results found"
                 Else
-                    row(i) = Activator.CreateInstance(z)
+                    row(i) = Activator.CreateInstance(propertyType)
                 End If
             Next
 
