@@ -111,8 +111,8 @@ Public Class Options_InvoicesPresenter
         _view.Locations = models
     End Sub
 
-    Public Sub SetMultipleClientsPerThirdPartyInvoice(ByVal allowMultipleClientsPerInvoice1 As Boolean)
-        Data.Utils.SetMultipleClientsPerInvoice(allowMultipleClientsPerInvoice1)
+    Public Sub SetMultipleClientsPerThirdPartyInvoice(ByVal allowMultipleClientsPerInvoice As Boolean)
+        Data.Utils.SetMultipleClientsPerInvoice(allowMultipleClientsPerInvoice)
     End Sub
 
     Public Sub SetConfirmInvoicePrintedOK(ByVal confirmInvoicePrintedOK As Boolean)

@@ -157,14 +157,14 @@ End Function
 ''' defaults reach all of them. Returns a text report: a header line, then one line per returned
 ''' result.
 ''' </summary>
-Public Function ResetPermissions(ByVal excludeManulaUpdates As Boolean) As String
+Public Function ResetPermissions(ByVal excludeManualUpdates As Boolean) As String
     Dim rtn As String
 
     Dim accessHelper As New ClientAccessHelper
     accessHelper.LoadMissingClientAccessRecordsForUser(_view.User)
     Dim addedClientAccessList As List(Of ClientAccessHelper.ClientAccessDetailedResults)
 
-    addedClientAccessList = accessHelper.SetDefaultClientAccessPermissions(_view.User.RoleID, False, excludeManulaUpdates, _view.User, Nothing)
+    addedClientAccessList = accessHelper.SetDefaultClientAccessPermissions(_view.User.RoleID, False, excludeManualUpdates, _view.User, Nothing)
     rtn = String.Format("User ID - User Name - Demographics - History - Consultations - Documents{0}", vbNewLine)
     For Each updatelist As ClientAccessHelper.ClientAccessDetailedResults In addedClientAccessList
         rtn = rtn & String.Format("{0} - {1} - {2} - {3} - {4} - {5}{6}", updatelist.UserID, updatelist.UserName,
