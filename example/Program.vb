@@ -3,7 +3,7 @@ Imports vellaLix.DallaNia
 Imports vellaLix.Data
 
 ''' <summary>
-''' Does a caller's part for one job: adds a client through ClientNewPresenter, then lists it with
+''' Does a caller's part: adds a client through ClientNewPresenter, then lists it with
 ''' ClientSearchPresenterNew, on the local PostgreSQL database named by the settings.
 ''' </summary>
 Module Program
