@@ -41,9 +41,7 @@ Public Class ClientAccessManualUpdateReportPresenter
     End Sub
 
     Public Function GetUserRoleName(ByVal UserID As Integer) As String
-        Dim strReturn As String = ""
-
-        Return strReturn
+        Return ""
     End Function
 
     Public Sub ApplyChanges()

@@ -36,9 +36,7 @@ Public Class ClientAccessReportPresenter
     End Sub
 
     Public Function GetUserRoleName(ByVal UserID As Integer) As String
-        Dim strReturn As String = ""
-
-        Return strReturn
+        Return ""
     End Function
 
 

@@ -23,9 +23,7 @@ Public Class CustomListFieldPresenter
     End Sub
 
     Private Sub Init()
-        Dim _customListList As XPCollection(Of CustomList) = _
-         New XPCollection(Of CustomList)(uOW)
-        _view.CustomListList = _customListList
+        _view.CustomListList = New XPCollection(Of CustomList)(uOW)
 
         CustomListFieldList = New XPCollection(Of CustomListField)(uOW)
         _view.CustomListFieldList = CustomListFieldList

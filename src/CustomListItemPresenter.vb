@@ -31,9 +31,7 @@ Public Class CustomListItemPresenter
 
     Private Sub Init()
 
-        Dim _customListList As XPCollection(Of CustomList) = _
-        New XPCollection(Of CustomList)(uOW)
-        _view.CustomListList = _customListList
+        _view.CustomListList = New XPCollection(Of CustomList)(uOW)
 
         CustomListItemList = New XPCollection(Of CustomListItem)(uOW)
         _view.CustomListItemList = CustomListItemList

@@ -531,8 +531,7 @@ Public Class ItemsPresenter
 
     Private Sub GetGSTCodeList()
 
-        Dim _GSTCodeList As New XPCollection(Of Data.GSTCode)(uOW)
-        _view.GSTCodeList = _GSTCodeList
+        _view.GSTCodeList = New XPCollection(Of Data.GSTCode)(uOW)
 
     End Sub
 
@@ -540,16 +539,14 @@ Public Class ItemsPresenter
 
         ' The sort property is named by a string, so renaming Description would not be caught
         ' at compile time.
-        Dim _ServiceTypeList As New XPCollection(Of Data.ServiceType)(uOW, Nothing, New SortProperty() {(New SortProperty("Description", DevExpress.Xpo.DB.SortingDirection.Ascending))})
-        _view.ServiceTypeList = _ServiceTypeList
+        _view.ServiceTypeList = New XPCollection(Of Data.ServiceType)(uOW, Nothing, New SortProperty() {(New SortProperty("Description", DevExpress.Xpo.DB.SortingDirection.Ascending))})
 
     End Sub
 
 
     Private Sub GetAccountList()
 
-        Dim _AccountList As New XPCollection(Of Data.Account)(uOW)
-        _view.AccountList = _AccountList
+        _view.AccountList = New XPCollection(Of Data.Account)(uOW)
 
     End Sub
 

@@ -29,11 +29,7 @@ Public Class Options_AdminAuthorisePresenter
     ''' returns Nothing and the call throws.
     ''' </summary>
     Public Function Authenticate(ByVal userID As Integer, ByVal password As String) As Boolean
-        Dim blnReturn As Boolean
-
-        blnReturn = _usrlist.Lookup(userID).UserPassword = MPLicense.Config.Encrypt(password, True)
-
-        Return blnReturn
+        Return _usrlist.Lookup(userID).UserPassword = MPLicense.Config.Encrypt(password, True)
     End Function
 
 End Class

@@ -59,14 +59,10 @@ Public Class Options_DatabaseBackupPresenter
 
 #Region "Database Backup"
     Public Function DatabaseBackup(BackupLocation As String, UpdateUI As Boolean) As Boolean
-        Dim bBackupResult As Boolean
-
         Try
 
             Me.UpdateUI = UpdateUI
-            bBackupResult = NetworkVersionBackup(BackupLocation, UpdateUI)
-
-            Return bBackupResult
+            Return NetworkVersionBackup(BackupLocation, UpdateUI)
 
         Catch ex As Exception
             Throw (ex)

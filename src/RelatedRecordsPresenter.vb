@@ -165,8 +165,7 @@ Public Class RelatedRecordsPresenter
     ''' The client list is loaded whatever table is processed, including unconfigured ones.
     ''' </summary>
     Private Sub FillClientList()
-        Dim _clientList As ICollection(Of UserVisibleClientList) = PermissionsManager.ClientList(False, False, True, False, False)
-        _view.ClientList = _clientList
+        _view.ClientList = PermissionsManager.ClientList(False, False, True, False, False)
     End Sub
     ''' <summary>
     ''' An empty first table and any error reading it both give Nothing, so the view sees no related

@@ -22,8 +22,7 @@ Public Class Serialiser
 		Dim stream As Stream = File.Open(filename, FileMode.Open)
 		Try
 			Dim bFormatter As New BinaryFormatter()
-			Dim objectToSerialize As MPSettings = CType(bFormatter.Deserialize(stream), MPSettings)
-			Return objectToSerialize
+			Return CType(bFormatter.Deserialize(stream), MPSettings)
 		Finally
 			stream.Close()
 		End Try
