@@ -11,7 +11,7 @@ Public Class SegmentPresenter
 
 	Private _view As ISegment
 
-	Private _segmentCodeList As XPCollection(Of Segment)
+	Private _segmentList As XPCollection(Of Segment)
 	Private _uow As UnitOfWork
 #End Region
 
@@ -19,10 +19,10 @@ Public Class SegmentPresenter
 
 	Public Property SegmentList() As XPCollection(Of Segment)
 		Get
-			Return _segmentCodeList
+			Return _segmentList
 		End Get
 		Set(ByVal value As XPCollection(Of Segment))
-			_segmentCodeList = value
+			_segmentList = value
 		End Set
 	End Property
 
@@ -43,8 +43,8 @@ Public Class SegmentPresenter
 
 	Private Sub Init()
 		' All segments are loaded, with no filter or sort.
-		_segmentCodeList = New XPCollection(Of Segment)(_uow)
-		_view.SegmentList = _segmentCodeList
+		_segmentList = New XPCollection(Of Segment)(_uow)
+		_view.SegmentList = _segmentList
 	End Sub
 
 	''' <summary>
