@@ -110,7 +110,7 @@ Public Class ReferralValueReportPresenter
     End Function
 
     Public Function GetReferralValueReport(cmd As IDbCommand, ReportType As Integer) As DataTable
-        Dim dataComponent As New DataTable
+        Dim reportTable As New DataTable
 
         Try
             With cmd
@@ -130,7 +130,7 @@ Public Class ReferralValueReportPresenter
                 ' The caller's command must already have a Connection. It is opened here and
                 ' closed in Finally on every path.
                 .Connection.Open()
-                dataComponent.Load(.ExecuteReader)
+                reportTable.Load(.ExecuteReader)
             End With
         Catch ex As Exception
             ' On failure the user sees the message and the caller gets Nothing instead of an
@@ -140,7 +140,7 @@ Public Class ReferralValueReportPresenter
         Finally
             cmd.Connection.Close()
         End Try
-        Return dataComponent
+        Return reportTable
     End Function
 
 

@@ -213,14 +213,14 @@ Public Class RelatedRecordsPresenter
                 Next
             End If
 
-            Dim _dr2 As DataRow = _dt.NewRow
+            Dim _dr As DataRow = _dt.NewRow
             ' The array has exactly one slot per reader column, since this table has no computed
             ' columns.
             Dim itemArray As Object() = New Object(_dt.Columns.Count - 1) {}
             _reader.GetValues(itemArray)
             'Load the data values into the datatable
-            _dr2.ItemArray = itemArray
-            _dt.Rows.Add(_dr2)
+            _dr.ItemArray = itemArray
+            _dt.Rows.Add(_dr)
         End While
 
         If Not IsNothing(_dt) Then
