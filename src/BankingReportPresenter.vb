@@ -100,7 +100,7 @@ Public Class BankingReportPresenter
 
     Private Sub GetBankingReport()
 
-        Dim showAll = Data.PermissionsManager.HasPermission(1016)
+        Dim showAll = Data.PermissionsManager.HasPermission(Data.AppPermissions.UserManagement_ViewAllUserReports)
 
         Dim bankingReportStoredProcedureAll As String = "EXECUTE sp_BankingReportAll '{0}', '{1}'"
 
@@ -142,7 +142,7 @@ Public Class BankingReportPresenter
 
         ' Uses the same permission check as showAll, so only users limited to their own
         ' payments see the flyout.
-        If Not Data.PermissionsManager.HasPermission(1016) Then
+        If Not Data.PermissionsManager.HasPermission(Data.AppPermissions.UserManagement_ViewAllUserReports) Then
 
             _view.ShowFlyout()
         End If

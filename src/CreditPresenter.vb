@@ -279,7 +279,7 @@ Public Class CreditPresenter
             Dim GUID As Guid = CreditRow.GLGUID
 
             ' Voiding keeps the credit row and marks it with status 6 instead of deleting it.
-            CreditRow.InvoiceStatus = 6
+            CreditRow.InvoiceStatus = RowStatus.Void_RowStatus
 
             SaveCredit()
 

@@ -104,28 +104,28 @@ Public Class InvoiceMasterPresenter
         ' The rows are I 2, P 1, R 3 and Q 5. The IDs are not in order and 4 is not used.
         Dim trInvoice As DataRow = TransactionTypeDatatable.NewRow
         With trInvoice
-            .Item(0) = 2
+            .Item(0) = Data.TransactionType.Invoice
             .Item(1) = "I"
         End With
         dt.Rows.Add(trInvoice)
 
         Dim trPayment As DataRow = TransactionTypeDatatable.NewRow
         With trPayment
-            .Item(0) = 1
+            .Item(0) = Data.TransactionType.Payment
             .Item(1) = "P"
         End With
         dt.Rows.Add(trPayment)
 
         Dim rFund As DataRow = TransactionTypeDatatable.NewRow
         With rFund
-            .Item(0) = 3
+            .Item(0) = Data.TransactionType.Refund
             .Item(1) = "R"
         End With
         dt.Rows.Add(rFund)
 
         Dim credit As DataRow = TransactionTypeDatatable.NewRow
         With credit
-            .Item(0) = 5
+            .Item(0) = Data.TransactionType.Quote
             .Item(1) = "Q"
         End With
         dt.Rows.Add(credit)

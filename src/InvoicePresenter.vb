@@ -416,8 +416,8 @@ Public Class InvoicePresenter
       .GLID = paymentID
 
       .GLPaymentBanked = False
-      .GLTransactionTypeID = 1 'Transaction Type 1 = Payment, 2 = Invoice
-      .GLPaidByClientEntryTypeID = 1
+      .GLTransactionTypeID = TransactionType.Payment 'Transaction Type 1 = Payment, 2 = Invoice
+      .GLPaidByClientEntryTypeID = ApplicationEnums.ClientType.Client
 
       .GLHistory = TransactionHistoryFormatter.TransactionAdded("", PermissionsManager.CurrentUser.UserFirstLastName, String.Format("{0:c}", .GLAmount))
 

@@ -55,9 +55,9 @@ Public Class InvoiceSearchPresenter
             .Columns.Add("ID", GetType(Integer))
             .Columns.Add("Description", GetType(String))
             .BeginLoadData()
-            Dim row As DataRow = dt.NewRow : row(0) = 2 : row(1) = "I" : .Rows.Add(row)
-            row = dt.NewRow : row(0) = 1 : row(1) = "P" : .Rows.Add(row)
-            row = dt.NewRow : row(0) = 3 : row(1) = "R" : .Rows.Add(row)
+            Dim row As DataRow = dt.NewRow : row(0) = Data.TransactionType.Invoice : row(1) = "I" : .Rows.Add(row)
+            row = dt.NewRow : row(0) = Data.TransactionType.Payment : row(1) = "P" : .Rows.Add(row)
+            row = dt.NewRow : row(0) = Data.TransactionType.Refund : row(1) = "R" : .Rows.Add(row)
             .EndLoadData()
             .AcceptChanges()
         End With

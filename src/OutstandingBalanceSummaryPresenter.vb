@@ -30,7 +30,7 @@ Public Class OutstandingBalanceSummaryPresenter
            ' Without permission 1016, only clients where this user's Demographics access is above
            ' 0 are returned, and the view is told to show its flyout. Each call uses its own unit
            ' of work.
-           If Not PermissionsManager.HasPermission(1016) Then
+           If Not PermissionsManager.HasPermission(AppPermissions.UserManagement_ViewAllUserReports) Then
                strSQL += String.Format(" WHERE ClientGUID IN (SELECT ClientGUID FROM ClientAccess WHERE UserID = '{0}' AND Demographics > 0)", _view.UserID)
                _view.ShowFlyout()
            End If

@@ -51,7 +51,7 @@ Public Class ThirdPartyAdditionPresenter
             .FirstName = ""
             .LastName = ""
             ' 3 is the third-party entry type.
-            .ClientEntryTypeID = 3 'ThirdParty
+            .ClientEntryTypeID = Data.ClientEntryType.ThirdParty
             .FriendlyClientID = GetNewClientID()
         End With
         Return _view.ClientRecord
