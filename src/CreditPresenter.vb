@@ -685,11 +685,11 @@ Public Class CreditPresenter
 
         If dsGeneralLedger.InvoiceBalanceOwing > 0 Then
 
-            dsGeneralLedger.InvoiceStatus = CDbl(InvoiceStatus.Partial)
+            dsGeneralLedger.InvoiceStatus = InvoiceStatus.Partial
 
         Else
 
-            dsGeneralLedger.InvoiceStatus = CDbl(InvoiceStatus.Finalised)
+            dsGeneralLedger.InvoiceStatus = InvoiceStatus.Finalised
 
         End If
 
@@ -825,11 +825,11 @@ Public Class CreditPresenter
 
                 If dsGeneralLedger.InvoiceBalanceOwing > 0 Then
 
-                    dsGeneralLedger.InvoiceStatus = CDbl(InvoiceStatus.Partial)
+                    dsGeneralLedger.InvoiceStatus = InvoiceStatus.Partial
 
                 Else
 
-                    dsGeneralLedger.InvoiceStatus = CDbl(InvoiceStatus.Finalised)
+                    dsGeneralLedger.InvoiceStatus = InvoiceStatus.Finalised
 
                 End If
 

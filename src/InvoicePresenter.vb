@@ -994,7 +994,7 @@ Public Class InvoicePresenter
         _invoiceRow.Delete()
       Else
         ' Remove = False voids with VoidedInvoice. VoidInvoice uses VoidedByUser instead.
-        _invoiceRow.InvoiceStatus = Integer.Parse(InvoiceStatusType.VoidedInvoice)   ' Set InvoiceStatus to voided
+        _invoiceRow.InvoiceStatus = InvoiceStatusType.VoidedInvoice   ' Set InvoiceStatus to voided
       End If
 
       checksPassed = Update()
@@ -1048,7 +1048,7 @@ Public Class InvoicePresenter
       Next invoiceItemRow
 
       ' Same checks and unlinking as DeleteInvoice, but the number is never rolled back.
-      _invoiceRow.InvoiceStatus = Integer.Parse(InvoiceStatusType.VoidedByUser)  ' Set InvoiceStatus to voided
+      _invoiceRow.InvoiceStatus = InvoiceStatusType.VoidedByUser  ' Set InvoiceStatus to voided
 
       If Not Update() Then Return False
 

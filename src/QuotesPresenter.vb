@@ -62,12 +62,12 @@ WHERE
 			Dim fromDateParam As IDbDataParameter = .CreateParameter
 			fromDateParam.ParameterName = "@FromDate"
 			' Both dates are sent as strings, and the query converts them with style 102.
-			fromDateParam.Value = Convert.ToString(_view.FromDate)
+			fromDateParam.Value = _view.FromDate
 			.Parameters.Add(fromDateParam)
 
 			Dim toDateParam As IDbDataParameter = .CreateParameter
 			toDateParam.ParameterName = "@ToDate"
-			toDateParam.Value = Convert.ToString(_view.ToDate)
+			toDateParam.Value = _view.ToDate
 			.Parameters.Add(toDateParam)
 
 			.Connection.Open()
