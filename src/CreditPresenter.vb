@@ -275,9 +275,6 @@ Public Class CreditPresenter
 
         If Not IsNothing(CreditRow) Then
 
-            Dim ID As Integer = CreditRow.GLID
-            Dim GUID As Guid = CreditRow.GLGUID
-
             ' Voiding keeps the credit row and marks it with status 6 instead of deleting it.
             CreditRow.InvoiceStatus = RowStatus.Void_RowStatus
 
@@ -679,9 +676,8 @@ Public Class CreditPresenter
         DeleteGeneralLedgerPaymentRecord(_view.Credit.GLGUID, DirectCast(InvoiceToBePaid("InvoiceGUID"), Guid))
 
         Dim daTemp As UnitOfWork = New UOWBPA(XpoDefault.DataLayer)
-        Dim daGeneralLedger As DevExpress.Xpo.UnitOfWork = daTemp
 
-        Dim dsGeneralLedger As GeneralLedger = daGeneralLedger.GetObjectByKey(Of GeneralLedger)(DirectCast(InvoiceToBePaid("InvoiceGUID"), Guid))
+        Dim dsGeneralLedger As GeneralLedger = daTemp.GetObjectByKey(Of GeneralLedger)(DirectCast(InvoiceToBePaid("InvoiceGUID"), Guid))
 
         If dsGeneralLedger.InvoiceBalanceOwing > 0 Then
 

@@ -57,9 +57,6 @@ Public Class InvoiceMasterPresenter
     End Function
 
     Private Sub GetTransactions()
-        Dim startTime As DateTime = Now
-        Dim startLookupTime As DateTime = Now
-
         Dim lst As ICollection(Of Data.Transactions)
         ' The flag is read on every load, so ReloadTransactions follows a changed setting.
         If _view.ShowDeletedVoidedTransactions Then
@@ -67,13 +64,8 @@ Public Class InvoiceMasterPresenter
         Else
             lst = UOW.GetObjectsFromSproc(Of Data.Transactions)("sp_ClientTransactions", _clientGUID)
         End If
-        Dim endLookupTime As DateTime = Now
-        Dim txnLookupTime As Long = endLookupTime.Ticks - startLookupTime.Ticks
 
         _view.TransactionList = lst
-        Dim endTime As DateTime = Now
-        Dim txnLoadTime As Long = endTime.Ticks - startTime.Ticks
-
 
         lst = Nothing
         GC.Collect()

@@ -177,9 +177,7 @@ Public Class InvoicePresenter
 
     Dim emailer As New uEmail(_view.mps)
 
-    Dim emailaddr = emailer.GetEmailAddress(ClientGUID)
-
-    Return emailaddr
+    Return emailer.GetEmailAddress(ClientGUID)
 
   End Function
 
@@ -1465,7 +1463,6 @@ Public Class InvoicePresenter
 
   Public Function FirstPaymentForInvoice(InvoiceGUID As Guid) As GeneralLedger
 
-    Dim paymentRow As GeneralLedger = Nothing
     Dim list As XPCollection(Of GeneralLedgerPayment)
 
     list = New XPCollection(Of GeneralLedgerPayment)(uOW,

@@ -93,8 +93,7 @@ Public Class MedicareClaimReportPresenter
     End Function
 
     Public Function GetGLRecord(guid As Guid) As GeneralLedger
-        Dim item As GeneralLedger = uOW.GetObjectByKey(Of GeneralLedger)(guid)
-        Return item
+        Return uOW.GetObjectByKey(Of GeneralLedger)(guid)
     End Function
 
     ''' <summary>

@@ -35,9 +35,7 @@ Public Class OutstandingBalanceSummaryPresenter
                _view.ShowFlyout()
            End If
            Dim uow As New UnitOfWork(XpoDefault.DataLayer)
-           Dim xpo As ICollection(Of vwOutstandingBalance)
-           xpo = uow.GetObjectsFromQuery(Of vwOutstandingBalance)(strSQL)
-           Return xpo
+           Return uow.GetObjectsFromQuery(Of vwOutstandingBalance)(strSQL)
        End Function
 
 

@@ -233,15 +233,13 @@ WHERE
 
         result = uow.ExecuteScalar(sqlstatement)
         If IsNothing(result) Then
-            clientGUID = New Guid
-            PreferredPaymentTypeGUID = clientGUID
+            PreferredPaymentTypeGUID = New Guid
         Else
             PreferredPaymentTypeGUID = CType(result, Guid)
         End If
     End Sub
     Public Sub DeletePayment()
         If Not IsNothing(PaymentRow) Then
-            Dim paymentID = PaymentRow.GLID
             Dim GLGUID = PaymentRow.GLGUID
             PaymentRow.InvoiceStatus = InvoiceStatus.Deleted
             DeleteGeneralLedgerPaymentRecord(GLGUID)
