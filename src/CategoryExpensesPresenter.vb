@@ -2,7 +2,7 @@ Imports vellaLix.Data
 Imports DevExpress.Xpo
 Imports vellaLix
 
-Public Class CategoryExpenseSPresenter
+Public Class CategoryExpensesPresenter
     Private _view As ICategoryExpenses
 
     Public Sub New(ByVal view As ICategoryExpenses)
