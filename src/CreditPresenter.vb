@@ -79,19 +79,19 @@ Public Class CreditPresenter
             New XPCollection(Of GeneralLedgerPayment)(uow, _
                                                       CriteriaOperator.[Parse]("GLGUID = ?", paymentGUID))
 
-        Dim getDetails As XPCollection(Of GeneralLedger)
+        Dim invoiceRows As XPCollection(Of GeneralLedger)
 
         For Each Row As GeneralLedgerPayment In creditdetails
 
-            getDetails = Nothing
+            invoiceRows = Nothing
 
             If Not IsNothing(Row.GLPaymentForGLGUID) Then
 
-                getDetails = new XPCollection(Of GeneralLedger)(uow, CriteriaOperator.Parse("GLGUID = ?", Row.GLPaymentForGLGUID))
+                invoiceRows = new XPCollection(Of GeneralLedger)(uow, CriteriaOperator.Parse("GLGUID = ?", Row.GLPaymentForGLGUID))
 
                 ' A payment row that points to an invoice that no longer exists has its link
                 ' cleared and saved, and it is not listed.
-                If getDetails.Count = 0 Then
+                If invoiceRows.Count = 0 Then
 
                     Row.GLPaymentForGLGUID = Nothing
                     uow.Save(creditdetails)
@@ -105,14 +105,14 @@ Public Class CreditPresenter
                     newRow("PaidAmount") = Row.AmountPaid
                     newRow("PaidGSTAmount") = Row.GeneralLedgerPaymentGST
                     newRow("ClientGUID") = _view.ClientGUID
-                    newRow("InvoiceDate") = getDetails(0).GLTransactionDateTime
-                    newRow("InvoicePractitionerID") = getDetails(0).GLPractitionerID
-                    newRow("LocationID") = getDetails(0).GLLocationID
-                    newRow("InvoiceID") = getDetails(0).GLID
-                    newRow("InvoiceAmount") = getDetails(0).InvoiceGrandTotal
-                    newRow("InvoiceGSTAmount") = getDetails(0).InvoiceGSTTotal
-                    newRow("AmountPaid") = getDetails(0).InvoiceTotalPaid
-                    newRow("OutstandingBalance") = getDetails(0).InvoiceBalanceOwing
+                    newRow("InvoiceDate") = invoiceRows(0).GLTransactionDateTime
+                    newRow("InvoicePractitionerID") = invoiceRows(0).GLPractitionerID
+                    newRow("LocationID") = invoiceRows(0).GLLocationID
+                    newRow("InvoiceID") = invoiceRows(0).GLID
+                    newRow("InvoiceAmount") = invoiceRows(0).InvoiceGrandTotal
+                    newRow("InvoiceGSTAmount") = invoiceRows(0).InvoiceGSTTotal
+                    newRow("AmountPaid") = invoiceRows(0).InvoiceTotalPaid
+                    newRow("OutstandingBalance") = invoiceRows(0).InvoiceBalanceOwing
 
                     InvoicesToBeCredited.Tables(0).Rows.Add(newRow)
 
@@ -341,7 +341,7 @@ Public Class CreditPresenter
 
         Dim nextID As Integer
 
-        Const x As Boolean = True
+        Const USE_ID_PER_LOCATION As Boolean = True
 
         ' When _invoiceNumberingPerLocation is False, numbering is shared and location -1 is
         ' passed.
@@ -349,7 +349,7 @@ Public Class CreditPresenter
 
             nextID = PaymentHelper.GetNextTransactionID(TransactionType.Credit, -1)
 
-        ElseIf _invoiceNumberingPerLocation = x Then
+        ElseIf _invoiceNumberingPerLocation = USE_ID_PER_LOCATION Then
 
             nextID = PaymentHelper.GetNextTransactionID(TransactionType.Credit, _view.LocationID)
 
@@ -366,7 +366,7 @@ Public Class CreditPresenter
 
                 NextIDUpdater.ProcessNewID(TransactionType.Credit, -1, ID)
 
-            ElseIf _invoiceNumberingPerLocation = x Then
+            ElseIf _invoiceNumberingPerLocation = USE_ID_PER_LOCATION Then
 
                 NextIDUpdater.ProcessNewID(TransactionType.Credit, _view.LocationID, ID)
 
@@ -424,7 +424,7 @@ Public Class CreditPresenter
 
     Public Sub IncrementNextGLID(TType As TransactionType, ID As Integer)
 
-        Const x As Boolean = True
+        Const USE_ID_PER_LOCATION As Boolean = True
 
         Dim NextIDUpdater As New GeneralLedgerNextIDUpdater
 
@@ -432,7 +432,7 @@ Public Class CreditPresenter
 
             NextIDUpdater.ProcessNewID(TType, -1, ID + 1)
 
-        ElseIf _invoiceNumberingPerLocation = x Then
+        ElseIf _invoiceNumberingPerLocation = USE_ID_PER_LOCATION Then
 
             NextIDUpdater.ProcessNewID(TType, _view.LocationID, ID + 1)
 
@@ -534,7 +534,7 @@ Public Class CreditPresenter
 
     Public Function GetNextID(TType As TransactionType) As Integer
 
-        Const x As Boolean = True
+        Const USE_ID_PER_LOCATION As Boolean = True
 
         Try
 
@@ -544,7 +544,7 @@ Public Class CreditPresenter
 
                 Return PaymentHelper.GetNextTransactionID(TType, -1)
 
-            ElseIf _invoiceNumberingPerLocation = x Then
+            ElseIf _invoiceNumberingPerLocation = USE_ID_PER_LOCATION Then
 
                 Return PaymentHelper.GetNextTransactionID(TType, _view.LocationID)
 

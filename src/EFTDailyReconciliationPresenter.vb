@@ -17,10 +17,10 @@ Public Class EFTDailyReconciliationPresenter
     ''' </summary>
     Public Function GetEFTReport(ByVal ForDate As Date, ByVal MerchantID As String) As DevExpress.Xpo.XPDataView
 
-        Dim tname As String = Format(ForDate, "yyyy-MM-dd")
-        Dim nname As String = Format(ForDate.AddDays(1), "yyyy-MM-dd")
+        Dim fromDate As String = Format(ForDate, "yyyy-MM-dd")
+        Dim toDate As String = Format(ForDate.AddDays(1), "yyyy-MM-dd")
 
-        Return Data.vwEFTPOSReconciliation.GetData(tname, nname, MerchantID)
+        Return Data.vwEFTPOSReconciliation.GetData(fromDate, toDate, MerchantID)
     End Function
 
 End Class

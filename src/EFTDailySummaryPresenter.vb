@@ -8,9 +8,9 @@ Public Class EFTDailySummaryPresenter
     ''' One day's summary: startDate and the next day, both as yyyy-MM-dd strings.
     ''' </summary>
     Public Function GetSummaryReport(ByVal startDate As Date) As DevExpress.Xpo.XPDataView
-        Dim tname As String = Format(startDate, "yyyy-MM-dd")
-        Dim nname As String = Format(startDate.AddDays(1), "yyyy-MM-dd")
-        Return Data.vwDailyTransactionSummary.GetData(tname, nname)
+        Dim fromDate As String = Format(startDate, "yyyy-MM-dd")
+        Dim toDate As String = Format(startDate.AddDays(1), "yyyy-MM-dd")
+        Return Data.vwDailyTransactionSummary.GetData(fromDate, toDate)
 
     End Function
 

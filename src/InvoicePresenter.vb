@@ -870,7 +870,7 @@ Public Class InvoicePresenter
 
   Private Function SetItemDescription3rdParty(BaseItemDescription As String) As String
 
-    Dim itmDEscription As String = BaseItemDescription
+    Dim itemDescription As String = BaseItemDescription
     Dim Client = uOW.GetObjectByKey(Of Client)(_view.ReferencedClientGUID)
 
     ' get the name or the friendly ID of the referenced client
@@ -882,12 +882,12 @@ Public Class InvoicePresenter
     If Not IsDBNull(Client.FriendlyClientID) Then patientID = Client.FriendlyClientID
 
     If _view.mps.InvoicesUseClientID = False Then
-      itmDEscription += " - " & patientName
+      itemDescription += " - " & patientName
     Else
-      itmDEscription += " - " & patientID
+      itemDescription += " - " & patientID
     End If
 
-    Return SetAppointmentItemDescription(itmDEscription)
+    Return SetAppointmentItemDescription(itemDescription)
 
   End Function
 
@@ -1605,17 +1605,17 @@ Public Class InvoicePresenter
 
   Private Function GetNextInvoiceID(Optional LocationID As Integer = -1) As Integer
 
-    Dim junk As Integer
+    Dim nextID As Integer
 
     ' -1 selects the global sequence. Any other value selects that location's sequence.
     Select Case LocationID
       Case -1
-        junk = Config.GetNextInvoiceID()
+        nextID = Config.GetNextInvoiceID()
       Case Else
-        junk = Config.GetNextInvoiceIDByLocationID(LocationID)
+        nextID = Config.GetNextInvoiceIDByLocationID(LocationID)
     End Select
 
-    Return junk
+    Return nextID
 
   End Function
 

@@ -66,9 +66,9 @@ Public Class RefundPresenter
     End Sub
 
     Private Sub GetLocations()
-        Dim s As DevExpress.Data.Filtering.CriteriaOperator = Data.Locations.Fields.LocationInactive = False And Data.Locations.Fields.System = False
+        Dim activeLocations As DevExpress.Data.Filtering.CriteriaOperator = Data.Locations.Fields.LocationInactive = False And Data.Locations.Fields.System = False
 
-        _view.LocationList = New DevExpress.Xpo.XPCollection(Of Data.Locations)(uow, s, New DevExpress.Xpo.SortProperty(Data.Locations.Fields.Location, DevExpress.Xpo.DB.SortingDirection.Ascending))
+        _view.LocationList = New DevExpress.Xpo.XPCollection(Of Data.Locations)(uow, activeLocations, New DevExpress.Xpo.SortProperty(Data.Locations.Fields.Location, DevExpress.Xpo.DB.SortingDirection.Ascending))
     End Sub
 
     Public Sub SaveRefund()
@@ -86,8 +86,8 @@ Public Class RefundPresenter
     Public Function CheckIfExportedToXero(ByVal glGuid As Guid) As Boolean
         ' A separate unit of work reads the stored row, not unsaved edits in the view's unit of
         ' work. It checks the view's current refund.
-        Dim iD As New Data.UOWBPA(DevExpress.Xpo.XpoDefault.DataLayer)
-        Dim gl As Data.GeneralLedger = iD.FindObject(Of Data.GeneralLedger)(Data.GeneralLedger.Fields.GLGUID = _view.Refund.GLGUID)
+        Dim storedUow As New Data.UOWBPA(DevExpress.Xpo.XpoDefault.DataLayer)
+        Dim gl As Data.GeneralLedger = storedUow.FindObject(Of Data.GeneralLedger)(Data.GeneralLedger.Fields.GLGUID = _view.Refund.GLGUID)
         Return (gl.XeroGUID <> Nothing)
     End Function
 

@@ -581,7 +581,7 @@ GROUP BY
 
         ' An empty string comes back for a Nothing table or one with no Invoice rows, and the
         ' lookup is then skipped.
-        Dim GLGUIDListString = GetGuidList2(dt)
+        Dim GLGUIDListString = GetInvoiceGLGuidList(dt)
         If GLGUIDListString <> "" Then
             cmd.CommandText = String.Format(sqlGLReferenceToClientGUID, GLGUIDListString)
             cmd.Connection.Open()
@@ -659,7 +659,7 @@ GROUP BY
     ''' <summary>
     ''' Like GetGuidList, but reads GLGUID and keeps only rows whose TransactionType is "Invoice".
     ''' </summary>
-    Private Function GetGuidList2(ByVal dt As DataTable) As String
+    Private Function GetInvoiceGLGuidList(ByVal dt As DataTable) As String
 
         If IsNothing(dt) OrElse dt.Rows.Count = 0 Then Return ""
 
@@ -671,7 +671,7 @@ GROUP BY
                 outVar &= "'" & dr("GLGUID").ToString & "'"
             End If
         Next
-        GetGuidList2 = outVar
+        GetInvoiceGLGuidList = outVar
     End Function
     Private Sub AddDateRangeParameters(ByVal cmd As IDbCommand)
         cmd.Parameters.Clear()
