@@ -20,19 +20,19 @@ Public Class AppointmentsNotInvoicedPresenter
 
         Dim unitOfWork As DevExpress.Xpo.UnitOfWork = New UnitOfWork(XpoDefault.DataLayer)
 
-        Dim getAnni As ICollection(Of AppointmentsNotInvoiced)
+        Dim notInvoiced As ICollection(Of AppointmentsNotInvoiced)
 
         ' Access filtering happens inside the stored procedures, and the restricted one receives
         ' only the user ID. ShowFlyout is called only for restricted users, after the query.
         If PermissionsManager.HasPermission(PermissionCodes.AllClients) Then
-            getAnni = unitOfWork.GetObjectsFromSproc(Of AppointmentsNotInvoiced)("sp_AppointmentsNotInvoicedAll")
+            notInvoiced = unitOfWork.GetObjectsFromSproc(Of AppointmentsNotInvoiced)("sp_AppointmentsNotInvoicedAll")
         Else
-            getAnni = unitOfWork.GetObjectsFromSproc(Of AppointmentsNotInvoiced)("sp_AppointmentsNotInvoicedByUser",
+            notInvoiced = unitOfWork.GetObjectsFromSproc(Of AppointmentsNotInvoiced)("sp_AppointmentsNotInvoicedByUser",
                                                     CType(_view.UserID, OperandValue))
             _view.ShowFlyout()
         End If
 
-        Return getAnni
+        Return notInvoiced
 
     End Function
 

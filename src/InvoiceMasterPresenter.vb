@@ -17,13 +17,13 @@ Public Class InvoiceMasterPresenter
 
     Private _view As IInvoiceMaster
     Private _clientGUID As Guid
-    Private _referencedCientGUID As Guid
+    Private _referencedClientGUID As Guid
     Public Sub New(ByVal session As Data.UOWBPA, ByVal view As IInvoiceMaster)
         _view = view
         ' Both GUIDs are copied at construction. ReloadTransactions keeps using this client even
         ' if the view changes.
         _clientGUID = _view.ClientGUID
-        _referencedCientGUID = _view.ReferencedClientGUID
+        _referencedClientGUID = _view.ReferencedClientGUID
         UOW = session
         Init()
     End Sub
@@ -108,19 +108,19 @@ Public Class InvoiceMasterPresenter
         End With
         dt.Rows.Add(trPayment)
 
-        Dim rFund As DataRow = TransactionTypeDatatable.NewRow
-        With rFund
+        Dim trRefund As DataRow = TransactionTypeDatatable.NewRow
+        With trRefund
             .Item(0) = Data.TransactionType.Refund
             .Item(1) = "R"
         End With
-        dt.Rows.Add(rFund)
+        dt.Rows.Add(trRefund)
 
-        Dim credit As DataRow = TransactionTypeDatatable.NewRow
-        With credit
+        Dim trQuote As DataRow = TransactionTypeDatatable.NewRow
+        With trQuote
             .Item(0) = Data.TransactionType.Quote
             .Item(1) = "Q"
         End With
-        dt.Rows.Add(credit)
+        dt.Rows.Add(trQuote)
 
         dt.EndLoadData()
         ' Rows are left Unchanged so they don't show as pending additions.

@@ -30,8 +30,8 @@ Public Class InvoiceReportsPresenter
         Dim uow As New UnitOfWork(XpoDefault.DataLayer)
         ' Lists only active, non-system locations, sorted by name. The unit of work is local
         ' and the presenter does not keep it.
-        Dim _Locations As New XPCollection(Of Locations)(uow, CriteriaOperator.And(Locations.Fields.LocationInactive = False, Locations.Fields.System = False), New SortProperty() {(New SortProperty(Locations.Fields.Location, DevExpress.Xpo.DB.SortingDirection.Ascending))})
-        _view.LocationList = _Locations
+        Dim locationList As New XPCollection(Of Locations)(uow, CriteriaOperator.And(Locations.Fields.LocationInactive = False, Locations.Fields.System = False), New SortProperty() {(New SortProperty(Locations.Fields.Location, DevExpress.Xpo.DB.SortingDirection.Ascending))})
+        _view.LocationList = locationList
 
     End Sub
 

@@ -90,7 +90,7 @@ Public Class OutstandingBalancePresenter
             _view.ShowFlyout()
         End If
 
-        Dim getOutstandingBalanceTable As New DataTable
+        Dim outstandingBalanceTable As New DataTable
 
         Try
             With cmd
@@ -98,7 +98,7 @@ Public Class OutstandingBalancePresenter
                 .CommandText = balanceSQL
                 ' Closed in Finally, so the aging step can open the same connection again.
                 .Connection.Open()
-                getOutstandingBalanceTable.Load(.ExecuteReader)
+                outstandingBalanceTable.Load(.ExecuteReader)
             End With
         Catch ex As Exception
             XtraMessageBox.Show(ex.Message, "GetOutstandingBalance")
@@ -111,11 +111,11 @@ Public Class OutstandingBalancePresenter
         ' dropped.
         Select Case ReportType
             Case 0
-                getOutstandingBalanceTable = ProcessAgedBalanceMonthly(cmd, getOutstandingBalanceTable)
+                outstandingBalanceTable = ProcessAgedBalanceMonthly(cmd, outstandingBalanceTable)
             Case 1
-                getOutstandingBalanceTable = ProcessAgedBalance306090(cmd, getOutstandingBalanceTable)
+                outstandingBalanceTable = ProcessAgedBalance306090(cmd, outstandingBalanceTable)
         End Select
-        Return getOutstandingBalanceTable
+        Return outstandingBalanceTable
     End Function
 
     ''' <summary>
