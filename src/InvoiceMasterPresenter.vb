@@ -17,13 +17,13 @@ Public Class InvoiceMasterPresenter
 
     Private _view As IInvoiceMaster
     Private _clientGUID As Guid
-    Private _referencedCientGUID As Guid
+    Private _referencedClientGUID As Guid
     Public Sub New(ByVal session As Data.UOWBPA, ByVal view As IInvoiceMaster)
         _view = view
         ' Both GUIDs are copied at construction. ReloadTransactions keeps using this client even
         ' if the view changes.
         _clientGUID = _view.ClientGUID
-        _referencedCientGUID = _view.ReferencedClientGUID
+        _referencedClientGUID = _view.ReferencedClientGUID
         UOW = session
         Init()
     End Sub
@@ -57,9 +57,6 @@ Public Class InvoiceMasterPresenter
     End Function
 
     Private Sub GetTransactions()
-        Dim startTime As DateTime = Now
-        Dim startLookupTime As DateTime = Now
-
         Dim lst As ICollection(Of Data.Transactions)
         ' The flag is read on every load, so ReloadTransactions follows a changed setting.
         If _view.ShowDeletedVoidedTransactions Then
@@ -67,13 +64,8 @@ Public Class InvoiceMasterPresenter
         Else
             lst = UOW.GetObjectsFromSproc(Of Data.Transactions)("sp_ClientTransactions", _clientGUID)
         End If
-        Dim endLookupTime As DateTime = Now
-        Dim txnLookupTime As Long = endLookupTime.Ticks - startLookupTime.Ticks
 
         _view.TransactionList = lst
-        Dim endTime As DateTime = Now
-        Dim txnLoadTime As Long = endTime.Ticks - startTime.Ticks
-
 
         lst = Nothing
         GC.Collect()
@@ -104,31 +96,31 @@ Public Class InvoiceMasterPresenter
         ' The rows are I 2, P 1, R 3 and Q 5. The IDs are not in order and 4 is not used.
         Dim trInvoice As DataRow = TransactionTypeDatatable.NewRow
         With trInvoice
-            .Item(0) = 2
+            .Item(0) = Data.TransactionType.Invoice
             .Item(1) = "I"
         End With
         dt.Rows.Add(trInvoice)
 
         Dim trPayment As DataRow = TransactionTypeDatatable.NewRow
         With trPayment
-            .Item(0) = 1
+            .Item(0) = Data.TransactionType.Payment
             .Item(1) = "P"
         End With
         dt.Rows.Add(trPayment)
 
-        Dim rFund As DataRow = TransactionTypeDatatable.NewRow
-        With rFund
-            .Item(0) = 3
+        Dim trRefund As DataRow = TransactionTypeDatatable.NewRow
+        With trRefund
+            .Item(0) = Data.TransactionType.Refund
             .Item(1) = "R"
         End With
-        dt.Rows.Add(rFund)
+        dt.Rows.Add(trRefund)
 
-        Dim credit As DataRow = TransactionTypeDatatable.NewRow
-        With credit
-            .Item(0) = 5
+        Dim trQuote As DataRow = TransactionTypeDatatable.NewRow
+        With trQuote
+            .Item(0) = Data.TransactionType.Quote
             .Item(1) = "Q"
         End With
-        dt.Rows.Add(credit)
+        dt.Rows.Add(trQuote)
 
         dt.EndLoadData()
         ' Rows are left Unchanged so they don't show as pending additions.

@@ -177,9 +177,7 @@ Public Class InvoicePresenter
 
     Dim emailer As New uEmail(_view.mps)
 
-    Dim emailaddr = emailer.GetEmailAddress(ClientGUID)
-
-    Return emailaddr
+    Return emailer.GetEmailAddress(ClientGUID)
 
   End Function
 
@@ -416,8 +414,8 @@ Public Class InvoicePresenter
       .GLID = paymentID
 
       .GLPaymentBanked = False
-      .GLTransactionTypeID = 1 'Transaction Type 1 = Payment, 2 = Invoice
-      .GLPaidByClientEntryTypeID = 1
+      .GLTransactionTypeID = TransactionType.Payment 'Transaction Type 1 = Payment, 2 = Invoice
+      .GLPaidByClientEntryTypeID = ApplicationEnums.ClientType.Client
 
       .GLHistory = TransactionHistoryFormatter.TransactionAdded("", PermissionsManager.CurrentUser.UserFirstLastName, String.Format("{0:c}", .GLAmount))
 
@@ -872,7 +870,7 @@ Public Class InvoicePresenter
 
   Private Function SetItemDescription3rdParty(BaseItemDescription As String) As String
 
-    Dim itmDEscription As String = BaseItemDescription
+    Dim itemDescription As String = BaseItemDescription
     Dim Client = uOW.GetObjectByKey(Of Client)(_view.ReferencedClientGUID)
 
     ' get the name or the friendly ID of the referenced client
@@ -884,12 +882,12 @@ Public Class InvoicePresenter
     If Not IsDBNull(Client.FriendlyClientID) Then patientID = Client.FriendlyClientID
 
     If _view.mps.InvoicesUseClientID = False Then
-      itmDEscription += " - " & patientName
+      itemDescription += " - " & patientName
     Else
-      itmDEscription += " - " & patientID
+      itemDescription += " - " & patientID
     End If
 
-    Return SetAppointmentItemDescription(itmDEscription)
+    Return SetAppointmentItemDescription(itemDescription)
 
   End Function
 
@@ -994,7 +992,7 @@ Public Class InvoicePresenter
         _invoiceRow.Delete()
       Else
         ' Remove = False voids with VoidedInvoice. VoidInvoice uses VoidedByUser instead.
-        _invoiceRow.InvoiceStatus = Integer.Parse(InvoiceStatusType.VoidedInvoice)   ' Set InvoiceStatus to voided
+        _invoiceRow.InvoiceStatus = InvoiceStatusType.VoidedInvoice   ' Set InvoiceStatus to voided
       End If
 
       checksPassed = Update()
@@ -1048,7 +1046,7 @@ Public Class InvoicePresenter
       Next invoiceItemRow
 
       ' Same checks and unlinking as DeleteInvoice, but the number is never rolled back.
-      _invoiceRow.InvoiceStatus = Integer.Parse(InvoiceStatusType.VoidedByUser)  ' Set InvoiceStatus to voided
+      _invoiceRow.InvoiceStatus = InvoiceStatusType.VoidedByUser  ' Set InvoiceStatus to voided
 
       If Not Update() Then Return False
 
@@ -1465,7 +1463,6 @@ Public Class InvoicePresenter
 
   Public Function FirstPaymentForInvoice(InvoiceGUID As Guid) As GeneralLedger
 
-    Dim paymentRow As GeneralLedger = Nothing
     Dim list As XPCollection(Of GeneralLedgerPayment)
 
     list = New XPCollection(Of GeneralLedgerPayment)(uOW,
@@ -1608,17 +1605,17 @@ Public Class InvoicePresenter
 
   Private Function GetNextInvoiceID(Optional LocationID As Integer = -1) As Integer
 
-    Dim junk As Integer
+    Dim nextID As Integer
 
     ' -1 selects the global sequence. Any other value selects that location's sequence.
     Select Case LocationID
       Case -1
-        junk = Config.GetNextInvoiceID()
+        nextID = Config.GetNextInvoiceID()
       Case Else
-        junk = Config.GetNextInvoiceIDByLocationID(LocationID)
+        nextID = Config.GetNextInvoiceIDByLocationID(LocationID)
     End Select
 
-    Return junk
+    Return nextID
 
   End Function
 
